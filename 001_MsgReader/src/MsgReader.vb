@@ -672,7 +672,7 @@ Public Class MsgReader
                 Case "0" To "9"
                     strWork &= Mid(strOrg, lngStart, 1)
                 Case Else
-                    strWork &= "&#" & Asc(Mid(strOrg, lngStart, 1)) & ";"
+                    strWork &= "&#" & AscW(Mid(strOrg, lngStart, 1)) & ";"
             End Select
         Next
         'Replace html LineFeed

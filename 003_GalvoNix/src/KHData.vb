@@ -852,7 +852,7 @@ Public Class KHData
             sValue = ""
           Case "System.DateTime"
             Dim oDate As Date = moRow.Item(sItemName)
-            sValue = oDate.ToString("yyyyMMddhhmmssfff")
+            sValue = oDate.ToString("yyyyMMddHHmmssfff")
           Case Else
             sValue = moRow.Item(sItemName).ToString
         End Select

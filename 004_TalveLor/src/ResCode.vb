@@ -36,6 +36,7 @@ Class ResCode
 
         Try
             sResult = (rm.GetString(sIdentifier))
+            If sResult Is Nothing Then Return ""
         Catch exrm As Exception
             Return ""
         End Try
