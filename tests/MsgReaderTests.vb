@@ -131,7 +131,7 @@ Public Class MsgReaderTests
         Dim aLzfu As Byte() = {&H1A, 0, 0, 0, &H1C, 0, 0, 0, &H4C, &H5A, &H46, &H75, &HE2, &HD4, &H4B, &H51,
                                &H41, 0, &H4, &H20, &H57, &H58, &H59, &H5A, &HD, &H6E, &H7D, &H1, &HE, &HB0}
         Dim oReader As MsgReader.MsgReader = Load(Sub(oRoot)
-                                                      AddString(oRoot, &H37, "Re: plan")
+                                                      AddString(oRoot, &H37, "Re: plan Ω")
                                                       AddString(oRoot, &H1013, "<html xmlns:w=""urn:schemas-microsoft-com:office:word""><body>Word</body></html>")
                                                       AddBinary(oRoot, &H1009, aLzfu)
                                                   End Sub, True)
@@ -142,7 +142,7 @@ Public Class MsgReaderTests
         Assert.DoesNotContain("Word<", sHtml)
         ' The header table goes right after the opening body tag, its text as numeric entities.
         Assert.True(sHtml.IndexOf("<!-- [[ Fields-->") > sHtml.IndexOf("<body", StringComparison.OrdinalIgnoreCase))
-        Assert.Contains("Re&#58; plan", sHtml)
+        Assert.Contains("Re&#58; plan &#937;", sHtml)
         ' The RTF handed to the converter and the HTML are left in the TempGuid folder for the caller.
         Assert.Equal({"000001_x.msg.rtf", "000002_x.msg.html"}, Directory.GetFiles(msTempFolder).Select(Function(s) Path.GetFileName(s)).OrderBy(Function(s) s).ToArray())
         Assert.Contains("<!-- [[ Fields-->", File.ReadAllText(Path.Combine(msTempFolder, "000002_x.msg.html")))

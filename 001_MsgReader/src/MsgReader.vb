@@ -648,7 +648,7 @@ Public Class MsgReader
     End Sub
     ''' <summary>
     ''' Letters, digits, spaces, CR and LF pass through, and every other character becomes a numeric
-    ''' entity, for example "&lt;" becomes "&amp;#60;". Asc gives the code in the current code page.
+    ''' entity of its Unicode code, for example "&lt;" becomes "&amp;#60;".
     ''' </summary>
     Private Function ConvertPlaintextToHTML(ByVal strOrg As String) As String
         Dim lngStart As Long
