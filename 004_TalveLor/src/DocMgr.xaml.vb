@@ -15,20 +15,11 @@ Partial Public Class DocMgrMain
     Private msSearch As String
     Private msMainSearch As String
 
-    Public Property msCurrentHandler As String
-
-    Public Property mbIManageActive As Boolean
-
     ''' <summary>
     ''' True only while ListDocuments clears the class and type sources, so SelectionChanged raised
     ''' by that clearing can be told apart from a user choice.
     ''' </summary>
     Private mbClearing As Boolean
-
-    ''' <summary>
-    ''' Only one listing timer is kept; each ListDocuments call stops and replaces it.
-    ''' </summary>
-    Private Property mdtListDocuments As DispatcherTimer
 
     Private Sub txtCaseCode_KeyUp(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles txtCaseCode.KeyUp
         Select Case e.Key

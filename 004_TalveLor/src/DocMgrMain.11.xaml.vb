@@ -433,6 +433,367 @@ Partial Public Class DocMgrMain
 
     End Sub
 
+    ''' <summary>
+    ''' Builds the brief in Word from the page images that CopyBriefLocal left in each document's
+    ''' LocalCopy folder: a contents page listing the sections, then every section's documents with
+    ''' one picture per page image, each document bookmarked, and the footer the output settings ask
+    ''' for. Brief.doc (Word 97-2003) and Brief.pdf are written to msBriefTempFolder and True is
+    ''' returned. When a step fails the user is told why, Word is closed and False is returned; False
+    ''' is also returned when the window starts closing.
+    ''' </summary>
+    Private Function AddDocsIntoBrief() As Boolean
+
+        Dim colSect As List(Of BriefSectionItem) = lvGenPreprocessing.ItemsSource
+        Dim oItem As BriefSectionItem
+        Dim oBDoc As BriefDocInfo
+
+        ' Read back the output settings CopyBriefLocal saved. If the key cannot be read, the values
+        ' not yet read keep these defaults, which are the ones GenRendNext uses.
+        Dim nFooterOffset As Integer = 0
+        Dim nPageNumbering As Integer = 2
+        Dim bIncludeTotals As Boolean = True
+        Dim bFontBold As Boolean = False
+        Dim bNoFooter As Boolean = False
+        Dim bLeftAlignTOC As Boolean = False
+        Try
+            Dim oRegKey As RegistryKey = RegCode.GetAppRegistryKey()
+            nFooterOffset = CInt(oRegKey.GetValue("OutputFooterOffset", "0").ToString)
+            nPageNumbering = CInt(oRegKey.GetValue("OutputPageNumbering", "2").ToString)
+            bIncludeTotals = (oRegKey.GetValue("OutputIncludeTotals", "True").ToString <> "False")
+            bFontBold = (oRegKey.GetValue("OutputFontBold", "False").ToString = "True")
+            bNoFooter = (oRegKey.GetValue("OutputNoFooter", "False").ToString = "True")
+            bLeftAlignTOC = (oRegKey.GetValue("LeftAlignTOC", "False").ToString = "True")
+        Catch ex As Exception
+        End Try
+        ' Page numbers appear only in the footer, so with no footer the contents page shows none either.
+        Dim bNumbered As Boolean = (bNoFooter = False And nPageNumbering > 0)
+
+        ' Page geometry in points for A4 portrait (595 x 842). A wide footer offset puts the footer
+        ' twice as far from the bottom edge, and the bottom margin keeps room for the footer line so
+        ' each page picture, sized to the area between the margins, stays on its own page.
+        Dim nMargin As Single = 36
+        Dim nFooterDistance As Single = If(nFooterOffset = 1, 72, 36)
+        Dim nBottomMargin As Single = If(bNumbered, nFooterDistance + 24, nMargin)
+        Dim nAreaWidth As Single = 595 - 2 * nMargin
+        Dim nAreaHeight As Single = 842 - nMargin - nBottomMargin - 12
+
+        BGenReady.Visibility = Windows.Visibility.Collapsed
+        BGenAddDocsToBrief.Visibility = Windows.Visibility.Visible
+        BGenAddDocsProgress.Text = "Preparing Brief"
+        BGenAddDocsCurrentSection.Content = ""
+        BGenAddDocsCurrentDoc.Text = ""
+        pbAddDocsSection.Minimum = 0
+        pbAddDocsSection.Maximum = colSect.Count
+        pbAddDocsSection.Value = 0
+        pbAddDocsDocuments.Minimum = 0
+        pbAddDocsDocuments.Maximum = 1
+        pbAddDocsDocuments.Value = 0
+        BusyOrNot.SetBusy()
+        System.Windows.Forms.Application.DoEvents()
+        If ClosingDown = True Then
+            KillMyTimers(True)
+            Me.Close()
+            Return False
+        End If
+
+        ' ***************************
+        ' STEP 1 : List the page images and work out the page numbers
+        ' ***************************
+        ' This is done before Word starts so that the contents page can show the page ranges. Pages
+        ' are numbered from the first document page: the contents page is a Word section of its own
+        ' and carries no number, so its length never shifts the numbers.
+        Dim dicPages As New Dictionary(Of BriefDocInfo, List(Of String))
+        Dim lPages As List(Of String)
+        Dim sFile As String
+        Dim nBriefPages As Integer = 0
+        Dim nFrom, nTo As Integer
+        For Each oItem In colSect
+            oItem.FirstSectionPage = nBriefPages + 1
+            oItem.TotalSectionPages = 0
+            For Each oBDoc In oItem.SectionDocuments
+                ' LocalCopy is a folder with one image file per page. Only image files are taken, so
+                ' a stray file such as a thumbnail cache never becomes a page.
+                lPages = New List(Of String)
+                Try
+                    For Each sFile In Directory.GetFiles(oBDoc.LocalCopy)
+                        Select Case Path.GetExtension(sFile).ToUpper
+                            Case ".PNG", ".JPG", ".JPEG", ".JPE", ".JIF", ".GIF", ".BMP", ".TIF", ".TIFF"
+                                lPages.Add(sFile)
+                        End Select
+                    Next
+                Catch ex As Exception
+                End Try
+                ' CopyBriefLocal swallows failed copies, so a document can arrive here without pages.
+                ' A brief silently missing a document is worse than no brief.
+                If lPages.Count = 0 Then
+                    MsgBox("Cannot generate brief. No pages were found for document '" & oBDoc.DocumentName & "' in section '" & oItem.Section & "'. Please pre-process the brief again.", MsgBoxStyle.Exclamation, "Cannot generate brief")
+                    Return False
+                End If
+                ' Shorter names first keeps unpadded page names in order (p2 before p10); names of the
+                ' same length, such as Page_0001.png, sort by name.
+                lPages.Sort(Function(s1 As String, s2 As String) If(s1.Length = s2.Length, String.Compare(s1, s2, StringComparison.OrdinalIgnoreCase), s1.Length.CompareTo(s2.Length)))
+                dicPages(oBDoc) = lPages
+                oBDoc.TotalDocPages = lPages.Count
+                oBDoc.BriefPageNumber = nBriefPages + 1
+                ' The contents numbers follow the footers: section-relative when each section restarts.
+                oBDoc.BriefTOCPageNumber = If(nPageNumbering = 1, oItem.TotalSectionPages + 1, oBDoc.BriefPageNumber)
+                oItem.TotalSectionPages = oItem.TotalSectionPages + lPages.Count
+                nBriefPages = nBriefPages + lPages.Count
+            Next
+            ' The contents line is the section title with its page range, when pages are numbered.
+            oItem.SectionTOC = oItem.Section
+            If bNumbered = True And oItem.TotalSectionPages > 0 Then
+                nFrom = If(nPageNumbering = 1, 1, oItem.FirstSectionPage)
+                nTo = nFrom + oItem.TotalSectionPages - 1
+                oItem.SectionTOC = oItem.Section & "   (" & If(nFrom = nTo, "page " & nFrom, "pages " & nFrom & " - " & nTo) & ")"
+            End If
+        Next
+
+        ' ***************************
+        ' STEP 2 : Start Word on a new Brief.doc and write the contents page
+        ' ***************************
+        ' ReopenBriefDocument opens Brief.doc when it exists, so the file of an earlier attempt is
+        ' removed first and a new one is made. From here on, failures are collected in sFailure so
+        ' that Word is always closed before the user is told.
+        Dim sFailure As String = ""
+        Dim bClosing As Boolean = False
+        Dim sPdf As String = msBriefTempFolder & "Brief.pdf"
+        Dim oSel As Word.Selection
+        Try
+            File.Delete(msBriefTempFolder & "Brief.doc")
+            File.Delete(sPdf)
+        Catch ex As Exception
+        End Try
+        BGenAddDocsProgress.Text = "Adding Table of Contents"
+        System.Windows.Forms.Application.DoEvents()
+        If ClosingDown = True Then
+            KillMyTimers(True)
+            Me.Close()
+            Return False
+        End If
+        If ReopenBriefDocument() = False Then
+            sFailure = "Word could not be started, or Brief.doc could not be created in " & msBriefTempFolder & "."
+        Else
+            Try
+                moBriefTempDoc.PageSetup.PaperSize = Word.WdPaperSize.wdPaperA4
+                moBriefTempDoc.PageSetup.Orientation = Word.WdOrientation.wdOrientPortrait
+                moBriefTempDoc.PageSetup.TopMargin = nMargin
+                moBriefTempDoc.PageSetup.LeftMargin = nMargin
+                moBriefTempDoc.PageSetup.RightMargin = nMargin
+                moBriefTempDoc.PageSetup.BottomMargin = nBottomMargin
+                moBriefTempDoc.PageSetup.FooterDistance = nFooterDistance
+                oSel = moBriefApp.Selection
+                ' The contents page is bookmarked as well: after a failed step, a reopened brief
+                ' without this bookmark is a new empty document, not the saved Brief.doc.
+                moBriefTempDoc.Bookmarks.Add("BriefContents", oSel.Range)
+                oSel.ParagraphFormat.Alignment = Word.WdParagraphAlignment.wdAlignParagraphCenter
+                oSel.ParagraphFormat.SpaceBefore = 0
+                oSel.ParagraphFormat.SpaceAfter = 6
+                oSel.Font.Bold = True
+                oSel.Font.Size = 14
+                oSel.TypeText("Contents")
+                oSel.TypeParagraph()
+                oSel.TypeParagraph()
+                oSel.Font.Bold = False
+                oSel.Font.Size = 11
+                If bLeftAlignTOC = True Then
+                    oSel.ParagraphFormat.Alignment = Word.WdParagraphAlignment.wdAlignParagraphLeft
+                End If
+                For Each oItem In colSect
+                    oSel.TypeText(oItem.SectionTOC)
+                    oSel.TypeParagraph()
+                Next
+                ' Brief.doc is saved at every step, so ReopenBriefDocument can go back to it.
+                moBriefTempDoc.Save()
+            Catch ex As Exception
+                sFailure = "Word could not write the contents page:" & vbCrLf & vbCrLf & ex.Message
+            End Try
+        End If
+
+        ' ***************************
+        ' STEP 3 : Add the documents, one picture per page
+        ' ***************************
+        Dim nDocsDone As Integer = 0
+        Dim nTry, nPage As Integer
+        Dim bFirstInSection As Boolean
+        Dim oFooter As Word.HeaderFooter
+        Dim oRange As Word.Range
+        Dim oShape As Word.InlineShape
+        Dim nWidth, nHeight, nScale As Single
+        If sFailure = "" Then
+            BGenAddDocsProgress.Text = "Adding Documents to Brief"
+            For Each oItem In colSect
+                BGenAddDocsCurrentSection.Content = oItem.Section
+                BGenAddDocsCurrentDoc.Text = ""
+                pbAddDocsSection.Value = pbAddDocsSection.Value + 1
+                pbAddDocsDocuments.Value = 0
+                pbAddDocsDocuments.Maximum = oItem.SectionDocuments.Count
+                System.Windows.Forms.Application.DoEvents()
+                If ClosingDown = True Then
+                    bClosing = True
+                    Exit For
+                End If
+
+                bFirstInSection = True
+                For Each oBDoc In oItem.SectionDocuments
+                    BGenAddDocsCurrentDoc.Text = oBDoc.DocumentName
+                    pbAddDocsDocuments.Value = pbAddDocsDocuments.Value + 1
+                    System.Windows.Forms.Application.DoEvents()
+                    If ClosingDown = True Then
+                        bClosing = True
+                        Exit For
+                    End If
+
+                    ' Word can fail part way through a long brief. A failed document is tried once
+                    ' more in a fresh Word on the Brief.doc saved after the previous document, which
+                    ' drops whatever the failed try had added.
+                    For nTry = 1 To 2
+                        Try
+                            oSel = moBriefApp.Selection
+                            oSel.EndKey(Word.WdUnits.wdStory)
+                            If bFirstInSection = True Then
+                                ' Each brief section is a Word section, so its footer and numbering
+                                ' can differ from the others.
+                                oSel.InsertBreak(Word.WdBreakType.wdSectionBreakNextPage)
+                                If bNumbered = True Then
+                                    oFooter = moBriefTempDoc.Sections.Last.Footers(Word.WdHeaderFooterIndex.wdHeaderFooterPrimary)
+                                    ' A new Word section copies the numbering of the one before it, so
+                                    ' the restart is set on every section. Numbering starts at 1 after
+                                    ' the contents page and, with section numbering, in every section.
+                                    oFooter.PageNumbers.RestartNumberingAtSection = (nPageNumbering = 1 Or nDocsDone = 0)
+                                    oFooter.PageNumbers.StartingNumber = 1
+                                    ' With cumulative numbering only the first document section gets a
+                                    ' footer of its own; the sections after it stay linked to it.
+                                    If nPageNumbering = 1 Or nDocsDone = 0 Then
+                                        oFooter.LinkToPrevious = False
+                                        ' Built from the end: the total, then the PAGE field before it,
+                                        ' then "Page " before both. The totals are known from STEP 1, and
+                                        ' a NUMPAGES field would count the contents page too.
+                                        oRange = oFooter.Range
+                                        If bIncludeTotals = True Then
+                                            oRange.Text = " of " & If(nPageNumbering = 1, oItem.TotalSectionPages, nBriefPages)
+                                        Else
+                                            oRange.Text = ""
+                                        End If
+                                        oRange.Collapse(Word.WdCollapseDirection.wdCollapseStart)
+                                        oRange.Fields.Add(oRange, Word.WdFieldType.wdFieldPage)
+                                        oFooter.Range.InsertBefore("Page ")
+                                        oFooter.Range.Font.Size = mnFooterFontsize
+                                        oFooter.Range.Font.Bold = bFontBold
+                                        oFooter.Range.ParagraphFormat.Alignment = Word.WdParagraphAlignment.wdAlignParagraphCenter
+                                    End If
+                                End If
+                            Else
+                                oSel.InsertBreak(Word.WdBreakType.wdPageBreak)
+                            End If
+                            ' No space around the paragraph and single line spacing, so a picture
+                            ' sized to the page area does not spill onto the next page.
+                            oSel.ParagraphFormat.Alignment = Word.WdParagraphAlignment.wdAlignParagraphCenter
+                            oSel.ParagraphFormat.SpaceBefore = 0
+                            oSel.ParagraphFormat.SpaceAfter = 0
+                            oSel.ParagraphFormat.LineSpacingRule = Word.WdLineSpacing.wdLineSpaceSingle
+                            oBDoc.BriefBookmark = "BriefDoc_" & (nDocsDone + 1).ToString
+                            nPage = 0
+                            For Each sFile In dicPages(oBDoc)
+                                If nPage > 0 Then oSel.InsertBreak(Word.WdBreakType.wdPageBreak)
+                                oShape = oSel.InlineShapes.AddPicture(sFile)
+                                ' Page images come at their rendered size, so each is scaled, keeping
+                                ' its proportions, to fill the area between the margins.
+                                nWidth = oShape.Width
+                                nHeight = oShape.Height
+                                nScale = Math.Min(nAreaWidth / nWidth, nAreaHeight / nHeight)
+                                oShape.Width = nWidth * nScale
+                                oShape.Height = nHeight * nScale
+                                ' The bookmark covers the document's first page picture.
+                                If nPage = 0 Then moBriefTempDoc.Bookmarks.Add(oBDoc.BriefBookmark, oShape.Range)
+                                nPage = nPage + 1
+                            Next
+                            moBriefTempDoc.Save()
+                            sFailure = ""
+                            Exit For
+                        Catch ex As Exception
+                            sFailure = "Word could not add document '" & oBDoc.DocumentName & "' of section '" & oItem.Section & "' to the brief:" & vbCrLf & vbCrLf & ex.Message
+                            ' ReopenBriefDocument makes a new empty document when Brief.doc cannot be
+                            ' opened. Retrying in that would lose the pages added so far, so the
+                            ' reopened brief must hold the contents bookmark and one per document done.
+                            If nTry = 2 OrElse ReopenBriefDocument() = False OrElse moBriefTempDoc.Bookmarks.Count <> nDocsDone + 1 Then
+                                Exit For
+                            End If
+                        End Try
+                    Next
+                    If sFailure <> "" Then Exit For
+                    nDocsDone = nDocsDone + 1
+                    bFirstInSection = False
+                Next
+                If sFailure <> "" Or bClosing = True Then Exit For
+            Next
+        End If
+
+        ' ***************************
+        ' STEP 4 : Save Brief.doc and export Brief.pdf
+        ' ***************************
+        If sFailure = "" And bClosing = False Then
+            BGenAddDocsProgress.Text = "Saving Brief"
+            BGenAddDocsCurrentSection.Content = ""
+            BGenAddDocsCurrentDoc.Text = ""
+            System.Windows.Forms.Application.DoEvents()
+            Try
+                ' Word 97-2003 format, as ReopenBriefDocument makes it, to match the "Brief.doc" name
+                ' that btnBGenReadyFinish_Click copies.
+                moBriefTempDoc.SaveAs(msBriefTempFolder & "Brief.doc", Word.WdSaveFormat.wdFormatDocument)
+                BGenAddDocsProgress.Text = "Creating PDF of Brief"
+                System.Windows.Forms.Application.DoEvents()
+                moBriefTempDoc.ExportAsFixedFormat(sPdf, Word.WdExportFormat.wdExportFormatPDF)
+                ' As in CreateMirrorWord, the file can appear after the export returns, so it is
+                ' waited for, for up to a minute.
+                Dim dStart As Date = Date.Now
+                Do While File.Exists(sPdf) = False And ClosingDown = False And DateDiff(DateInterval.Second, dStart, Date.Now) < 60
+                    Thread.Sleep(250)
+                    System.Windows.Forms.Application.DoEvents()
+                Loop
+                bClosing = ClosingDown
+                If File.Exists(sPdf) = False Then sFailure = "Word did not write " & sPdf & "."
+            Catch ex As Exception
+                sFailure = "Word could not save the brief in " & msBriefTempFolder & ":" & vbCrLf & vbCrLf & ex.Message
+            End Try
+        End If
+
+        ' Word is closed whatever happened, without saving: what is wanted is saved already. Any Word
+        ' still running, or hung after a failed step, is then ended.
+        Try
+            If moBriefTempDoc Is Nothing = False Then
+                moBriefTempDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(moBriefTempDoc)
+            End If
+        Catch ex As Exception
+        End Try
+        moBriefTempDoc = Nothing
+        Try
+            If moBriefApp Is Nothing = False Then
+                moBriefApp.Quit(Word.WdSaveOptions.wdDoNotSaveChanges)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(moBriefApp)
+            End If
+        Catch ex As Exception
+        End Try
+        moBriefApp = Nothing
+        Try
+            KillAllOfficeProcesses()
+        Catch ex As Exception
+        End Try
+
+        If bClosing = True Then
+            KillMyTimers(True)
+            Me.Close()
+            Return False
+        End If
+        If sFailure <> "" Then
+            MsgBox("Cannot generate brief. " & sFailure, MsgBoxStyle.Exclamation, "Cannot generate brief")
+            Return False
+        End If
+        Return True
+
+    End Function
+
     ' Regenerates Word App for a scenario in which we need to revert due to processing error
     Private Function ReopenBriefDocument() As Boolean
 

@@ -12,11 +12,6 @@ Imports System.Drawing
 Partial Public Class DocMgrMain
     Inherits System.Windows.Window
 
-#Region "Global Variables"
-
-    Public Property msCurrentHandler As String
-#End Region
-
     ''' <summary>
     ''' The timer is stopped and released first, so each ListDocuments request produces exactly one
     ''' load.

@@ -541,5 +541,13 @@ Partial Public Class DocMgrMain
         CopyBriefLocal()
     End Sub
 
+    ''' <summary>
+    ''' The "B" button sets or clears the bold footer; the hidden chkOutputFooterBold keeps the
+    ''' choice for the registry, and the button shows it.
+    ''' </summary>
+    Private Sub btnOutputFontBoldStyle_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
+        chkOutputFooterBold.IsChecked = Not chkOutputFooterBold.IsChecked
+    End Sub
+
 
 End Class

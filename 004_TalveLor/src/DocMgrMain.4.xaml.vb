@@ -435,7 +435,7 @@ Partial Public Class DocMgrMain
         sDateCreated = Format(dpBABriefCreated.SelectedDate, "yyyyMMdd")
 
         Dim sBriefDate As String
-        sBriefDate = Format(dpBABriefCreated.SelectedDate, "yyyyMMdd")
+        sBriefDate = Format(dpBABriefPublished.SelectedDate, "yyyyMMdd")
 
         Dim sSQL As String
         sSQL = ResCode.GetSQLStatement("GenerateBrief", {msCurrentHandler, msCaseCode,

@@ -8,10 +8,6 @@ Imports System.Windows.Input
 Partial Public Class DocMgrMain
     Inherits System.Windows.Window
 
-    Public Property msCurrentHandlerName As String
-    Public Property msDocumentNamingMethod As String
-    Public Property mbIManageActive As Boolean
-
 #Region "Setup Briefs Buttons"
 
     Private Sub SetBriefInfoDefaults()

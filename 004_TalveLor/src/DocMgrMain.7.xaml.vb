@@ -14,9 +14,6 @@ Imports System.Windows.Markup
 Partial Public Class DocMgrMain
     Inherits Window
 
-    Public Property Cancelled As Boolean
-    Public Property msCurrentHandlerName As String
-
 #Region "Brief Actions - Maintain Header Information"
     ''' <summary>
     ''' New document name for the Brief
@@ -203,7 +200,6 @@ Partial Public Class DocMgrMain
 
         If Not oButton Is Nothing Then
             If oButton.Name = "DocumentDateOkButton" Then
-                MsgBox("w00t")
             End If
         End If
 
@@ -543,7 +539,7 @@ Partial Public Class DocMgrMain
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub MoveToSectionClicked(sender As Object, e As MouseButtonEventArgs)
+    Private Sub MoveToSectionClicked(sender As Object, e As RoutedEventArgs)
         Dim sSQL As String
         Dim oDoc As BriefDocInfo
         Dim oSection As BriefSectionItem

@@ -11,7 +11,7 @@ Partial Public Class DocMgrMain
     ''' names the SectionID to show expanded, and a non-zero nShowDocument names a document recordid
     ''' within it; zero means neither.
     ''' </summary>
-    Private Sub BriefOpen(ByVal nOpenSection As Integer, ByVal nShowDocument As Integer)
+    Private Sub BriefOpen(Optional ByVal nOpenSection As Integer = 0, Optional ByVal nShowDocument As Integer = 0)
         'Selected brief has been changed, display relevant items
 
         Dim s As String
@@ -448,25 +448,19 @@ Partial Public Class DocMgrMain
         Catch ex As Exception
             MsgBox("error getting documents not in Brief: " & vbNewLine & sStage & vbNewLine & vbNewLine & ex.ToString & " - " & ex.Message)
         End Try
+        aBriefSections.Add(oBriefSectionItem)
 
-
-        MsgBox("Set Itemssource")
         Try
-            MsgBox(aBriefSections.Count)
-            MsgBox(aBriefSections(0).Section)
             If aBriefSections(0).SectionDocuments Is Nothing Then
-                MsgBox("how's about that then!")
                 aBriefSections(0).SectionDocuments = New List(Of BriefDocInfo)
             End If
             ' aBriefSections has at least one item here. An empty section table exits earlier, and
             ' each row is either added or ends the method.
             lvBriefMaintenance.ItemsSource = aBriefSections
-            MsgBox("ok....")
         Catch ex As Exception
             MsgBox(ex.ToString & ": " & ex.Message)
         End Try
 
-        MsgBox("Set Selected Index")
         Try
             ' Applied only when nOpenSection was non-zero and at least one section was read.
             If nSortSection > -1 Then
@@ -478,7 +472,6 @@ Partial Public Class DocMgrMain
             MsgBox("error trying to set Selected Index to: " & nSortSection.ToString & vbNewLine & vbNewLine & ex.ToString & vbNewLine & ex.Message)
         End Try
 
-        MsgBox("Cleanup")
         If Not oData Is Nothing Then
             oData.Dispose()
             oData = Nothing
@@ -499,13 +492,11 @@ Partial Public Class DocMgrMain
             End Try
             Exit Sub
         End If
-        MsgBox("Set columnwidth")
         Try
             lvBriefMaintenance_col.Width = lvBriefMaintenance.ActualWidth - 10
         Catch ex As Exception
 
         End Try
-        MsgBox("Done?")
     End Sub
 
 

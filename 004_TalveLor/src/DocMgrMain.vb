@@ -9,24 +9,6 @@ Partial Public Class DocMgrMain
     Private moCurrentSection2 As BriefSectionItem
     Private moCurrentSectionSelection As System.Collections.IList
 
-    Friend WithEvents grdMainScreen As Grid
-    Friend WithEvents gDocs As Grid
-    Friend WithEvents lvDocs As ListView
-    Friend WithEvents gBriefs As Grid
-    Friend WithEvents lvBriefs As ListView
-    Friend WithEvents gBriefWizard As Grid
-    Friend WithEvents wbPreview As WebBrowser
-    Friend WithEvents ribPreview As Border
-    Friend WithEvents chkAdobe As CheckBox
-    Friend WithEvents chkShowPreview As CheckBox
-    Friend WithEvents ribBrief As Border
-    Friend WithEvents ribBriefTemplates As Border
-    Friend WithEvents ribBriefMaintenance As Border
-    Friend WithEvents ribBriefDragDrop As Border
-    Friend WithEvents grdDocSearch As Grid
-    Friend WithEvents grdBriefSort As Grid
-    Friend WithEvents grdBriefActions As Grid
-    Friend WithEvents btnBriefOpen2 As Button
 
     Private Sub btnBriefOpenDoc_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnBriefOpenDoc.Click
         Dim oBriefInfo As BriefInfo
@@ -447,11 +429,11 @@ Private Sub btnBriefOpen2_Click(ByVal sender As System.Object, ByVal e As System
                     ' mbUseAdobe must be set before SubmitPreview. An unset IsChecked counts as
                     ' unchecked.
                     If chkAdobe.IsChecked Then
-                        mbUseAdobe = True
+                        Preview.mbUseAdobe = True
                     Else
-                        mbUseAdobe = False
+                        Preview.mbUseAdobe = False
                     End If
-                    SubmitPreview(sFileName, sDocId, msTempFolder, wbPreview)
+                    Preview.SubmitPreview(sFileName, sDocId, msTempFolder, wbPreview)
                 Catch ex As Exception
                     MsgBox("Error submitting Preview: " + ex.ToString + " - " + ex.Message)
                 End Try

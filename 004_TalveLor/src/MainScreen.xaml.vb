@@ -521,15 +521,27 @@ Partial Public Class DocMgrMain
     End Sub
 
     ''' <summary>
-    ''' Clears and hides the preview unless the grid is visible, exactly one document is selected
-    ''' and the preview column has width.
+    ''' Enables the send email menu item when any document row is selected. Clears and hides the
+    ''' preview unless the grid is visible, exactly one document is selected and the preview column
+    ''' has width.
     ''' </summary>
-    Private Sub DocumentSelection(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
+    Private Sub DocumentSelection(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles lvDocs.SelectionChanged
         ' Selection has changed, update the preview
 
         Dim tmpDocument As DocumentListItem
         Dim sDocument As String = ""
         Dim sIMDocID As String = ""
+
+        ' Any selection change raises SelectionChanged, including one made in code, such as
+        ' clearing the selection. So the count is checked again each time rather than only when
+        ' the user clicks a row.
+        If Me.lvDocs.SelectedItems.Count > 0 Then
+            Me.lvDocs_MnuEmail.IsEnabled = True
+        Else
+            ' This branch runs when the count falls to zero. Without it, the e-mail item would
+            ' stay enabled after the last row is deselected and could act on an empty selection.
+            Me.lvDocs_MnuEmail.IsEnabled = False
+        End If
 
         ' Kill any modal events
         KillMyTimers(False)

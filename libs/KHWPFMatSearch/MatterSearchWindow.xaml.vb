@@ -5,7 +5,7 @@ Imports System.Windows.Input
 ''' The dialog of MatSearch.AdvancedMatterSearch: search text, "Only my matters", the matters found, OK and
 ''' Cancel. OK or a double click chooses the selected matter; the dialog result is then True.
 ''' </summary>
-Partial Friend Class MatterSearchWindow
+Partial Public Class MatterSearchWindow
 
     Private moSearch As MatSearch
     Private msHandler As String
