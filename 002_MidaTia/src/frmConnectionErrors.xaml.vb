@@ -5,6 +5,13 @@ Imports System.Windows
 ''' read from the data layer. Its properties are plain holders filled in before ShowDialog.
 ''' </summary>
 Public Class ConnectionErrors
+    Implements System.ComponentModel.INotifyPropertyChanged
+
+    ''' <summary>
+    ''' Raised once for every property when the window loads, because the properties are filled
+    ''' after the constructor has set the DataContext and their setters do not notify.
+    ''' </summary>
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
     ''' <summary>
     ''' Ticks of the last left press on the header. It is set on mouse down, not on mouse up.
@@ -300,6 +307,7 @@ Public Class ConnectionErrors
     ''' </summary>
     Private Sub AfterLoad()
         ' After load actions are carried out here
+        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(""))
 
     End Sub
 

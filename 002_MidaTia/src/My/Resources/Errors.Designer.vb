@@ -49,7 +49,7 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to {0} connection failed.
+        '''  Looks up a localized string similar to %01 connection failed.
         '''</summary>
         Friend Shared ReadOnly Property ConnectionFailure() As String
             Get
