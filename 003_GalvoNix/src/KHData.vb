@@ -911,7 +911,7 @@ Public Class KHData
         Call LogError(ex)
       Catch
       End Try
-      msError = msError & vbNewLine & ex.ToString() & " - " & ex.Message
+      Call SetKHError(KHErrorCodes.CommandFailure, "Failed to create command object" & vbNewLine & ex.ToString() & " - " & ex.Message)
       oCmd = Nothing
       Return False
     End Try
@@ -924,7 +924,7 @@ Public Class KHData
         Call LogError(ex)
       Catch
       End Try
-      msError = msError & vbNewLine & ex.ToString() & " - " & ex.Message
+      Call SetKHError(KHErrorCodes.CommandFailure, "Failed to execute command" & vbNewLine & ex.ToString() & " - " & ex.Message)
       oCmd.Dispose()
       oCmd = Nothing
       Return False
@@ -1802,7 +1802,7 @@ Public Class KHData
         oCmd.Dispose()
       Catch ex3 As Exception
         Try
-          Call LogError(ex3)
+          If procedureName <> "spInsertErrorLog" Then Call LogError(ex3)
         Catch
         End Try
         Call SetKHError(KHErrorCodes.CommandFailure, ex3.ToString() & vbNewLine & ex3.Message)
@@ -1831,7 +1831,7 @@ Public Class KHData
 
         End Try
         Try
-          Call LogError(ex)
+          If procedureName <> "spInsertErrorLog" Then Call LogError(ex)
         Catch
         End Try
         Try
@@ -1901,8 +1901,10 @@ Public Class KHData
     '-- Update database
     Using oTran As OleDbTransaction = oConn.BeginTransaction
       Try
-        oConn.Open()
-        oCmd.ExecuteReader()
+        oCmd.Parameters.Add(parameters)
+        oCmd.Transaction = oTran
+        oCmd.ExecuteReader().Close()
+        oTran.Commit()
 
         oReturn = oCmd.Parameters("@IsLogoChanged").Value.ToString()
         Return oReturn
@@ -1963,7 +1965,7 @@ Public Class KHData
       End If
       oParams(4) = New OleDbParameter("@StackTrace", objEx.StackTrace)
 
-      ExecuteNonQuery("spInsertErrorLog", oParams, True)
+      If ExecuteNonQuery("spInsertErrorLog", oParams, True) < -1 OrElse mnErrorCode <> 0 Then Throw New Exception(msError)
 
       Return "OK"
 
