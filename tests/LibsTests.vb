@@ -112,9 +112,34 @@ Public Class LibsTests
     End Sub
 
     <Fact>
+    Public Sub Converter_WordAndExcelAsPreviewCallsIt_WritesTheirTextAsHtml()
+        Dim sWord As String = Path.Combine(msFolder, "advice.docx")
+        Dim oWord As New NPOI.XWPF.UserModel.XWPFDocument()
+        oWord.CreateParagraph().CreateRun().SetText("Counsel's advice on quantum")
+        Using oFile As New FileStream(sWord, FileMode.Create)
+            oWord.Write(oFile)
+        End Using
+        Dim sExcel As String = Path.Combine(msFolder, "costs.xlsx")
+        Dim oExcel As New NPOI.XSSF.UserModel.XSSFWorkbook()
+        oExcel.CreateSheet("Costs").CreateRow(0).CreateCell(0).SetCellValue("Disbursements")
+        Using oFile As New FileStream(sExcel, FileMode.Create)
+            oExcel.Write(oFile)
+        End Using
+
+        For Each sDoc As String In {sWord, sExcel}
+            Dim oConverter As New KHDTSearch.Converter With {.InputFile = sDoc, .OutputToString = False, .OutputFile = sDoc & ".html",
+                                                             .OutputFormat = 226, .TimeoutSeconds = 1, .MaxSize = 500000}
+            oConverter.Execute()
+            Assert.Equal("", oConverter.Errors)
+        Next
+        Assert.Contains("Counsel&#39;s advice on quantum", File.ReadAllText(sWord & ".html"))
+        Assert.Contains("Disbursements", File.ReadAllText(sExcel & ".html"))
+    End Sub
+
+    <Fact>
     Public Sub Converter_UnreadableOrTooLarge_ReportsErrorAndWritesNothing()
-        ' A binary file (as a .doc or .xlsx is) cannot be read: error 13, which Preview shows as a blank page.
-        Dim sBinary As String = Path.Combine(msFolder, "sheet.xls")
+        ' A binary Word .doc cannot be read: error 13, which Preview shows as a blank page.
+        Dim sBinary As String = Path.Combine(msFolder, "letter.doc")
         File.WriteAllBytes(sBinary, {&HD0, &HCF, &H11, &HE0, 0, 0, &H41, &H42})
         Dim oBinary As New KHDTSearch.Converter With {.InputFile = sBinary, .OutputFile = sBinary & ".html"}
         oBinary.Execute()

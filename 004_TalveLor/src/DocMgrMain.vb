@@ -390,9 +390,9 @@ Private Sub btnBriefOpen2_Click(ByVal sender As System.Object, ByVal e As System
             End If
             ' Timers are stopped and the window state saved before the temp folder is made,
             ' because making it resets the grid.
+            iListIndex = lvDocs.SelectedIndex 'because the folder creation fires an index changed event and resets grid
             KillMyTimers(True)
             SaveWindowState()
-            iListIndex = lvDocs.SelectedIndex 'because the folder creation fires an index changed event and resets grid
             msTempFolder = CreateATempFolder(True)
             lvDocs.SelectedIndex = iListIndex 'restore the current index selection
             ' Re-checked after restoring the index, as the restore may not leave exactly one item

@@ -4,8 +4,9 @@ Imports System.Threading
 
 ''' <summary>
 ''' Turns a document into HTML for the preview and the brief mirrors, through dtSearch's FileConverter. It reads
-''' RTF (whatever the file's extension), HTML (.htm, .html) and plain text; any other format, a missing file, a
-''' file over MaxSize or a conversion over TimeoutSeconds is reported in ErrorCount and Errors instead.
+''' RTF (whatever the file's extension), HTML (.htm, .html), Word .docx, Excel .xlsx and .xls, PowerPoint .pptx and
+''' plain text; any other format, a missing file, a file over MaxSize or a conversion over TimeoutSeconds is
+''' reported in ErrorCount and Errors instead.
 ''' </summary>
 Public Class Converter
 
@@ -123,14 +124,14 @@ Public Class Converter
     End Sub
 
     ''' <summary>
-    ''' True for the formats the converter reads: RTF, HTML by its extension, and text, which is any file with no
-    ''' NUL byte or one that starts with a UTF-16 byte order mark. Word, Excel, PowerPoint and other binary or
-    ''' zipped files hold NUL bytes.
+    ''' True for the formats the converter reads: HTML, .docx, .xlsx, .xls and .pptx by their extension, RTF, and
+    ''' text, which is any file with no NUL byte or one that starts with a UTF-16 byte order mark. Other binary or
+    ''' zipped files, such as a Word .doc or a PowerPoint .ppt, hold NUL bytes.
     ''' </summary>
     Private Function IsReadable(abContent As Byte()) As Boolean
         Dim sExt As String = Path.GetExtension(InputFile).ToLowerInvariant()
 
-        If sExt = ".htm" OrElse sExt = ".html" Then Return True
+        If {".htm", ".html", ".docx", ".xlsx", ".xls", ".pptx"}.Contains(sExt) Then Return True
         If abContent.Length >= 2 AndAlso ((abContent(0) = &HFF AndAlso abContent(1) = &HFE) OrElse (abContent(0) = &HFE AndAlso abContent(1) = &HFF)) Then Return True
         ' RTF is 7-bit text, so it passes here too.
         Return Array.IndexOf(abContent, CByte(0)) < 0

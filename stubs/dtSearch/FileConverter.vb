@@ -1,6 +1,7 @@
 ' Replacement of the dtSearch Engine's FileConverter (namespace dtSearch.Engine, assembly dtSearch), written from
 ' its callers (MsgReader.SetHTMLBody and the KHDTSearch wrapper). It converts an RTF file to HTML through RtfPipe,
-' a plain-text file to HTML, and passes an HTML file through; the result goes to OutputString.
+' a plain-text file to HTML, and passes an HTML file through; Word .docx and Excel .xlsx/.xls (through NPOI) and
+' PowerPoint .pptx (the text of its slides) go to HTML as their text. The result goes to OutputString.
 
 Namespace Engine
 
@@ -54,15 +55,16 @@ Namespace Engine
         End Property
 
         ''' <summary>
-        ''' Converts InputFile to HTML. A file that starts with {\rtf is RTF, a .htm or .html file is taken as it is, and
-        ''' anything else is plain text. A missing or unreadable input gives "".
+        ''' Converts InputFile to HTML. A file that starts with {\rtf is RTF, a .htm or .html file is taken as it is, a
+        ''' .docx, .xlsx, .xls or .pptx file gives its text, and anything else is plain text. A missing or unreadable
+        ''' input gives "".
         ''' </summary>
         Public Sub Execute()
             Dim sHtml As String
             msOutputString = ""
             Try
-                Dim sText As String = System.IO.File.ReadAllText(msInputFile)
                 Dim sExt As String = System.IO.Path.GetExtension(msInputFile).ToLowerInvariant()
+                Dim sText As String = ReadText(sExt)
                 If sText.TrimStart().StartsWith("{\rtf", StringComparison.OrdinalIgnoreCase) Then
                     sHtml = RtfPipe.Rtf.ToHtml(New RtfPipe.RtfSource(New System.IO.StringReader(sText)), New RtfPipe.RtfHtmlSettings().WithFullDocument())
                 ElseIf sExt = ".htm" OrElse sExt = ".html" Then
@@ -76,6 +78,39 @@ Namespace Engine
                 msOutputString = ""
             End Try
         End Sub
+
+        ''' <summary>
+        ''' The text of InputFile: an Office document's text by its extension, any other file as it is.
+        ''' </summary>
+        Private Function ReadText(sExt As String) As String
+            Using oStream As New System.IO.FileStream(msInputFile, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                Select Case sExt
+                    Case ".docx"
+                        Return New NPOI.XWPF.Extractor.XWPFWordExtractor(New NPOI.XWPF.UserModel.XWPFDocument(oStream)).Text
+                    Case ".xlsx"
+                        Return New NPOI.XSSF.Extractor.XSSFExcelExtractor(New NPOI.XSSF.UserModel.XSSFWorkbook(oStream)).Text
+                    Case ".xls"
+                        Return New NPOI.HSSF.Extractor.ExcelExtractor(New NPOI.HSSF.UserModel.HSSFWorkbook(oStream)).Text
+                    Case ".pptx"
+                        ' The slides in their number order, a line for each paragraph (a:p) of its text runs (a:t).
+                        Dim oDrawing As System.Xml.Linq.XNamespace = "http://schemas.openxmlformats.org/drawingml/2006/main"
+                        Dim oText As New System.Text.StringBuilder()
+                        Using oZip As New System.IO.Compression.ZipArchive(oStream)
+                            For Each oSlide In oZip.Entries.Where(Function(o) o.FullName Like "ppt/slides/slide*.xml").OrderBy(Function(o) Val(Mid(o.Name, 6)))
+                                Using oXml As System.IO.Stream = oSlide.Open()
+                                    For Each oPara In System.Xml.Linq.XDocument.Load(oXml).Descendants(oDrawing + "p")
+                                        oText.AppendLine(String.Concat(oPara.Descendants(oDrawing + "t").Select(Function(o) o.Value)))
+                                    Next
+                                End Using
+                            Next
+                        End Using
+                        Return oText.ToString()
+                End Select
+                Using oReader As New System.IO.StreamReader(oStream)
+                    Return oReader.ReadToEnd()
+                End Using
+            End Using
+        End Function
     End Class
 
 End Namespace
