@@ -19,7 +19,7 @@ Partial Public Class DocMgrMain
 
     ''' <summary>
     ''' Renders each page of sOriginal into a per-GUID temp folder, then copies the page files into
-    ''' sMirror. sMirror must end with "\" because file names are appended to it directly. Returns
+    ''' sMirror. sMirror gets a trailing "\" when missing, because file names are appended to it directly. Returns
     ''' False if the page files cannot be listed or any copy fails.
     ''' </summary>
     Private Function CreateMirrorTIF(ByVal sOriginal As String, ByVal sMirror As String, ByVal sGuid As String) As Boolean
@@ -28,6 +28,7 @@ Partial Public Class DocMgrMain
         If String.IsNullOrEmpty(sGuid) Then
             sGuid = Guid.NewGuid().ToString().Replace("-", "")
         End If
+        If Right(sMirror, 1) <> "\" Then sMirror += "\"
         Dim sTemp As String = Path.GetTempPath()
         Dim sFilename As String = ""
         Try

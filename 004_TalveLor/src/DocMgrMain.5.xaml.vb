@@ -486,7 +486,7 @@ Partial Public Class DocMgrMain
             Exit Sub
         End If
 
-        If oSectionFrom.Section = oSectionTo.Section Then
+        If oSectionFrom.SectionID = oSectionTo.SectionID Then
             e.Effects = DragDropEffects.None
             e.Handled = True
             Exit Sub
@@ -567,7 +567,7 @@ Partial Public Class DocMgrMain
         End If
         If oSectionTo Is Nothing Then Exit Sub
 
-        If oSectionFrom.Section = oSectionTo.Section Then Exit Sub
+        If oSectionFrom.SectionID = oSectionTo.SectionID Then Exit Sub
 
         Dim iFrom As Integer = oSectionFrom.SectionID
         Dim iTo As Integer = oSectionTo.SectionID

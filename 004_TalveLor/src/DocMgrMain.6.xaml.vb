@@ -156,6 +156,7 @@ Partial Public Class DocMgrMain
     grdDocSearch.Visibility = Visibility.Hidden
     ribBrief.Visibility = Visibility.Collapsed
     gBriefs.Visibility = Visibility.Hidden
+    grdBriefActions.Visibility = Visibility.Hidden
     ribBriefMaintenance.Visibility = Visibility.Collapsed
     gBriefWizard.Visibility = Visibility.Hidden
 

@@ -283,8 +283,8 @@ Partial Public Class DocMgrMain
                 ' Only the section whose ID equals nOpenSection starts expanded. With nOpenSection
                 ' zero, every section starts collapsed.
                 If nOpenSection Then
-                    nSortSection = aBriefSections.Count
                     If nOpenSection = oBriefSectionItem.SectionID Then
+                        nSortSection = aBriefSections.Count
                         oBriefSectionItem.ShowDocuments = Visibility.Visible
                     Else
                         oBriefSectionItem.ShowDocuments = Visibility.Collapsed
@@ -320,8 +320,8 @@ Partial Public Class DocMgrMain
                 ' every other section offers expand.
                 If (oDocuments.Tables.Count > 0) AndAlso (oDocuments.Tables(0).Rows.Count > 0) Then
                     If nOpenSection Then
-                        nSortSection = aBriefSections.Count
                         If nOpenSection = oBriefSectionItem.SectionID Then
+                            nSortSection = aBriefSections.Count
                             oBriefSectionItem.CanCollapse = Visibility.Visible
                         Else
                             oBriefSectionItem.CanExpand = Visibility.Visible

@@ -501,7 +501,7 @@ Partial Public Class DocMgrMain
 
         lblCaseDescription.Text = ""
         sSQL = GetSQLStatement("MatterTyping", {txtCaseCode.Text})
-        If lvMatters.ItemsSource Is Nothing Then
+        If lvMatters.ItemsSource IsNot Nothing Then
             lvMatters.ItemsSource = Nothing
         End If
         moMatterTypeList = New List(Of KHWPFMatSearch.MatterListEntry)
