@@ -1,5 +1,5 @@
 ''' <summary>
-''' Quicksort routines that reorder the shared colDocuments list of a brief section's documents,
+''' Sorting routines that reorder the shared colDocuments list of a brief section's documents,
 ''' as DocumentSorting does for the document list. Each sorts only the inclusive index range it is
 ''' given.
 ''' </summary>
@@ -15,124 +15,30 @@ Public Class BriefDocSorting
     ''' Sorts colDocuments(nLoStart..nHiStart) into ascending SortOrder, the order of the brief.
     ''' </summary>
     Public Shared Sub QuickSortOriginal(ByVal nLoStart As Integer, ByVal nHiStart As Integer)
-        Dim nLo As Integer
-        Dim nHi As Integer
-
-        nLo = nLoStart
-        nHi = nHiStart
-
-        If nHi <= nLo Then Exit Sub
-
-        Dim nMiddle As Integer
-        nMiddle = (nLo + nHi) \ 2
-
-        Dim xMid As Integer
-        xMid = colDocuments.Item(nMiddle).SortOrder
-
-        While nLo <= nHi
-            While colDocuments.Item(nLo).SortOrder < xMid
-                nLo = nLo + 1
-            End While
-
-            While colDocuments.Item(nHi).SortOrder > xMid
-                nHi = nHi - 1
-            End While
-
-            If nLo <= nHi Then
-                Dim holdC As BriefDocInfo = colDocuments.Item(nLo)
-                colDocuments.Item(nLo) = colDocuments.Item(nHi)
-                colDocuments.Item(nHi) = holdC
-
-                nLo = nLo + 1
-                nHi = nHi - 1
-            End If
-        End While
-        If nLo < nHiStart Then QuickSortOriginal(nLo, nHiStart)
-        If nHi > nLoStart Then QuickSortOriginal(nLoStart, nHi)
+        SortRange(nLoStart, nHiStart, Function(oA, oB) 0)
     End Sub
 
     ''' <summary>
     ''' Sorts the range ascending by DocumentDateTime, with ties ordered by SortOrder.
     ''' </summary>
     Public Shared Sub QuickSortDateUp(ByVal nLoStart As Integer, ByVal nHiStart As Integer)
-        Dim nLo As Integer
-        Dim nHi As Integer
-
-        nLo = nLoStart
-        nHi = nHiStart
-
-        If nHi <= nLo Then Exit Sub
-
-        Dim nMiddle As Integer
-        nMiddle = (nLo + nHi) \ 2
-
-        Dim xMid As DateTime
-        xMid = colDocuments.Item(nMiddle).DocumentDateTime
-
-        Dim nMidSecondary As Integer
-        nMidSecondary = colDocuments.Item(nMiddle).SortOrder
-        While nLo <= nHi
-            While colDocuments.Item(nLo).DocumentDateTime < xMid Or (colDocuments.Item(nLo).DocumentDateTime = xMid And colDocuments.Item(nLo).SortOrder < nMidSecondary)
-                nLo = nLo + 1
-            End While
-
-            While colDocuments.Item(nHi).DocumentDateTime > xMid Or (colDocuments.Item(nHi).DocumentDateTime = xMid And colDocuments.Item(nHi).SortOrder > nMidSecondary)
-                nHi = nHi - 1
-            End While
-
-            If nLo <= nHi Then
-                Dim holdC As BriefDocInfo = colDocuments.Item(nLo)
-                colDocuments.Item(nLo) = colDocuments.Item(nHi)
-                colDocuments.Item(nHi) = holdC
-
-                nLo = nLo + 1
-                nHi = nHi - 1
-            End If
-        End While
-        If nLo < nHiStart Then QuickSortDateUp(nLo, nHiStart)
-        If nHi > nLoStart Then QuickSortDateUp(nLoStart, nHi)
+        SortRange(nLoStart, nHiStart, Function(oA, oB) oA.DocumentDateTime.CompareTo(oB.DocumentDateTime))
     End Sub
 
     ''' <summary>
     ''' Sorts the range ascending by DocumentName ignoring case, with ties ordered by SortOrder.
     ''' </summary>
     Public Shared Sub QuickSortDocUp(ByVal nLoStart As Integer, ByVal nHiStart As Integer)
-        Dim nLo As Integer
-        Dim nHi As Integer
+        SortRange(nLoStart, nHiStart, Function(oA, oB) String.CompareOrdinal(oA.DocumentName.ToUpper, oB.DocumentName.ToUpper))
+    End Sub
 
-        nLo = nLoStart
-        nHi = nHiStart
-
-        If nHi <= nLo Then Exit Sub
-
-        Dim nMiddle As Integer
-        nMiddle = (nLo + nHi) \ 2
-
-        Dim xMid As String
-        xMid = colDocuments.Item(nMiddle).DocumentName.ToUpper
-
-        Dim nMidSecondary As Integer
-        nMidSecondary = colDocuments.Item(nMiddle).SortOrder
-        While nLo <= nHi
-            While colDocuments.Item(nLo).DocumentName.ToUpper < xMid Or (colDocuments.Item(nLo).DocumentName.ToUpper = xMid And colDocuments.Item(nLo).SortOrder < nMidSecondary)
-                nLo = nLo + 1
-            End While
-
-            While colDocuments.Item(nHi).DocumentName.ToUpper > xMid Or (colDocuments.Item(nHi).DocumentName.ToUpper = xMid And colDocuments.Item(nHi).SortOrder > nMidSecondary)
-                nHi = nHi - 1
-            End While
-
-            If nLo <= nHi Then
-                Dim holdC As BriefDocInfo = colDocuments.Item(nLo)
-                colDocuments.Item(nLo) = colDocuments.Item(nHi)
-                colDocuments.Item(nHi) = holdC
-
-                nLo = nLo + 1
-                nHi = nHi - 1
-            End If
-        End While
-        If nLo < nHiStart Then QuickSortDocUp(nLo, nHiStart)
-        If nHi > nLoStart Then QuickSortDocUp(nLoStart, nHi)
+    ''' <summary>
+    ''' Sorts colDocuments(nLoStart..nHiStart) by oCompare, with ties ordered by SortOrder.
+    ''' </summary>
+    Private Shared Sub SortRange(ByVal nLoStart As Integer, ByVal nHiStart As Integer, ByVal oCompare As Comparison(Of BriefDocInfo))
+        If nHiStart <= nLoStart Then Exit Sub
+        colDocuments.Sort(nLoStart, nHiStart - nLoStart + 1, Comparer(Of BriefDocInfo).Create(
+            Function(oA, oB) If(oCompare(oA, oB) <> 0, oCompare(oA, oB), oA.SortOrder.CompareTo(oB.SortOrder))))
     End Sub
 
 End Class
