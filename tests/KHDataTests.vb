@@ -175,6 +175,13 @@ Public Class KHDataTests
     End Sub
 
     <Fact>
+    Public Sub TalveLorGetDataSetWithoutAConnectionKeepsTheReasonForItsCaller()
+        TalveLor.DBCode.msLastError = "earlier"
+        Assert.Null(TalveLor.DBCode.GetDataSet("SELECT 1"))
+        Assert.Equal("Invalid connection string", TalveLor.DBCode.msLastError)
+    End Sub
+
+    <Fact>
     Public Sub LogErrorAppendsToTheHandlersFileWhenTheDatabaseLogFails()
         ' The OLE DB parameters for spInsertErrorLog throw here, so LogError takes its fallback.
         Dim sExpected As String = Path.Combine(Roaming, "Evlavel", "Errors", "LOGHandlerABC.txt")

@@ -17,6 +17,10 @@ Public Class MidaTiaTests
         Assert.DoesNotContain("%01", sError)
 
         Assert.Contains("N'someuser'", ResCode.GetSQLStatement("GetLogon", "someuser"))
+
+        ' A name missing from its resource gives "", values or not.
+        Assert.Equal("", ResCode.GetSQLStatement("NoSuchStatement", "x"))
+        Assert.Equal("", ResCode.GetError("NoSuchError", "x"))
     End Sub
 
     <Fact>

@@ -64,6 +64,7 @@ Public Class MsgReader
             oMsg = New iwantedue.OutlookStorage.Message(oStream)
             oStream.Dispose()
         Catch ex As Exception
+            If oStream IsNot Nothing Then oStream.Dispose()
             boolError = True
         End Try
 
@@ -71,8 +72,9 @@ Public Class MsgReader
             boolError = False
             'Errors in reading msg, try copying to temp and then process
             'If error, quit
+            Dim strTempFile As String = ""
             Try
-                Dim strTempFile As String = System.IO.Path.GetTempFileName()
+                strTempFile = System.IO.Path.GetTempFileName()
                 ' GetTempFileName has already created an empty file, so the copy must overwrite
                 ' it.
                 System.IO.File.Copy(sFileName, strTempFile, True)
@@ -81,6 +83,8 @@ Public Class MsgReader
                 oStream.Dispose()
                 System.IO.File.Delete(strTempFile)
             Catch ex As Exception
+                If oStream IsNot Nothing Then oStream.Dispose()
+                If strTempFile <> "" Then System.IO.File.Delete(strTempFile)
                 boolError = True
             End Try
         End If
@@ -391,6 +395,7 @@ Public Class MsgReader
                 mstrAttachments(lngItem) = strItemPrefix & "_" & strAttachName
                 mstrAttachmentContentIDs(lngItem) = oAttach.ContentId
             Catch ex As Exception
+                If fs IsNot Nothing Then fs.Dispose()
                 ' A failed attachment still gets a placeholder file so its index stays filled and
                 ' points at something on disk.
                 strFullPath = strFullPath & ".txt"

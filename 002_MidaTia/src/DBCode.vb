@@ -94,7 +94,8 @@ Friend Class DBCode
     End Function
 
     ''' <summary>
-    ''' Same as GetDataSet but leaves moKHD and its connection open until a later CloseDBConnection.
+    ''' Same as GetDataSet but leaves moKHD and its connection open until a later CloseDBConnection,
+    ''' and a failed query throws its error to the caller instead of returning Nothing.
     ''' </summary>
     Public Shared Function GetDataSetStayConnected(ByVal sql As String) As DataSet
 
@@ -115,7 +116,7 @@ Friend Class DBCode
             Return ds
 
         Catch ex As Exception
-            Return Nothing
+            Throw
         Finally
 
         End Try

@@ -110,7 +110,7 @@ Module Globals
 
             End Try
 
-            oFrm.SAMINI = DBCode.moKHD.EvlavelExePath()
+            oFrm.SAMINI = DBCode.moKHD.EvlavelExePath() & "\SAM.ini"
 
             If psMessage <> "" Then
                 oFrm.ErrorList = psMessage

@@ -63,6 +63,7 @@ Friend Class RegCode
                 Return Nothing
             End Try
         End If
+        keySoftware.Close()
         If keyEvlavel Is Nothing Then Return Nothing
 
         key = Nothing
@@ -77,6 +78,7 @@ Friend Class RegCode
                 Return Nothing
             End Try
         End If
+        keyEvlavel.Close()
         If key Is Nothing Then Return Nothing
 
         Return key
@@ -122,6 +124,7 @@ Friend Class RegCode
                 Return Nothing
             End Try
         End If
+        keySoftware.Close()
         If keyEvlavel Is Nothing Then Return Nothing
 
         key = Nothing
@@ -137,6 +140,7 @@ Friend Class RegCode
                 Return Nothing
             End Try
         End If
+        keyEvlavel.Close()
         If key Is Nothing Then Return Nothing
 
         Return key

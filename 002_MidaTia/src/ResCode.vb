@@ -37,6 +37,7 @@ Friend Class ResCode
         Dim sSQL As String
         Try
             sSQL = rm.GetString(sIdentifier)
+            If sSQL Is Nothing Then Return ""
         Catch ex As Exception
             Return ""
         End Try
@@ -94,6 +95,7 @@ Friend Class ResCode
         Dim sError As String
         Try
             sError = rm.GetString(sIdentifier)
+            If sError Is Nothing Then Return ""
         Catch ex As Exception
             Return ""
         End Try
@@ -107,9 +109,6 @@ Friend Class ResCode
 
             sReplace = sValues(iVar - 1)
             If String.IsNullOrEmpty(sReplace) Then sReplace = ""
-            ' Error texts get the same quote doubling, so an apostrophe in a value appears twice
-            ' in the message.
-            sReplace = sReplace.Replace("'", "''")
 
             sFind = Right("00" + iVar.ToString, 2)
             sError = sError.Replace("%" & sFind, sReplace)

@@ -105,6 +105,7 @@ Friend Class Skin
         BigFontSize = CInt(key.GetValue("BigFontSize", "16"))
         SubHeaderFontSize = CInt(key.GetValue("SubHeaderFontSize", "20"))
         HeaderFontSize = CInt(key.GetValue("HeaderFontSize", "30"))
+        key.Close()
 
     End Sub
 
@@ -121,6 +122,7 @@ Friend Class Skin
         key.SetValue("BigFontSize", BigFontSize, RegistryValueKind.DWord)
         key.SetValue("SubHeaderFontSize", SubHeaderFontSize, RegistryValueKind.DWord)
         key.SetValue("HeaderFontSize", HeaderFontSize, RegistryValueKind.DWord)
+        key.Close()
 
     End Sub
 

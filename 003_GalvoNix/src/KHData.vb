@@ -641,7 +641,7 @@ Public Class KHData
     bError = False
     '//Create a new connection
     Try
-      Call SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: " + msConnectionString)
+      Call SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: Server=" + msEvlavelServer + ";Database=" + msGalvoNixbase)
       oRet = New OleDbConnection
       oRet.ConnectionString = msConnectionString
       oRet.Open()

@@ -253,6 +253,7 @@ Public Class CreateBriefTemplate
                 End Try
             End If
             GC.Collect()
+            MsgBox("Error checking Brief Template: " & If(msLastError <> "", msLastError, ex.Message), MsgBoxStyle.Exclamation, "Failure saving Brief Template")
             Exit Sub
         End Try
 

@@ -48,6 +48,7 @@ Friend Class DBCode
         Dim oCd As OleDbCommand
         Dim oDS As New DataSet
 
+        msLastError = ""
         Try
             If OpenDBConnection() = True Then
                 oCd = New OleDbCommand(sql, moKHD.EvlavelConnection)
@@ -55,9 +56,11 @@ Friend Class DBCode
                 oDa.Fill(oDS, "dataset")
                 GetDataSet = oDS
             Else
+                msLastError = moKHD.KHError
                 GetDataSet = Nothing
             End If
         Catch ex As Exception
+            msLastError = ex.Message
             GetDataSet = Nothing
             Exit Function
         Finally

@@ -113,6 +113,7 @@ Public Class DocMgr
             If loDataSet.Tables.Count = 0 Then
                 loDataSet = Nothing
                 GC.Collect()
+                DBCode.CloseDBConnection()
                 Return lbSuccess
             End If
             If loDataSet.Tables(0).Rows.Count = 0 Then
@@ -123,6 +124,7 @@ Public Class DocMgr
                 End Try
                 loDataSet = Nothing
                 GC.Collect()
+                DBCode.CloseDBConnection()
                 Return lbSuccess
             End If
 
@@ -153,6 +155,7 @@ Public Class DocMgr
                 End Try
             End If
             GC.Collect()
+            DBCode.CloseDBConnection()
             Return lbSuccess
         End Try
 

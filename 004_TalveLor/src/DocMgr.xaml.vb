@@ -62,7 +62,7 @@ Partial Public Class DocMgrMain
                     End If
                     lvMatters.Focus()
                     ' Focus goes to the item container so that arrow keys move within the list.
-                    TryCast(lvMatters.ItemContainerGenerator.ContainerFromIndex(0), ListViewItem).Focus()
+                    TryCast(lvMatters.ItemContainerGenerator.ContainerFromIndex(0), ListViewItem)?.Focus()
                 End If
 
             Case Input.Key.Up, Input.Key.NumPad8
@@ -73,7 +73,7 @@ Partial Public Class DocMgrMain
                     End If
                     lvMatters.Focus()
                     ' Up enters the list from the bottom, at the last item.
-                    TryCast(lvMatters.ItemContainerGenerator.ContainerFromIndex(lvMatters.Items.Count - 1), ListViewItem).Focus()
+                    TryCast(lvMatters.ItemContainerGenerator.ContainerFromIndex(lvMatters.Items.Count - 1), ListViewItem)?.Focus()
                 End If
 
             Case Input.Key.F4

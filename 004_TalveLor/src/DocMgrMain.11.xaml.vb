@@ -270,8 +270,8 @@ Partial Public Class DocMgrMain
                 Try
                     ' The local folder is named after the last segment of MirrorPath. For example,
                     ' a MirrorPath ending "\12" gives sTargetFolder & "12". Any exception in this
-                    ' block skips the rest of this document's files, keeping the counts made so
-                    ' far.
+                    ' block is shown and skips the rest of this document's files, keeping the
+                    ' counts made so far.
                     oBDoc.LocalCopy = sTargetFolder & oBDoc.MirrorPath.Substring(oBDoc.MirrorPath.LastIndexOf("\") + 1)
                     ' Cannot just leave it ... otherwise there could be random stuff in this folder
                     If Directory.Exists(oBDoc.LocalCopy) = True Then
@@ -293,6 +293,7 @@ Partial Public Class DocMgrMain
                         File.Copy(sDocPath, oBDoc.LocalCopy & sDocPath.Substring(sDocPath.LastIndexOf("\")))
                     Next
                 Catch ex As Exception
+                    MsgBox("Cannot copy document: " & oBDoc.DocumentName & " for Brief Section: " & oItem.Section & vbNewLine & ex.Message, MsgBoxStyle.Exclamation, "Cannot create Brief")
                 End Try
 
             Next

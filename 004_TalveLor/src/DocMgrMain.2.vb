@@ -22,6 +22,7 @@ Partial Public Class DocMgrMain
         ' GUID.
         If Right(sTemp, 1) <> "\" Then sTemp += "\"
         sTemp += sGuid
+        System.IO.Directory.CreateDirectory(sTemp)
         Dim oOutlook As Microsoft.Office.Interop.Outlook.Application = Nothing
         If chkUseOutlook.IsChecked Then
             Try

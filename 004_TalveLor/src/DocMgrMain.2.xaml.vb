@@ -57,10 +57,12 @@ Partial Public Class DocMgrMain
 
         DocumentSorting.colDocuments = New List(Of DocumentListItem)
 
-        ' If the query fails, ds stays Nothing. The class and type lists then come back empty,
-        ' mnTotalDocsFound keeps its previous value and no documents are listed.
+        ' If the query fails, its error is shown and ds stays Nothing. The class and type lists
+        ' then come back empty, mnTotalDocsFound keeps its previous value and no documents are
+        ' listed.
         Try
             ds = GetDataSet(sProc)
+            If ds Is Nothing Then MsgBox("Cannot list documents: " & msLastError, MsgBoxStyle.Exclamation, "Cannot list documents")
         Catch ex As Exception
 
         End Try

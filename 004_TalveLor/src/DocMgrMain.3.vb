@@ -100,7 +100,7 @@ Partial Public Class DocMgrMain
             Try
                 ' Drops the trailing "\" from sMirror to get the folder path. For example,
                 ' "C:\Mirror\Doc1\" becomes "C:\Mirror\Doc1".
-                Directory.Delete(sMirror.Substring(0, sMirror.Length - 1))
+                Directory.Delete(sMirror.Substring(0, sMirror.Length - 1), True)
             Catch ex As Exception
 
             End Try

@@ -346,6 +346,11 @@ Partial Public Class DocMgrMain
     Dim xmlDoc1 As XmlElement
     Dim xmlAttr As XmlAttribute
 
+    If CType(lvBriefs.SelectedItem, BriefInfo).Finalised Then
+      MsgBox("This Brief has been Finalised. You cannot change it at this time")
+      Exit Sub
+    End If
+
     moCurrentSectionSelection = Nothing
     If moCurrentSection Is Nothing Then Exit Sub
 

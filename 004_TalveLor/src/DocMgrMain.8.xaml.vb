@@ -285,8 +285,8 @@ Partial Public Class DocMgrMain
                 End Try
 
                 ' A mirror is regenerated when its folder is missing or older than the document.
-                ' If anything here throws, this document's flags keep whatever values they already
-                ' had.
+                ' If anything here throws, the error is shown and this document's flags keep
+                ' whatever values they already had.
                 Try
                     If Directory.Exists(oBDInfo.MirrorPath) = False Then
                         If String.IsNullOrEmpty(sIMGUID) = False Then
@@ -329,7 +329,7 @@ Partial Public Class DocMgrMain
 
                     End If
                 Catch ex As Exception
-
+                    MsgBox("Cannot check the mirror of document: " & oBDInfo.DocumentName & vbNewLine & ex.Message)
                 End Try
 
 

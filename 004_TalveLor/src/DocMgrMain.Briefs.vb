@@ -310,7 +310,7 @@ Partial Public Class DocMgrMain
             'Now populate with documents
 
             Try
-                ' A failure reading one section's documents is ignored. The section is still
+                ' A failure reading one section's documents is shown. The section is still
                 ' added, keeping whatever documents were read before the error.
                 s = ResCode.GetSQLStatement("SectionDocuments", row.item("SectionID").ToString)
 
@@ -376,7 +376,7 @@ Partial Public Class DocMgrMain
                 End If
 
             Catch ex As Exception
-
+                MsgBox("Cannot read the documents of Brief Section: " & oBriefSectionItem.Section & vbNewLine & ex.Message)
             End Try
 
             aBriefSections.Add(oBriefSectionItem)

@@ -514,23 +514,23 @@ Partial Public Class DocMgrMain
                 If oDataSet IsNot Nothing Then
                     For Each oDataRow In oDataSet.Tables(0).Rows
                         oMatter = New KHWPFMatSearch.MatterListEntry()
-                        ' CStr throws on a DBNull column; the Catch ends the loop, so only the
-                        ' rows read before that point are kept.
-                        oMatter.Description = CStr(oDataRow.Item("MatterDescription"))
-                        oMatter.Address = CStr(oDataRow.Item("ClientAddress"))
-                        oMatter.ClientCode = CStr(oDataRow.Item("ClientCode"))
-                        oMatter.Dept = CStr(oDataRow.Item("DepartmentCode"))
-                        oMatter.DeptDescription = CStr(oDataRow.Item("Department"))
-                        oMatter.FE = CStr(oDataRow.Item("FeeEarnerCode"))
-                        oMatter.FEDescription = CStr(oDataRow.Item("FeeEarner"))
-                        oMatter.Matter = CStr(oDataRow.Item("MatterCode"))
-                        oMatter.Name = CStr(oDataRow.Item("ClientName"))
-                        oMatter.OldRef = CStr(oDataRow.Item("OldRef"))
-                        oMatter.Team = CStr(oDataRow.Item("FeeEarnerTeam"))
-                        oMatter.TeamDescription = CStr(oDataRow.Item("TeamName"))
-                        oMatter.User1 = CStr(oDataRow.Item("User1"))
-                        oMatter.User2 = CStr(oDataRow.Item("User2"))
-                        oMatter.User3 = CStr(oDataRow.Item("User3"))
+                        ' ToString gives "" for a DBNull column, so a matter with an empty
+                        ' column is still listed.
+                        oMatter.Description = oDataRow.Item("MatterDescription").ToString
+                        oMatter.Address = oDataRow.Item("ClientAddress").ToString
+                        oMatter.ClientCode = oDataRow.Item("ClientCode").ToString
+                        oMatter.Dept = oDataRow.Item("DepartmentCode").ToString
+                        oMatter.DeptDescription = oDataRow.Item("Department").ToString
+                        oMatter.FE = oDataRow.Item("FeeEarnerCode").ToString
+                        oMatter.FEDescription = oDataRow.Item("FeeEarner").ToString
+                        oMatter.Matter = oDataRow.Item("MatterCode").ToString
+                        oMatter.Name = oDataRow.Item("ClientName").ToString
+                        oMatter.OldRef = oDataRow.Item("OldRef").ToString
+                        oMatter.Team = oDataRow.Item("FeeEarnerTeam").ToString
+                        oMatter.TeamDescription = oDataRow.Item("TeamName").ToString
+                        oMatter.User1 = oDataRow.Item("User1").ToString
+                        oMatter.User2 = oDataRow.Item("User2").ToString
+                        oMatter.User3 = oDataRow.Item("User3").ToString
 
                         moMatterTypeList.Add(oMatter)
                     Next

@@ -546,7 +546,7 @@ Public Class DocumentSorting
         xMid = docMid.EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
         ' The key is the cleaned sender text, then fourteen date digits, then one flag digit. A
         ' morning date of 5 March 2021 09:07:02 adds "20210305090702".
-        xMid += Format(docMid.DocumentDate, "yyyyMMddhhmmss")
+        xMid += Format(docMid.DocumentDate, "yyyyMMddHHmmss")
         ' The trailing digit is 0 for e-mail items (EMAIL = "Y") and 1 otherwise. Where sender and
         ' date text match, e-mail items sort first.
         If docMid.EMAIL = "Y" Then
@@ -560,7 +560,7 @@ Public Class DocumentSorting
         docMid = Nothing
         While nLo <= nHi
             xMixMid = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
                 xMixMid += "0"
             Else
@@ -572,7 +572,7 @@ Public Class DocumentSorting
                 ' The loop condition reads only xMixMid, so the key must be rebuilt every time nLo
                 ' moves. Otherwise the next test would compare the previous item.
                 xMixMid = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
                     xMixMid += "0"
                 Else
@@ -583,7 +583,7 @@ Public Class DocumentSorting
             ' At this point xMixMid still holds the key of item nLo. It must be rebuilt for item
             ' nHi before the right-hand scan tests it.
             xMixMid = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
                 xMixMid += "0"
             Else
@@ -595,7 +595,7 @@ Public Class DocumentSorting
                 ' the left-hand scan.
                 nHi = nHi - 1
                 xMixMid = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
                     xMixMid += "0"
                 Else
@@ -637,7 +637,7 @@ Public Class DocumentSorting
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-        xMid += Format(docMid.DocumentDate, "yyyyMMddhhmmss")
+        xMid += Format(docMid.DocumentDate, "yyyyMMddHHmmss")
         ' The flag digit is the reverse of the ascending sort (Y gives 1 here). Within the same
         ' sender and date text, e-mail items therefore still come before the rest in descending
         ' order.
@@ -651,7 +651,7 @@ Public Class DocumentSorting
         docMid = Nothing
         While nLo <= nHi
             xMixMid = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
                 xMixMid += "1"
             Else
@@ -660,7 +660,7 @@ Public Class DocumentSorting
             While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
                 nLo = nLo + 1
                 xMixMid = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
                     xMixMid += "1"
                 Else
@@ -668,7 +668,7 @@ Public Class DocumentSorting
                 End If
             End While
             xMixMid = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
                 xMixMid += "1"
             Else
@@ -677,7 +677,7 @@ Public Class DocumentSorting
             While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
                 nHi = nHi - 1
                 xMixMid = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
                     xMixMid += "1"
                 Else
@@ -719,7 +719,7 @@ Public Class DocumentSorting
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-        xMid += Format(docMid.DocumentDate, "yyyyMMddhhmmss")
+        xMid += Format(docMid.DocumentDate, "yyyyMMddHHmmss")
         ' Same flag rule as the sender sort: 0 for e-mail items, so they lead among equal
         ' recipient and date text.
         If docMid.EMAIL = "Y" Then
@@ -733,7 +733,7 @@ Public Class DocumentSorting
         docMid = Nothing
         While nLo <= nHi
             xMixMid = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
                 xMixMid += "0"
             Else
@@ -743,7 +743,7 @@ Public Class DocumentSorting
             While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder < nMidSecondary)
                 nLo = nLo + 1
                 xMixMid = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
                     xMixMid += "0"
                 Else
@@ -752,7 +752,7 @@ Public Class DocumentSorting
             End While
 
             xMixMid = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
                 xMixMid += "0"
             Else
@@ -762,7 +762,7 @@ Public Class DocumentSorting
             While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder > nMidSecondary)
                 nHi = nHi - 1
                 xMixMid = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
                     xMixMid += "0"
                 Else
@@ -804,7 +804,7 @@ Public Class DocumentSorting
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-        xMid += Format(docMid.DocumentDate, "yyyyMMddhhmmss")
+        xMid += Format(docMid.DocumentDate, "yyyyMMddHHmmss")
         ' The flag digit is reversed from QuickSortToUp, so e-mail items still lead among equal
         ' recipient and date text when sorting descending.
         If docMid.EMAIL = "Y" Then
@@ -818,7 +818,7 @@ Public Class DocumentSorting
         docMid = Nothing
         While nLo <= nHi
             xMixMid = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
                 xMixMid += "1"
             Else
@@ -829,7 +829,7 @@ Public Class DocumentSorting
             While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
                 nLo = nLo + 1
                 xMixMid = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
                     xMixMid += "1"
                 Else
@@ -838,7 +838,7 @@ Public Class DocumentSorting
             End While
 
             xMixMid = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
                 xMixMid += "1"
             Else
@@ -847,7 +847,7 @@ Public Class DocumentSorting
             While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
                 nHi = nHi - 1
                 xMixMid = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
                     xMixMid += "1"
                 Else
@@ -891,7 +891,7 @@ Public Class DocumentSorting
         ' SortSubject is used as stored, without the upper-casing and quote stripping applied to
         ' sender and recipient.
         xMid = docMid.SortSubject
-        xMid += Format(docMid.DocumentDate, "yyyyMMddhhmmss")
+        xMid += Format(docMid.DocumentDate, "yyyyMMddHHmmss")
         ' Same flag rule as the sender sort: 0 for e-mail items, so they lead among equal subject
         ' and date text.
         If docMid.EMAIL = "Y" Then
@@ -905,7 +905,7 @@ Public Class DocumentSorting
         docMid = Nothing
         While nLo <= nHi
             xMixMid = colDocuments.Item(nLo).SortSubject
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
                 xMixMid += "0"
             Else
@@ -915,7 +915,7 @@ Public Class DocumentSorting
             While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder < nMidSecondary)
                 nLo = nLo + 1
                 xMixMid = colDocuments.Item(nLo).SortSubject
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
                     xMixMid += "0"
                 Else
@@ -924,7 +924,7 @@ Public Class DocumentSorting
             End While
 
             xMixMid = colDocuments.Item(nHi).SortSubject
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
                 xMixMid += "0"
             Else
@@ -934,7 +934,7 @@ Public Class DocumentSorting
             While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder > nMidSecondary)
                 nHi = nHi - 1
                 xMixMid = colDocuments.Item(nHi).SortSubject
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
                     xMixMid += "0"
                 Else
@@ -975,7 +975,7 @@ Public Class DocumentSorting
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.SortSubject
-        xMid += Format(docMid.DocumentDate, "yyyyMMddhhmmss")
+        xMid += Format(docMid.DocumentDate, "yyyyMMddHHmmss")
         ' The flag digit is reversed from QuickSortSubjectUp, so e-mail items still lead among
         ' equal subject and date text when sorting descending.
         If docMid.EMAIL = "Y" Then
@@ -988,7 +988,7 @@ Public Class DocumentSorting
         docMid = Nothing
         While nLo <= nHi
             xMixMid = colDocuments.Item(nLo).SortSubject
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
                 xMixMid += "1"
             Else
@@ -997,7 +997,7 @@ Public Class DocumentSorting
             While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
                 nLo = nLo + 1
                 xMixMid = colDocuments.Item(nLo).SortSubject
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
                     xMixMid += "1"
                 Else
@@ -1005,7 +1005,7 @@ Public Class DocumentSorting
                 End If
             End While
             xMixMid = colDocuments.Item(nHi).SortSubject
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
                 xMixMid += "1"
             Else
@@ -1014,7 +1014,7 @@ Public Class DocumentSorting
             While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
                 nHi = nHi - 1
                 xMixMid = colDocuments.Item(nHi).SortSubject
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddhhmmss")
+                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
                     xMixMid += "1"
                 Else

@@ -91,6 +91,7 @@ Public Class Globals
 
         Dim sTempPath As String = "", sUniqueFolder As String = ""
         sTempPath = EvlavelTempFolderPath
+        If sTempPath = "" Then Return ""
 
         'First clear out the outer temp folder if requested
         'NB now we are always clearing it manually when running the docmgr from the context menu

@@ -573,7 +573,7 @@ Public Class IManageHandler
          DBCode.CloseDBConnection()
          Return False
       End Try
-      If strkhCID = "" Then Return False
+      If strkhCID = "" Then DBCode.CloseDBConnection() : Return False
       '
       strPart1_EvlavelClientID = strkhCID
       Try
@@ -589,6 +589,7 @@ Public Class IManageHandler
          MsgBox("Error creating Work Site Adapter: " & ex.ToString & " - " & ex.Message)
       End Try
       If PWSAdpt Is Nothing Then
+         DBCode.CloseDBConnection()
          Return False
       End If
       Try
@@ -598,6 +599,7 @@ Public Class IManageHandler
       Catch ex As Exception
          PWSAdpt = Nothing
          MsgBox("Cannot connect to IManage")
+         DBCode.CloseDBConnection()
          Return False
       End Try
       Dim SDCAMInput As VelvatixEvlavelIntegration.Domain.SearchDocumentsByClientAndMatterInput
@@ -615,6 +617,7 @@ Public Class IManageHandler
          End Try
          PWSAdpt = Nothing
          MsgBox("Cannot retrieve documents from IManage")
+         DBCode.CloseDBConnection()
          Return False
       End Try
       Dim DocsOfKeyM As VelvatixEvlavelIntegration.Domain.Documents
@@ -629,6 +632,7 @@ Public Class IManageHandler
          End Try
          PWSAdpt = Nothing
          MsgBox("Cannot retrieve documents from IManage")
+         DBCode.CloseDBConnection()
          Return False
       End Try
       SDCAMInput = Nothing
@@ -776,7 +780,11 @@ Public Class IManageHandler
             DownInput.Path = sToPath
             GetIMDocument = PWSAdpt.GetCopy(DownInput).FilePath
          Catch ex2 As Exception
-            '
+            Try
+               IO.Directory.Delete(sToPath)
+            Catch ex3 As Exception
+               '
+            End Try
          End Try
       End Try
       DownInput = Nothing

@@ -331,8 +331,9 @@ Partial Public Class DocMgrMain
                                 oWord.ActivePrinter = "BullZip PDF Printer"
                                 ' With Background:=False, PrintOut does not return while Word is
                                 ' still printing in the background. The PDF file can still appear
-                                ' later, so the same polling follows.
+                                ' later, so the same polling follows, for up to five minutes.
                                 oWord.PrintOut(Background:=False)
+                                Dim dtGiveUp As DateTime = DateTime.Now.AddMinutes(5)
 
                                 ' nTimer keeps whatever value the direct-export loops left, so
                                 ' this first wait may already be 500 ms.
@@ -340,6 +341,7 @@ Partial Public Class DocMgrMain
                                     System.Threading.Thread.Sleep(nTimer)
                                     nTimer = 500
                                     System.Windows.Forms.Application.DoEvents()
+                                    If DateTime.Now > dtGiveUp Then Throw New TimeoutException("The PDF printer did not finish " & sDest)
                                     If Globals.ClosingDown = True Then
                                         Try
                                             KillMyTimers(True)
@@ -375,6 +377,7 @@ Partial Public Class DocMgrMain
                                     System.Threading.Thread.Sleep(nTimer)
                                     nTimer = 500
                                     System.Windows.Forms.Application.DoEvents()
+                                    If DateTime.Now > dtGiveUp Then Throw New TimeoutException("The PDF printer did not finish " & sDest)
                                     If Globals.ClosingDown = True Then
                                         Try
                                             KillMyTimers(True)

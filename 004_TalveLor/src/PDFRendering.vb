@@ -46,7 +46,7 @@ Public Class PDFRendering
             Return mnLastPage
         End Get
         Set(value As Integer)
-            If value < 1 Then mnLastPage = value
+            If value < 1 Then value = 1
             mnLastPage = value
             ' Setting LastPage below FirstPage pulls FirstPage down with it. For example,
             ' FirstPage 4 then LastPage 2 gives pages 2 to 2.

@@ -179,8 +179,9 @@ Public Class Preview
             Try
 
                 ' File.Copy throws when the target exists, so a stale copy with the same name is
-                ' deleted first.
+                ' deleted first, with the .html rendering made from it.
                 If System.IO.File.Exists(msPreviewTemp & "\" & sFileName) Then System.IO.File.Delete(msPreviewTemp & "\" & sFileName)
+                If System.IO.File.Exists(msPreviewTemp & "\" & sFileName & ".html") Then System.IO.File.Delete(msPreviewTemp & "\" & sFileName & ".html")
                 BusyOrNot.SetBusy()
                 System.IO.File.Copy(msPreviewDoc, msPreviewTemp & "\" & sFileName)
 
@@ -286,9 +287,9 @@ Public Class Preview
         Dim bOK As Boolean = False
         Try
             If CurrentUri Is Nothing Then CurrentUri = New Uri("about:blank")
-            ' If the browser already shows this document's .html, the current URI is returned
-            ' unchanged so the page is not rebuilt or reloaded.
-            bOK = (New Uri(newDoc & ".html").ToString = CurrentUri.ToString)
+            ' If the browser already shows this document's .html and it is still there, the
+            ' current URI is returned unchanged so the page is not rebuilt.
+            bOK = IO.File.Exists(newDoc & ".html") AndAlso (New Uri(newDoc & ".html").ToString = CurrentUri.ToString)
         Catch ex As Exception
         End Try
         If bOK Then
@@ -387,9 +388,9 @@ Public Class Preview
                     If RegCode.IsGhostscriptActive() Then
 
                         Dim sGSPath As String = RegCode.GhostScriptPath
-                        ' Place_1 falls straight through to ReturnPreviewFile, so this returns the
-                        ' .html URI for newDoc.
-                        If String.IsNullOrEmpty(sGSPath) Then GoTo Place_1
+                        ' With no stored path Ghostscript cannot run, so the PDF is passed to the
+                        ' browser as it is.
+                        If String.IsNullOrEmpty(sGSPath) Then Return New Uri(newDoc)
 
                         BusyOrNot.SetBusy()
                         Dim pdf As New TalveLor.PDFRendering
@@ -441,10 +442,10 @@ Public Class Preview
                                 Try
 
                                     ' At most ten page images are listed (0001 to 0010). On the
-                                    ' eleventh step the warning image is saved and appended
-                                    ' whether or not an eleventh page was rendered. A missing page
-                                    ' file ends the loop earlier.
-                                    If iPageNo >= 10011 Then
+                                    ' eleventh step the warning image is saved and appended only
+                                    ' when an eleventh page was rendered. A missing page file ends
+                                    ' the loop.
+                                    If iPageNo >= 10011 AndAlso IO.File.Exists(sNewImageLocation & rUID & "_" & iPageNo.ToString.Substring(1) & ".png") Then
 
                                         Dim bImg As Drawing.Bitmap = ResCode.GetImage("HTMLWarningPreview", "MyImages")
                                         bImg.Save(sNewImageLocation & "HTMLWarningPreview" & rUID & ".png", System.Drawing.Imaging.ImageFormat.Png)

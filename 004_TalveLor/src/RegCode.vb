@@ -76,6 +76,7 @@ Class RegCode
             End Try
         End If
 
+        oBase.Close()
         ' Vendor key is not there now. Can't set product information key.
         If oVendor Is Nothing Then Return Nothing
 
@@ -97,6 +98,7 @@ Class RegCode
             End Try
         End If
 
+        oVendor.Close()
         If oProduct Is Nothing Then Return Nothing
         Return oProduct
 
@@ -225,6 +227,7 @@ Class RegCode
             End Try
         End If
 
+        oBase.Close()
         ' Vendor key is not there now. Can't set product information key.
         If oVendor Is Nothing Then Return Nothing
 
@@ -246,6 +249,7 @@ Class RegCode
             End Try
         End If
 
+        oVendor.Close()
         If oProduct Is Nothing Then Return Nothing
         Return oProduct
 

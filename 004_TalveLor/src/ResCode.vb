@@ -62,8 +62,8 @@ Class ResCode
     End Function
 
     ''' <summary>
-    ''' Works like GetSQLStatement but reads "&lt;assembly name&gt;.Errors", and values get their
-    ''' quotes doubled here as well.
+    ''' Works like GetSQLStatement but reads "&lt;assembly name&gt;.Errors", and values are put in
+    ''' as they are.
     ''' </summary>
     Friend Shared Function GetError(ByVal sIdentifier As String, ByVal ParamArray sValues() As String) As String
         If String.IsNullOrEmpty(sIdentifier) Then Return ""
@@ -91,6 +91,7 @@ Class ResCode
 
         Try
             sResult = (rm.GetString(sIdentifier))
+            If sResult Is Nothing Then Return ""
         Catch exrm As Exception
             Return ""
         End Try
@@ -102,7 +103,6 @@ Class ResCode
             Dim sReplace As String
             sReplace = sValues(iPos - 1)
             If String.IsNullOrEmpty(sReplace) Then sReplace = ""
-            sReplace = sReplace.Replace("'", "''")
             sPos = Right$("00" & iPos.ToString, 2)
             sResult = sResult.Replace("%" + sPos, sReplace)
         Next

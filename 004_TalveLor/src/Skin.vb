@@ -24,6 +24,7 @@ Class Skin
         BigFontSize = CInt(oKey.GetValue("BigFontSize", "16"))
         SubHeaderFontSize = CInt(oKey.GetValue("SubHeaderFontSize", "20"))
         HeaderFontSize = CInt(oKey.GetValue("HeaderFontSize", "30"))
+        oKey.Close()
     End Sub
 
     Public Shared Sub SaveSkin()
@@ -37,5 +38,6 @@ Class Skin
         oKey.SetValue("BigFontSize", BigFontSize, RegistryValueKind.DWord)
         oKey.SetValue("SubHeaderFontSize", SubHeaderFontSize, RegistryValueKind.DWord)
         oKey.SetValue("HeaderFontSize", HeaderFontSize, RegistryValueKind.DWord)
+        oKey.Close()
     End Sub
 End Class
