@@ -357,11 +357,9 @@ Public Class MsgReader
         Dim lngItem As Integer
         Dim oAttach As iwantedue.OutlookStorage.Attachment = Nothing
         Dim fs As System.IO.FileStream
-        Dim strFileName As String
         Dim strItemPrefix As String
         Dim strFullPath As String = ""
         Dim strAttachName As String = ""
-        lngItem = 0
 
         For lngItem = 0 To oMsg.Attachments.Count - 1
             Try
@@ -442,7 +440,7 @@ Public Class MsgReader
             While lngStart > 0
                 lngEnd = InStr(lngStart, mstrHTMLBody, """", CompareMethod.Text)
                 If lngEnd > 0 Then
-                    mstrHTMLBody = Left(mstrHTMLBody, lngStart - 1) & mstrHTMLTempLocation & mstrAttachments(CType(lngItem, Integer)) & Right(mstrHTMLBody, Len(mstrHTMLBody) - lngEnd + 1)
+                    mstrHTMLBody = Left(mstrHTMLBody, lngStart - 1) & mstrHTMLTempLocation & mstrAttachments(lngItem) & Right(mstrHTMLBody, Len(mstrHTMLBody) - lngEnd + 1)
 
                     ' The body has changed length, so the search restarts from lngStart rather
                     ' than from the old match end.
@@ -455,8 +453,8 @@ Public Class MsgReader
     End Sub
 
     Private Sub SetHTMLBody(ByVal oMsg As iwantedue.OutlookStorage.Message)
-        Dim lngStart As String
-        Dim lngEnd As String
+        Dim lngStart As Long
+        Dim lngEnd As Long
 
         If mstrHTMLBody <> "" Then
             Exit Sub
@@ -466,65 +464,60 @@ Public Class MsgReader
         ' to a temp file for the converter.
         Dim oConvert As New dtSearch.Engine.FileConverter
         Dim fs As System.IO.StreamWriter
-        Dim sText As System.Text.StringBuilder
         Dim strSubName As String
-        Dim strTempDir As String
+        Dim strTempFile As String
 
         If Not String.IsNullOrEmpty(mstrRTFBody) Then
             'Save RTF to temp location
-            sText = New System.Text.StringBuilder(mstrRTFBody)
             If String.IsNullOrEmpty(mstrTempGuid) Then
                 strSubName = Right((1000001 + System.IO.Directory.GetFiles(System.IO.Path.GetTempPath() & "\").Length).ToString, 6)
-                strTempDir = System.IO.Path.GetTempPath()
+                strTempFile = System.IO.Path.GetTempPath()
                 Try
                     ' Guards Substring against an empty temp path.
-                    If strTempDir.Substring(strTempDir.Length - 1) <> "\" Then strTempDir &= "\"
+                    If strTempFile.Substring(strTempFile.Length - 1) <> "\" Then strTempFile &= "\"
                 Catch ex As Exception
                 End Try
-                strTempDir = strTempDir & strSubName & "_" & mstrFileName & ".rtf"
+                strTempFile = strTempFile & strSubName & "_" & mstrFileName & ".rtf"
             Else
                 strSubName = Right((1000001 + System.IO.Directory.GetFiles(System.IO.Path.GetTempPath() & "\" & mstrTempGuid & "\").Length).ToString, 6)
-                strTempDir = System.IO.Path.GetTempPath()
+                strTempFile = System.IO.Path.GetTempPath()
                 Try
-                    If strTempDir.Substring(strTempDir.Length - 1) <> "\" Then strTempDir &= "\"
+                    If strTempFile.Substring(strTempFile.Length - 1) <> "\" Then strTempFile &= "\"
                 Catch ex As Exception
                 End Try
-                strTempDir = strTempDir & mstrTempGuid & "\" & strSubName & "_" & mstrFileName & ".rtf"
+                strTempFile = strTempFile & mstrTempGuid & "\" & strSubName & "_" & mstrFileName & ".rtf"
             End If
 
-            fs = New System.IO.StreamWriter(strTempDir)
-            fs.Write(sText.ToString)
+            fs = New System.IO.StreamWriter(strTempFile)
+            fs.Write(mstrRTFBody)
             fs.Dispose()
-            sText = Nothing
-            oConvert.InputFile = strTempDir
+            oConvert.InputFile = strTempFile
         Else
             If Not String.IsNullOrEmpty(mstrBody) Then
                 'Save Body to temp location
                 'if Body is not empty create a text doc with body and convert to html.
-                sText = New System.Text.StringBuilder(mstrBody)
                 If String.IsNullOrEmpty(mstrTempGuid) Then
                     strSubName = Right((1000001 + System.IO.Directory.GetFiles(System.IO.Path.GetTempPath() & "\").Length).ToString, 6)
-                    strTempDir = System.IO.Path.GetTempPath()
+                    strTempFile = System.IO.Path.GetTempPath()
                     Try
-                        If strTempDir.Substring(strTempDir.Length - 1) <> "\" Then strTempDir &= "\"
+                        If strTempFile.Substring(strTempFile.Length - 1) <> "\" Then strTempFile &= "\"
                     Catch ex As Exception
                     End Try
-                    strTempDir = strTempDir & strSubName & "_" & mstrFileName & ".txt"
+                    strTempFile = strTempFile & strSubName & "_" & mstrFileName & ".txt"
                 Else
                     strSubName = Right((1000001 + System.IO.Directory.GetFiles(System.IO.Path.GetTempPath() & "\" & mstrTempGuid & "\").Length).ToString, 6)
-                    strTempDir = System.IO.Path.GetTempPath()
+                    strTempFile = System.IO.Path.GetTempPath()
                     Try
-                        If strTempDir.Substring(strTempDir.Length - 1) <> "\" Then strTempDir &= "\"
+                        If strTempFile.Substring(strTempFile.Length - 1) <> "\" Then strTempFile &= "\"
                     Catch ex As Exception
                     End Try
-                    strTempDir = strTempDir & mstrTempGuid & "\" & strSubName & "_" & mstrFileName & ".txt"
+                    strTempFile = strTempFile & mstrTempGuid & "\" & strSubName & "_" & mstrFileName & ".txt"
                 End If
 
-                fs = New System.IO.StreamWriter(strTempDir)
-                fs.Write(sText.ToString)
+                fs = New System.IO.StreamWriter(strTempFile)
+                fs.Write(mstrBody)
                 fs.Dispose()
-                sText = Nothing
-                oConvert.InputFile = strTempDir
+                oConvert.InputFile = strTempFile
             End If
         End If
 
@@ -538,10 +531,10 @@ Public Class MsgReader
         'Save html to temp location
         If mstrTempGuid = "" Then
             strSubName = Right((1000001 + System.IO.Directory.GetFiles(System.IO.Path.GetTempPath() & "\").Length).ToString, 6)
-            strTempDir = System.IO.Path.GetTempPath() & "\" & strSubName & "_" & mstrFileName & ".html"
+            strTempFile = System.IO.Path.GetTempPath() & "\" & strSubName & "_" & mstrFileName & ".html"
         Else
             strSubName = Right((1000001 + System.IO.Directory.GetFiles(System.IO.Path.GetTempPath() & "\" & mstrTempGuid & "\").Length).ToString, 6)
-            strTempDir = System.IO.Path.GetTempPath() & "\" & mstrTempGuid & "\" & strSubName & "_" & mstrFileName & ".html"
+            strTempFile = System.IO.Path.GetTempPath() & "\" & mstrTempGuid & "\" & strSubName & "_" & mstrFileName & ".html"
         End If
 
         Call SetHTMLImages(oMsg)
@@ -562,11 +555,9 @@ Public Class MsgReader
         If mblnIncludeMSGHeader Then Call SetHTMLHeader(oMsg)
 
         'Remove Temp Dir
-        sText = New System.Text.StringBuilder(Replace(mstrHTMLBody, mstrHTMLTempLocation, ""))
-        fs = New System.IO.StreamWriter(strTempDir)
-        fs.Write(sText.ToString)
+        fs = New System.IO.StreamWriter(strTempFile)
+        fs.Write(Replace(mstrHTMLBody, mstrHTMLTempLocation, ""))
         fs.Dispose()
-        sText = Nothing
 
     End Sub
 
@@ -575,7 +566,7 @@ Public Class MsgReader
     Private Sub SetHTMLHeader(ByVal oMsg As iwantedue.OutlookStorage.Message)
         Dim intCount As Integer
         Dim strWork As String
-        Dim lngLen As Integer
+        Dim intPos As Integer
         If mstrHTMLBody = "" Then Exit Sub
 
         strWork = "<!-- [[ Fields-->"
@@ -641,12 +632,11 @@ Public Class MsgReader
 
         ' The header is inserted right after the ">" closing the opening BODY tag; HTML with no
         ' BODY tag gets no header.
-        lngLen = InStr(1, mstrHTMLBody, "<BODY", CompareMethod.Text)
-        lngLen = mstrHTMLBody.IndexOf("<BODY", StringComparison.CurrentCultureIgnoreCase)
+        intPos = mstrHTMLBody.IndexOf("<BODY", StringComparison.CurrentCultureIgnoreCase)
 
-        If lngLen >= 0 Then
-            lngLen = mstrHTMLBody.IndexOf(">", lngLen)
-            If lngLen >= 0 Then mstrHTMLBody = mstrHTMLBody.Insert(lngLen + 1, strWork)
+        If intPos >= 0 Then
+            intPos = mstrHTMLBody.IndexOf(">", intPos)
+            If intPos >= 0 Then mstrHTMLBody = mstrHTMLBody.Insert(intPos + 1, strWork)
         End If
 
 
@@ -689,7 +679,7 @@ Public Class MsgReader
     ''' <summary>
     ''' Returns the text before the first null character. Null or empty input gives "".
     ''' </summary>
-    Private Function RemoveChr0(ByVal strOriginal As String)
+    Private Function RemoveChr0(ByVal strOriginal As String) As String
         Dim iLength As Integer
 
         Try
