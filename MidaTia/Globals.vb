@@ -12,9 +12,9 @@ Module Globals
         Dim psMessage As String = ""
         ' Built from the culture name so that its DateTimeFormat is writable. Only the short date
         ' pattern changes, to day, abbreviated month and four-digit year.
-        Dim CultureInfo As New Globalization.CultureInfo(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
-        CultureInfo.DateTimeFormat.ShortDatePattern = "dd MMM yyyy"
-        System.Threading.Thread.CurrentThread.CurrentCulture = CultureInfo
+        Dim oCulture As New Globalization.CultureInfo(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
+        oCulture.DateTimeFormat.ShortDatePattern = "dd MMM yyyy"
+        System.Threading.Thread.CurrentThread.CurrentCulture = oCulture
 
         ' The skin is loaded before any window is created, so bindings pick up its fonts.
         Skin.LoadSkin()
@@ -63,7 +63,7 @@ Module Globals
         oFrm.ErrTitle = "Connection problem"
 
         oFrm.ErrDetail = ResCode.GetError("ConnectionFailure", "Evlavel")
-        If DBCode.moKHD Is Nothing = False Then
+        If DBCode.moKHD IsNot Nothing Then
             ' Exceptions collected by the data layer are appended after any earlier message, with
             ' a blank line between each.
             For Each objException In DBCode.moKHD.ExceptionList
@@ -110,15 +110,7 @@ Module Globals
 
             End Try
 
-            oFrm.SAMINI = DBCode.moKHD.EvlavelExePath() & "\SAM.ini"
-
-            If psMessage <> "" Then
-                oFrm.ErrorList = psMessage
-
-            Else
-                oFrm.ErrorList = ""
-
-            End If
+            oFrm.ErrorList = psMessage
 
         End If
 
@@ -167,11 +159,9 @@ Module Globals
         DBCode.CloseDBConnection()
         oFrm = Nothing
         GC.Collect()
-        Dim b As Boolean
-        b = IManageHandler.CheckIManage
 
         oFr = New DocMgr
-        oFr.IManageActive = b
+        oFr.IManageActive = IManageHandler.CheckIManage
         pasArgs = System.Environment.GetCommandLineArgs()
 
         psDocId = ""

@@ -1,7 +1,7 @@
 Imports System.Windows
 
 Public Class WindowTemplate
-    Dim mnLastHeaderLeftButtonUp As Long
+    Dim mnLastHeaderLeftButtonDown As Long
     Dim gbHeaderDoubleClicked As Boolean
 
     Public Property Cancelled As Boolean
@@ -14,14 +14,14 @@ Public Class WindowTemplate
         If e.LeftButton = Input.MouseButtonState.Pressed Then
             lnCurrent = Now.Ticks
             ' If the clock went backwards, the stored time is reset and this press is ignored.
-            If lnCurrent < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnCurrent
+            If lnCurrent < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnCurrent
                 Return
             End If
             ' A tick is 100 ns, so 2000000 ticks is 0.2 s: a second press within 0.2 s of the last
             ' one counts as a double click.
-            If lnCurrent - mnLastHeaderLeftButtonUp < 2000000 Then blnDoubleClicked = True
-            mnLastHeaderLeftButtonUp = lnCurrent
+            If lnCurrent - mnLastHeaderLeftButtonDown < 2000000 Then blnDoubleClicked = True
+            mnLastHeaderLeftButtonDown = lnCurrent
             If blnDoubleClicked = False Then
                 ' DragMove needs the left button held down, which the check above ensures.
                 DragMove()
@@ -40,12 +40,12 @@ Public Class WindowTemplate
             lnCurrent = Now.Ticks
             ' This shares its timestamp with FormHeader, so a click on either one times a double
             ' click on the other.
-            If lnCurrent < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnCurrent
+            If lnCurrent < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnCurrent
                 Return
             End If
-            If lnCurrent - mnLastHeaderLeftButtonUp < 2000000 Then blnDoubleClicked = True
-            mnLastHeaderLeftButtonUp = lnCurrent
+            If lnCurrent - mnLastHeaderLeftButtonDown < 2000000 Then blnDoubleClicked = True
+            mnLastHeaderLeftButtonDown = lnCurrent
             If blnDoubleClicked = False Then
                 DragMove()
             Else

@@ -14,9 +14,9 @@ Public Class ConnectionErrors
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
     ''' <summary>
-    ''' Ticks of the last left press on the header. It is set on mouse down, not on mouse up.
+    ''' Ticks of the last left press on the header.
     ''' </summary>
-    Private mnLastHeaderLeftButtonUp As Long
+    Private mnLastHeaderLeftButtonDown As Long
     ''' <summary>
     ''' Set when a header press comes within 0.2 seconds of the previous one, and read on mouse up
     ''' to toggle maximise.
@@ -152,13 +152,13 @@ Public Class ConnectionErrors
             lnTicks = Now.Ticks
             ' If the clock has gone backwards, only the stored time is reset, so this press
             ' neither drags nor counts as a double click.
-            If lnTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnTicks
+            If lnTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnTicks
             Else
                 ' 2,000,000 ticks of 100 ns each is 0.2 seconds. A second press inside that window
                 ' is treated as a double click instead of a drag.
-                If (lnTicks - mnLastHeaderLeftButtonUp) < 2000000 Then bDoubleDown = True
-                mnLastHeaderLeftButtonUp = lnTicks
+                If (lnTicks - mnLastHeaderLeftButtonDown) < 2000000 Then bDoubleDown = True
+                mnLastHeaderLeftButtonDown = lnTicks
                 If bDoubleDown = False Then
                     ' DragMove runs until the button is released, so it only starts on a press
                     ' that is not the second half of a double click.
@@ -181,11 +181,11 @@ Public Class ConnectionErrors
         If e.LeftButton = Input.MouseButtonState.Pressed Then
             Dim lnTicks As Long
             lnTicks = Now.Ticks
-            If lnTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnTicks
+            If lnTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnTicks
             Else
-                If (lnTicks - mnLastHeaderLeftButtonUp) < 2000000 Then bDoubleDown = True
-                mnLastHeaderLeftButtonUp = lnTicks
+                If (lnTicks - mnLastHeaderLeftButtonDown) < 2000000 Then bDoubleDown = True
+                mnLastHeaderLeftButtonDown = lnTicks
                 If bDoubleDown = False Then
                     Me.DragMove()
                 Else
