@@ -26,11 +26,10 @@ Public Class KHData
   Private msExePath As String
   Private msEvlavelSAMIni As String
   Private msEvlavelServer As String
-  Private msGalvoNixbase As String
+  Private msEvlavelDatabase As String
   Private msDocumentNamingMethod As String
   Private msConnectionString As String
   Private msProvider As String
-  Private msApplicationName As String
   Private msActiveLogon As String  'WR#935 - 12/06/2012 - CURRENT LANHANDLER CODE
 
   Public Property CurrentHandlerCode As String
@@ -43,9 +42,6 @@ Public Class KHData
 
   Private moExceptionList As List(Of Exception)
 
-  Private strPageUrl As String
-  Private strInnerException As String
-  Private strStackTrace As String
   Private intUserId As Integer
 
   Private Declare Function GetPrivateProfileString _
@@ -137,10 +133,10 @@ Public Class KHData
     If String.IsNullOrEmpty(msEvlavelServer) Then Return ""
     Return msEvlavelServer
   End Function
-  Public Function GalvoNixbase() As String
+  Public Function EvlavelDatabase() As String
     Call ClearKHError()
-    If String.IsNullOrEmpty(msGalvoNixbase) Then Return ""
-    Return msGalvoNixbase
+    If String.IsNullOrEmpty(msEvlavelDatabase) Then Return ""
+    Return msEvlavelDatabase
   End Function
   Public Function DocumentNamingMethod() As String
     Call ClearKHError()
@@ -161,7 +157,6 @@ Public Class KHData
 
   Public Function CurrentLogon() As String
     If String.IsNullOrEmpty(msEvlavelConsole) Then Return ""
-    If msEvlavelConsole = "" Then Return ""
 
     Dim sValue As String = Space(256)
     Dim nSize As Integer = 256
@@ -184,7 +179,7 @@ Public Class KHData
     Call SetKHError(KHErrorCodes.NoSamOnExePath, "Failed to retrieve sam.ini from Exe Path")
     sValue = ""
 
-    '//Test if we can get it from the Exe span path
+    '//Test if we can get it from the Exe startup path
     If sValue = "" Then
       Try
         sPath = Application.StartupPath
@@ -424,14 +419,11 @@ Public Class KHData
 
 
   Public Sub New()
-    Dim sValue As String
     Dim nReturn As Integer
     Dim nSize As Integer
     CurrentHandlerCode = ""
 
-    moExceptionList = New List(Of Exception)
     Call ClearKHError()
-    msError = ""
 
     msEvlavelConsole = Me.EvlavelConsole
     If mnErrorCode <> 0 Then Exit Sub
@@ -457,15 +449,14 @@ Public Class KHData
 
     If msEvlavelSAMIni = "" Then
       msEvlavelServer = ""
-      msGalvoNixbase = ""
+      msEvlavelDatabase = ""
       msDocumentNamingMethod = ""
     Else
       Call SetKHError(KHErrorCodes.NoConnectionInfo, "Trying to read Server")
       Try
         msEvlavelServer = Space(256)
         nSize = 256
-        sValue = "database"
-        nReturn = GetPrivateProfileString(sValue, "server", "", msEvlavelServer, nSize, msEvlavelSAMIni)
+        nReturn = GetPrivateProfileString("database", "server", "", msEvlavelServer, nSize, msEvlavelSAMIni)
         msEvlavelServer = Left(msEvlavelServer, nReturn)
       Catch ex As Exception
         msError = msError & vbNewLine & ex.ToString() & " - " & ex.Message
@@ -476,16 +467,16 @@ Public Class KHData
 
       Call SetKHError(KHErrorCodes.NoConnectionInfo, "Trying to read Database")
       Try
-        msGalvoNixbase = Space(256)
+        msEvlavelDatabase = Space(256)
         nSize = 256
-        nReturn = GetPrivateProfileString("database", "database", "", msGalvoNixbase, nSize, msEvlavelSAMIni)
-        msGalvoNixbase = Left(msGalvoNixbase, nReturn)
+        nReturn = GetPrivateProfileString("database", "database", "", msEvlavelDatabase, nSize, msEvlavelSAMIni)
+        msEvlavelDatabase = Left(msEvlavelDatabase, nReturn)
       Catch ex As Exception
         msError = msError & vbNewLine & ex.ToString() & " - " & ex.Message
-        msGalvoNixbase = ""
+        msEvlavelDatabase = ""
         Exit Sub
       End Try
-      If msGalvoNixbase = "" Then msError = msError & "Read was not successful. No error returned." : Exit Sub
+      If msEvlavelDatabase = "" Then msError = msError & "Read was not successful. No error returned." : Exit Sub
 
       Call SetKHError(KHErrorCodes.NoConnectionInfo, "Trying to read Document Naming Method")
       Try
@@ -501,7 +492,7 @@ Public Class KHData
 
       '//Build connection string
       If String.IsNullOrEmpty(msEvlavelServer) Then msEvlavelServer = ""
-      If String.IsNullOrEmpty(msGalvoNixbase) Then msGalvoNixbase = ""
+      If String.IsNullOrEmpty(msEvlavelDatabase) Then msEvlavelDatabase = ""
       If String.IsNullOrEmpty(msDocumentNamingMethod) Then msDocumentNamingMethod = ""
       If GetEvlavelConnectionString() Then Call ClearKHError()
     End If
@@ -521,7 +512,7 @@ Public Class KHData
     If regKey IsNot Nothing Then
       regKey.Close()
       ClearKHError()
-      msConnectionString = "Provider=SQLNCLI12;Server=" + msEvlavelServer + ";Database=" + msGalvoNixbase + ";Uid=evlavel;Pwd=<PASSWORD>;"
+      msConnectionString = "Provider=SQLNCLI12;Server=" + msEvlavelServer + ";Database=" + msEvlavelDatabase + ";Uid=evlavel;Pwd=<PASSWORD>;"
       msProvider = "SQLNCLI12"
       Return True
     End If
@@ -535,7 +526,7 @@ Public Class KHData
     If regKey IsNot Nothing Then
       regKey.Close()
       ClearKHError()
-      msConnectionString = "Provider=SQLNCLI11;Server=" + msEvlavelServer + ";Database=" + msGalvoNixbase + ";Uid=evlavel;Pwd=<PASSWORD>;"
+      msConnectionString = "Provider=SQLNCLI11;Server=" + msEvlavelServer + ";Database=" + msEvlavelDatabase + ";Uid=evlavel;Pwd=<PASSWORD>;"
       msProvider = "SQLNCLI11"
       Return True
     End If
@@ -549,7 +540,7 @@ Public Class KHData
     If regKey IsNot Nothing Then
       regKey.Close()
       ClearKHError()
-      msConnectionString = "Provider=SQLNCLI10;Server=" + msEvlavelServer + ";Database=" + msGalvoNixbase + ";Uid=evlavel;Pwd=<PASSWORD>;"
+      msConnectionString = "Provider=SQLNCLI10;Server=" + msEvlavelServer + ";Database=" + msEvlavelDatabase + ";Uid=evlavel;Pwd=<PASSWORD>;"
       msProvider = "SQLNCLI10"
       Return True
     End If
@@ -562,7 +553,7 @@ Public Class KHData
     If regKey IsNot Nothing Then
       regKey.Close()
       ClearKHError()
-      msConnectionString = "Provider=SQLNCLI;Server=" + msEvlavelServer + ";Database=" + msGalvoNixbase + ";Uid=evlavel;Pwd=<PASSWORD>;"
+      msConnectionString = "Provider=SQLNCLI;Server=" + msEvlavelServer + ";Database=" + msEvlavelDatabase + ";Uid=evlavel;Pwd=<PASSWORD>;"
       msProvider = "SQLNCLI"
       Return True
     End If
@@ -576,7 +567,7 @@ Public Class KHData
     If regKey IsNot Nothing Then
       regKey.Close()
       ClearKHError()
-      msConnectionString = "Provider=SQLNCLI;Server=" + msEvlavelServer + ";Database=" + msGalvoNixbase + ";Uid=evlavel;Pwd=<PASSWORD>;"
+      msConnectionString = "Provider=SQLNCLI;Server=" + msEvlavelServer + ";Database=" + msEvlavelDatabase + ";Uid=evlavel;Pwd=<PASSWORD>;"
       msProvider = "SQLNCLI"
       Return True
     End If
@@ -590,7 +581,7 @@ Public Class KHData
     If regKey IsNot Nothing Then
       regKey.Close()
       ClearKHError()
-      msConnectionString = "Provider=SQLOLEDB;Data Source=" + msEvlavelServer + ";Initial Catalog=" + msGalvoNixbase + ";User Id=evlavel;Password=<PASSWORD>;"
+      msConnectionString = "Provider=SQLOLEDB;Data Source=" + msEvlavelServer + ";Initial Catalog=" + msEvlavelDatabase + ";User Id=evlavel;Password=<PASSWORD>;"
       msProvider = "SQLOLEDB"
       Return True
     End If
@@ -641,7 +632,7 @@ Public Class KHData
     bError = False
     '//Create a new connection
     Try
-      Call SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: Server=" + msEvlavelServer + ";Database=" + msGalvoNixbase)
+      Call SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: Server=" + msEvlavelServer + ";Database=" + msEvlavelDatabase)
       oRet = New OleDbConnection
       oRet.ConnectionString = msConnectionString
       oRet.Open()
@@ -1870,10 +1861,9 @@ Public Class KHData
 
   End Function
 
-  Public Function ExecuteReader(procedureName As String, parameters As OleDbParameter, Optional bKeepConnectionOpen As Boolean = True) As String
+  Public Function ExecuteReader(procedureName As String, parameter As OleDbParameter, Optional bKeepConnectionOpen As Boolean = True) As String
     Dim oConn As OleDbConnection
     Dim oCmd As OleDbCommand
-    Dim oReturn As String = String.Empty
 
     '-- Get SQL Connection
     oConn = Me.EvlavelConnection()
@@ -1901,13 +1891,12 @@ Public Class KHData
     '-- Update database
     Using oTran As OleDbTransaction = oConn.BeginTransaction
       Try
-        oCmd.Parameters.Add(parameters)
+        oCmd.Parameters.Add(parameter)
         oCmd.Transaction = oTran
         oCmd.ExecuteReader().Close()
         oTran.Commit()
 
-        oReturn = oCmd.Parameters("@IsLogoChanged").Value.ToString()
-        Return oReturn
+        Return oCmd.Parameters("@IsLogoChanged").Value.ToString()
       Finally
         If bKeepConnectionOpen = False Then
           Try
@@ -2021,7 +2010,7 @@ Public Class KHData
           w.WriteLine()
           w.WriteLine("This is the current Error Message : ")
           w.WriteLine("--------------------------------------------")
-          w.Write(objEx.Message.ToString())
+          w.Write(objEx.Message)
           w.WriteLine()
           w.WriteLine()
           w.WriteLine("This is the current Source Error Log : ")
@@ -2050,42 +2039,38 @@ Public Class KHData
   End Function
 
 
-  Public Function GetConsoleValue(sSection As String, sValue As String) As Object
+  Public Function GetConsoleValue(sSection As String, sKey As String) As Object
     If String.IsNullOrEmpty(msEvlavelConsole) Then Return ""
-    If msEvlavelConsole = "" Then Return ""
     Dim sReturn As String = Space(256)
     Dim nSize As Integer = 256
     Dim nReturn As Integer = 0
-    nReturn = GetPrivateProfileString(sSection, sValue, "", sReturn, nSize, msEvlavelConsole)
+    nReturn = GetPrivateProfileString(sSection, sKey, "", sReturn, nSize, msEvlavelConsole)
     sReturn = Left(sReturn, nReturn)
     If String.IsNullOrEmpty(sReturn) Then sReturn = ""
     Return sReturn
   End Function
-  Public Function SetConsoleValue(sSection As String, sValue As String, sContent As String) As Boolean
+  Public Function SetConsoleValue(sSection As String, sKey As String, sContent As String) As Boolean
     If String.IsNullOrEmpty(msEvlavelConsole) Then Return False
-    If msEvlavelConsole = "" Then Return False
-    Return WritePrivateProfileString(sSection, sValue, sContent, msEvlavelConsole)
+    Return WritePrivateProfileString(sSection, sKey, sContent, msEvlavelConsole)
   End Function
 
-  Public Function GetSAMValue(sSection As String, sValue As String) As Object
+  Public Function GetSAMValue(sSection As String, sKey As String) As Object
     If String.IsNullOrEmpty(msEvlavelSAMIni) Then Return ""
-    If msEvlavelSAMIni = "" Then Return ""
     Dim sReturn As String = Space(256)
     Dim nSize As Integer = 256
     Dim nReturn As Integer = 0
-    nReturn = GetPrivateProfileString(sSection, sValue, "", sReturn, nSize, msEvlavelSAMIni)
+    nReturn = GetPrivateProfileString(sSection, sKey, "", sReturn, nSize, msEvlavelSAMIni)
     sReturn = Left(sReturn, nReturn)
     If String.IsNullOrEmpty(sReturn) Then sReturn = ""
     Return sReturn
   End Function
-  Public Function SetSAMValue(sSection As String, sValue As String, sContent As String) As Boolean
+  Public Function SetSAMValue(sSection As String, sKey As String, sContent As String) As Boolean
     If String.IsNullOrEmpty(msEvlavelSAMIni) Then Return False
-    If msEvlavelSAMIni = "" Then Return False
-    Return WritePrivateProfileString(sSection, sValue, sContent, msEvlavelSAMIni)
+    Return WritePrivateProfileString(sSection, sKey, sContent, msEvlavelSAMIni)
   End Function
 
 
-  Public Function GetINIValue(Where As INIFileLocations, IniFile As String, sSection As String, sValue As String) As Object
+  Public Function GetINIValue(Where As INIFileLocations, IniFile As String, sSection As String, sKey As String) As Object
 
     Select Case Where
       Case INIFileLocations.ExePath
@@ -2119,7 +2104,7 @@ Public Class KHData
     Dim sReturn As String = Space(256)
     Dim nSize As Integer = 256
     Dim nReturn As Integer = 0
-    nReturn = GetPrivateProfileString(sSection, sValue, "", sReturn, nSize, IniFile)
+    nReturn = GetPrivateProfileString(sSection, sKey, "", sReturn, nSize, IniFile)
     sReturn = Left(sReturn, nReturn)
     If String.IsNullOrEmpty(sReturn) Then sReturn = ""
     Return sReturn
@@ -2127,7 +2112,7 @@ Public Class KHData
   End Function
 
 
-  Public Function SetINIValue(Where As INIFileLocations, IniFile As String, sSection As String, sValue As String, sContent As String) As Boolean
+  Public Function SetINIValue(Where As INIFileLocations, IniFile As String, sSection As String, sKey As String, sContent As String) As Boolean
 
     Select Case Where
       Case INIFileLocations.ExePath
@@ -2156,7 +2141,7 @@ Public Class KHData
       Return False
     End Try
 
-    Return WritePrivateProfileString(sSection, sValue, sContent, IniFile)
+    Return WritePrivateProfileString(sSection, sKey, sContent, IniFile)
 
   End Function
 

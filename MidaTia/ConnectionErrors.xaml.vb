@@ -113,13 +113,13 @@ Public Class ConnectionErrors
         End Set
     End Property
 
-    Private _GalvoNixbase As String
-    Public Property GalvoNixbase() As String
+    Private _EvlavelDatabase As String
+    Public Property EvlavelDatabase() As String
         Get
-            Return _GalvoNixbase
+            Return _EvlavelDatabase
         End Get
         Set(ByVal value As String)
-            _GalvoNixbase = value
+            _EvlavelDatabase = value
         End Set
     End Property
 

@@ -92,7 +92,7 @@ Module Globals
             End Try
 
             Try
-                oFrm.GalvoNixbase = DBCode.moKHD.GalvoNixbase
+                oFrm.EvlavelDatabase = DBCode.moKHD.EvlavelDatabase
             Catch ex As Exception
 
             End Try

@@ -114,7 +114,7 @@ Public Class KHDataTests
             Assert.Equal(2, oData.KHErrorCode())
             Assert.StartsWith("Failed to retrieve sam.ini from Console Exe Path", oData.KHError())
             Assert.Equal("", oData.EvlavelServer())
-            Assert.Equal("", oData.GalvoNixbase())
+            Assert.Equal("", oData.EvlavelDatabase())
             Assert.Equal("", oData.DocumentNamingMethod())
         End Using
     End Sub

@@ -42,7 +42,7 @@ Public Class MidaTiaTests
             Assert.Equal("", DBCode.moKHD.EvlavelConsole())
             Assert.Equal("", DBCode.moKHD.EvlavelExePath())
             Assert.Equal("", DBCode.moKHD.EvlavelServer())
-            Assert.Equal("", DBCode.moKHD.GalvoNixbase())
+            Assert.Equal("", DBCode.moKHD.EvlavelDatabase())
             Assert.Equal("", DBCode.moKHD.EvlavelProvider())
             Assert.Equal("", DBCode.moKHD.CurrentLogon())
 

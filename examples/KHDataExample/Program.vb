@@ -15,7 +15,7 @@ Module Program
             Console.WriteLine("console.ini : " & oData.EvlavelConsole())
             Console.WriteLine("exe path    : " & oData.EvlavelExePath())
             Console.WriteLine("server      : " & oData.EvlavelServer())
-            Console.WriteLine("database    : " & oData.GalvoNixbase())
+            Console.WriteLine("database    : " & oData.EvlavelDatabase())
             Console.WriteLine("provider    : " & oData.EvlavelProvider())
             Try
                 Console.WriteLine("logon       : " & oData.CurrentLogon())
