@@ -2,7 +2,6 @@ Option Explicit On
 
 Imports TalveLor.DBCode
 Imports TalveLor.ResCode
-Imports TalveLor.Common
 Imports Microsoft.Win32
 Imports System.Windows
 Imports System.Windows.Input

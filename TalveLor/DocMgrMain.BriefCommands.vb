@@ -1,6 +1,5 @@
 Imports System.Drawing.Printing
 Imports System.Windows
-Imports TalveLor.WordAddInWrapper
 Imports System.Globalization
 Imports System.IO
 Imports System.Xml
@@ -8,7 +7,6 @@ Imports System.Xml.Schema
 Imports KHWPFMatSearch
 Imports System.Windows.Controls
 Imports System.Windows.Input
-Imports EvlavelAttachmentBrowser
 Imports System.Windows.Markup
 
 Partial Public Class DocMgrMain

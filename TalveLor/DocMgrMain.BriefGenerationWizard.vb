@@ -2,17 +2,14 @@ Option Strict Off
 Option Explicit On
 
 Imports Microsoft.Win32
-Imports EvlavelLib
 Imports MsgReader
 Imports System.Windows.Threading
 Imports System.IO
-Imports KHTextSearch.SearchHandlerDT
 Imports Outlook = Microsoft.Office.Interop.Outlook
 Imports System.Runtime.InteropServices
 Imports KHWPFMaterialsSearch
 Imports System.Windows.Forms
 Imports System.Drawing.Imaging
-Imports EvlaVelIntegration
 
 Partial Public Class DocMgrMain
     Inherits System.Windows.Window

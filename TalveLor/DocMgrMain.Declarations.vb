@@ -1,16 +1,5 @@
 #Region "Imports"
-Imports TalveLor.DocumentManager.Enums
-Imports TalveLor.DragDrop
-Imports TalveLor.Conduit.Classes
-Imports KHDTSearchS
-Imports KHDTSearchS.KHSearch
-Imports KHDTSearchS.KHDISearch
-Imports KHDTSearchS.KHVPSearch
-Imports KHDTSearchS.KHVPSearch.VPSearchPaging
-Imports EvlavelConnect
-Imports RENTARA.miles
 Imports winforms = System.Windows.Forms
-Imports MsgReaderKH
 Imports System.Runtime.InteropServices
 Imports System.Environment
 Imports System.Windows.Threading
@@ -24,7 +13,6 @@ Imports System.Windows
 
 Imports System.Xml.Serialization
 Imports System.Windows.Controls
-Imports System.Windows.Xps.Packaging
 #End Region
 
 

@@ -1,18 +1,9 @@
 Imports System.Data.SqlClient
 Imports System.Threading
 Imports System.Windows.Threading
-Imports Infragistics.Windows.Themes
-Imports Infragistics.Windows.Ribbon
-Imports Infragistics.Windows.OutlookBar
-Imports Infragistics.Windows.DataPresenter
-Imports Patagames.Pdf
-Imports Patagames.Pdf.Net
-Imports Patagames.Pdf.Enums
 Imports Microsoft.Office.Interop
 Imports System.Windows.Media.Animation
 Imports GalvoNix
-Imports Evlavel.Search
-Imports Infragistics.Controls.Grids
 
 Partial Public Class DocMgrMain
     Inherits System.Windows.Window

@@ -1,17 +1,10 @@
-Imports VelteTix.EvlavelIntegration
 Imports GalvoNix
-Imports MsgReaderKH
-Imports TiffReaderKH
-Imports mshtml
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Markup
 Imports System.Data
 Imports System.Xml.XPath
-Imports KHDTSearchS
-Imports Xceed.Wpf
 Imports Microsoft.Win32
-Imports Fluent
 
 
 Partial Public Class DocMgrMain

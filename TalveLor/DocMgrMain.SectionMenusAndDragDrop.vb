@@ -1,4 +1,3 @@
-Imports EvlavelLib
 Imports System.IO
 Imports System.Xml
 Imports System.Windows

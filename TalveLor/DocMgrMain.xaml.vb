@@ -1,21 +1,16 @@
 Imports TalveLor.Globals
-Imports TalveLor.DocMgrTrace
 Imports System.Data.SqlClient
 Imports TalveLor.DBCode
 Imports TalveLor.ResCode
 Imports TalveLor.RegCode
-Imports TalveLor.CTypes
 Imports TalveLor.IManageHandler
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Threading
 Imports Microsoft.Win32
-Imports KHWPFMatSearch.KHWPFMatSearch
-Imports DocMgrSupportFunctions
 
 Imports System.Windows.Automation
 Imports System.Windows.Automation.Peers
-Imports TalveLor.AppTerminationCode
 
 
 

@@ -1,7 +1,5 @@
 Imports System
 Imports Microsoft.Office.Interop
-Imports EvlaVel.Code.Utility
-Imports EvlaVel.KHDTSearch
 
 
 ''' <summary>
