@@ -2,7 +2,7 @@ Imports System.Windows.Input
 
 Public Class BriefTemplateMaintenance
 
-    Private mnLastHeaderLeftButtonUp As Long
+    Private mnLastHeaderLeftButtonDown As Long
     Private gbHeaderDoubleClicked As Boolean
 
     Private _Cancelled As Boolean
@@ -28,19 +28,19 @@ Public Class BriefTemplateMaintenance
 
             ' If the clock went backwards, the difference would be negative and would always count
             ' as a double click, so only the new time is recorded.
-            If lnNow < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnNow
+            If lnNow < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnNow
                 Exit Sub
             End If
 
             ' Presses less than 200 ms apart (2,000,000 ticks at 10,000 ticks per ms) count as a
             ' double click. The stored time is that of the last left press and is shared with
             ' lblHeader, so one press on each within that gap also counts.
-            If lnNow - mnLastHeaderLeftButtonUp < (200 * TimeSpan.TicksPerMillisecond) Then
+            If lnNow - mnLastHeaderLeftButtonDown < (200 * TimeSpan.TicksPerMillisecond) Then
                 lbDoubleClick = True
             End If
 
-            mnLastHeaderLeftButtonUp = lnNow
+            mnLastHeaderLeftButtonDown = lnNow
             If lbDoubleClick = False Then
                 ' DragMove is only valid while the left button is down, hence the check above. A
                 ' double click skips it so FormHeader_MouseUp can toggle the size.
@@ -59,16 +59,16 @@ Public Class BriefTemplateMaintenance
         If e.LeftButton = MouseButtonState.Pressed Then
             lnNow = Now.Ticks
 
-            If lnNow < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnNow
+            If lnNow < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnNow
                 Exit Sub
             End If
 
-            If lnNow - mnLastHeaderLeftButtonUp < (200 * TimeSpan.TicksPerMillisecond) Then
+            If lnNow - mnLastHeaderLeftButtonDown < (200 * TimeSpan.TicksPerMillisecond) Then
                 lbDoubleClick = True
             End If
 
-            mnLastHeaderLeftButtonUp = lnNow
+            mnLastHeaderLeftButtonDown = lnNow
             If lbDoubleClick = False Then
                 Me.DragMove()
             Else

@@ -9,7 +9,7 @@ Imports System.Windows.Input
 
 Public Class CreateBriefTemplate
     ' Private to this form only
-    Dim mnLastHeaderLeftButtonUp As Long    ' Ticks on header down when Left button is up.
+    Dim mnLastHeaderLeftButtonDown As Long    ' Ticks of the last left press on the header.
     Dim gbHeaderDoubleClicked As Boolean    ' Set to remember that the current left button down was the 2nd click of a double click.
 
     Public Property Cancelled As Boolean
@@ -31,13 +31,13 @@ Public Class CreateBriefTemplate
 
             lnThisClick = Now.Ticks
 
-            If lnThisClick < mnLastHeaderLeftButtonUp Then
+            If lnThisClick < mnLastHeaderLeftButtonDown Then
                 ' The value wrapped, so just reset and treat as single click
-                mnLastHeaderLeftButtonUp = lnThisClick
+                mnLastHeaderLeftButtonDown = lnThisClick
                 Exit Sub
             End If
 
-            lnDoubleClick = lnThisClick - mnLastHeaderLeftButtonUp
+            lnDoubleClick = lnThisClick - mnLastHeaderLeftButtonDown
             '  10000000 ticks in a second
             '   2000000 ticks in 0.2 seconds
             '    100000 ticks in 0.01 seconds
@@ -45,7 +45,7 @@ Public Class CreateBriefTemplate
             If lnDoubleClick < 2000000 Then  ' ie Double click happened in less than 0.2 second
                 lnDoubleClickFound = True
             End If
-            mnLastHeaderLeftButtonUp = lnThisClick
+            mnLastHeaderLeftButtonDown = lnThisClick
 
             If lnDoubleClickFound = False Then
 
@@ -75,13 +75,13 @@ Public Class CreateBriefTemplate
 
             lnThisClick = Now.Ticks
 
-            If lnThisClick < mnLastHeaderLeftButtonUp Then
+            If lnThisClick < mnLastHeaderLeftButtonDown Then
                 ' The value wrapped, so just reset and treat as single click
-                mnLastHeaderLeftButtonUp = lnThisClick
+                mnLastHeaderLeftButtonDown = lnThisClick
                 Exit Sub
             End If
 
-            lnDoubleClick = lnThisClick - mnLastHeaderLeftButtonUp
+            lnDoubleClick = lnThisClick - mnLastHeaderLeftButtonDown
             '  10000000 ticks in a second
             '   2000000 ticks in 0.2 seconds
             '    100000 ticks in 0.01 seconds
@@ -89,7 +89,7 @@ Public Class CreateBriefTemplate
             If lnDoubleClick < 2000000 Then  ' ie Double click happened in less than 0.2 second
                 lnDoubleClickFound = True
             End If
-            mnLastHeaderLeftButtonUp = lnThisClick
+            mnLastHeaderLeftButtonDown = lnThisClick
 
             If lnDoubleClickFound = False Then
 

@@ -628,7 +628,7 @@ Partial Public Class DocMgrMain
         End If
 
         moCurrentSection = Nothing
-        moCurrentSection2 = Nothing
+        moCurrentSectionItem = Nothing
         moCurrentSectionSelection = Nothing
 
     End Sub

@@ -255,8 +255,8 @@ Partial Public Class DocMgrMain
       oSection = TryCast(moCurrentSection.DataContext, BriefSectionItem)
     End If
 
-    If moCurrentSection2 IsNot Nothing Then
-      oSection = moCurrentSection2
+    If moCurrentSectionItem IsNot Nothing Then
+      oSection = moCurrentSectionItem
     End If
 
     If oSection Is Nothing Then

@@ -82,7 +82,7 @@ Partial Public Class DocMgrMain
             ' Clears the section references so nothing points at sections of a previously shown
             ' brief.
             moCurrentSection = Nothing
-            moCurrentSection2 = Nothing
+            moCurrentSectionItem = Nothing
             moCurrentSectionSelection = Nothing
 
             lblBMBriefName.Content = oBriefInfo.TITLE

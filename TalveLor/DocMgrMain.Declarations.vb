@@ -58,7 +58,7 @@ Partial Public Class DocMgrMain
 #End Region
 
 #Region "Declarations"
-    Private mnLastHeaderLeftButtonUp As Long
+    Private mnLastHeaderLeftButtonDown As Long
     Private gbHeaderDoubleClicked As Boolean
 
     'handler for current matter

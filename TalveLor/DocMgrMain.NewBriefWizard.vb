@@ -16,7 +16,7 @@ Partial Public Class DocMgrMain
 
     Private Sub btngBriefMaintenanceCancel_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btngBriefMaintenanceCancel.Click
         moCurrentSection = Nothing
-        moCurrentSection2 = Nothing
+        moCurrentSectionItem = Nothing
         moCurrentSectionSelection = Nothing
         BackToFirstGrid()
     End Sub

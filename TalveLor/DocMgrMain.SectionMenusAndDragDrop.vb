@@ -179,7 +179,7 @@ Partial Public Class DocMgrMain
         KillMyTimers(True)
 
         moCurrentSection = Nothing
-        moCurrentSection2 = Nothing
+        moCurrentSectionItem = Nothing
 
         Dim oListView As ListView = TryCast(sender, ListView)
         If oListView Is Nothing Then Exit Sub
@@ -295,7 +295,7 @@ Partial Public Class DocMgrMain
         ob = lvBriefs.SelectedItem
 
         moCurrentSection = Nothing
-        moCurrentSection2 = Nothing
+        moCurrentSectionItem = Nothing
 
         oListView = TryCast(sender, ListView)
         If oListView Is Nothing Then Exit Sub
@@ -330,8 +330,8 @@ Partial Public Class DocMgrMain
             Exit Sub
         End If
 
-        moCurrentSection2 = TryCast(oListView.SelectedItem, BriefSectionItem)
-        If moCurrentSection2 IsNot Nothing Then
+        moCurrentSectionItem = TryCast(oListView.SelectedItem, BriefSectionItem)
+        If moCurrentSectionItem IsNot Nothing Then
             moCurrentSection = Nothing
         End If
 
@@ -342,7 +342,7 @@ Partial Public Class DocMgrMain
         Else 'disable target section
             Dim oDoc As BriefDocInfo = moCurrentSectionSelection.Item(0)
 
-            If oDoc.SectionID = moCurrentSection2.SectionID Then
+            If oDoc.SectionID = moCurrentSectionItem.SectionID Then
                 oMenuCopy.IsEnabled = False
             Else
                 oMenuCopy.IsEnabled = True
@@ -350,7 +350,7 @@ Partial Public Class DocMgrMain
 
         End If
 
-        If moCurrentSection2.SectionID = 0 Then
+        If moCurrentSectionItem.SectionID = 0 Then
             oMenuMove.IsEnabled = False
             oMenuInsert.IsEnabled = False
         Else

@@ -528,7 +528,7 @@ Partial Public Class DocMgrMain
         End If
         'Begin fullscreen for briefs
         moCurrentSection = Nothing
-        moCurrentSection2 = Nothing
+        moCurrentSectionItem = Nothing
         moCurrentSectionSelection = Nothing
         ' Hide every document and brief panel first, so that only the one chosen below, either the
         ' list or the wizard, ends up visible.

@@ -6,7 +6,7 @@ Partial Public Class DocMgrMain
     Inherits System.Windows.Window
 
     Private moCurrentSection As ListView
-    Private moCurrentSection2 As BriefSectionItem
+    Private moCurrentSectionItem As BriefSectionItem
     Private moCurrentSectionSelection As System.Collections.IList
 
 
@@ -317,7 +317,7 @@ Private Sub btnBriefOpen2_Click(ByVal sender As System.Object, ByVal e As System
     Private Sub BackToFirstGrid()
         'reset current section pointer as we are going back home
         moCurrentSection = Nothing
-        moCurrentSection2 = Nothing
+        moCurrentSectionItem = Nothing
         moCurrentSectionSelection = Nothing
         gBriefMaintenance.Visibility = Windows.Visibility.Hidden
         ribBriefDragDrop.Visibility = Windows.Visibility.Collapsed

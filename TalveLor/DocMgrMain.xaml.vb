@@ -239,7 +239,7 @@ Partial Public Class DocMgrMain
         lvBriefMaintenance_col.Width = lvBriefMaintenance.ActualWidth - 10
 
         moCurrentSection = Nothing
-        moCurrentSection2 = Nothing
+        moCurrentSectionItem = Nothing
         moCurrentSectionSelection = Nothing
         gBriefMaintenance.Visibility = Visibility.Collapsed
         ribBriefDragDrop.Visibility = Visibility.Hidden
@@ -291,19 +291,19 @@ Partial Public Class DocMgrMain
             Dim nNowTicks As Long = Now.Ticks
             ' If the clock has gone backwards since the last press, only the timestamp is reset,
             ' so a negative gap can never be read as a double click.
-            If nNowTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = nNowTicks
+            If nNowTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = nNowTicks
                 Exit Sub
             End If
 
             Dim bDoubleClick As Boolean
             ' Ticks are 100 ns, so 2000000 ticks is 0.2 s: a second press on the header within 0.2
             ' s counts as a double click.
-            If nNowTicks - mnLastHeaderLeftButtonUp < 2000000 Then
+            If nNowTicks - mnLastHeaderLeftButtonDown < 2000000 Then
                 bDoubleClick = True
 
             End If
-            mnLastHeaderLeftButtonUp = nNowTicks
+            mnLastHeaderLeftButtonDown = nNowTicks
             If bDoubleClick = False Then
                 ' DragMove is only valid while the left button is down, hence the button check
                 ' above.
@@ -322,19 +322,19 @@ Partial Public Class DocMgrMain
         gbHeaderDoubleClicked = False
         If e.LeftButton = Windows.Input.MouseButtonState.Pressed Then
             Dim nNowTicks As Long = Now.Ticks
-            If nNowTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = nNowTicks
+            If nNowTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = nNowTicks
                 Exit Sub
             End If
 
             Dim bDoubleClick As Boolean
             ' Same 0.2 s double-click test as on the header; the shared timestamp lets a press on
             ' the header and one on this label count as a pair.
-            If nNowTicks - mnLastHeaderLeftButtonUp < 2000000 Then
+            If nNowTicks - mnLastHeaderLeftButtonDown < 2000000 Then
                 bDoubleClick = True
 
             End If
-            mnLastHeaderLeftButtonUp = nNowTicks
+            mnLastHeaderLeftButtonDown = nNowTicks
             If bDoubleClick = False Then
                 Me.DragMove()
             Else
@@ -358,18 +358,18 @@ Partial Public Class DocMgrMain
         gbHeaderDoubleClicked = False
         If e.LeftButton = Windows.Input.MouseButtonState.Pressed Then
             Dim nNowTicks As Long = Now.Ticks
-            If nNowTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = nNowTicks
+            If nNowTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = nNowTicks
                 Exit Sub
             End If
 
             Dim bDoubleClick As Boolean
             ' Same 0.2 s double-click test as on the header, sharing the same timestamp.
-            If nNowTicks - mnLastHeaderLeftButtonUp < 2000000 Then
+            If nNowTicks - mnLastHeaderLeftButtonDown < 2000000 Then
                 bDoubleClick = True
 
             End If
-            mnLastHeaderLeftButtonUp = nNowTicks
+            mnLastHeaderLeftButtonDown = nNowTicks
             If bDoubleClick = False Then
                 Me.DragMove()
             Else

@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 Public Class EditBriefInfo
 
-    Dim mnLastHeaderLeftButtonUp As Long
+    Dim mnLastHeaderLeftButtonDown As Long
     Dim gbHeaderDoubleClicked As Boolean
     Public Property Cancelled As Boolean
     Public Property oBrf As BriefInfo = Nothing
@@ -15,17 +15,17 @@ Public Class EditBriefInfo
 
             Dim lTicks As Long
             lTicks = Now.Ticks
-            If lTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lTicks
+            If lTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lTicks
                 Exit Sub
             End If
 
             Dim bIsDoubleClick As Boolean = False
 
-            If lTicks - mnLastHeaderLeftButtonUp < 2000000 Then
+            If lTicks - mnLastHeaderLeftButtonDown < 2000000 Then
                 bIsDoubleClick = True
             End If
-            mnLastHeaderLeftButtonUp = lTicks
+            mnLastHeaderLeftButtonDown = lTicks
 
 
             If bIsDoubleClick = False Then
@@ -45,17 +45,17 @@ Public Class EditBriefInfo
 
             Dim lTicks As Long
             lTicks = Now.Ticks
-            If lTicks < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lTicks
+            If lTicks < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lTicks
                 Exit Sub
             End If
 
             Dim bIsDoubleClick As Boolean = False
 
-            If lTicks - mnLastHeaderLeftButtonUp < 2000000 Then
+            If lTicks - mnLastHeaderLeftButtonDown < 2000000 Then
                 bIsDoubleClick = True
             End If
-            mnLastHeaderLeftButtonUp = lTicks
+            mnLastHeaderLeftButtonDown = lTicks
 
 
             If bIsDoubleClick = False Then

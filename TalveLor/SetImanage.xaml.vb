@@ -3,7 +3,7 @@ Imports VelvatixEvlavelIntegration
 
 Public Class SetImanage
 
-    Private mnLastHeaderLeftButtonUp As Long
+    Private mnLastHeaderLeftButtonDown As Long
     Private gbHeaderDoubleClicked As Boolean
 
     Private _Cancelled As Boolean
@@ -53,13 +53,13 @@ Public Class SetImanage
             Dim lbLeftButtonDoubleClick As Boolean
 
             lnTimeNow = Now.Ticks
-            If lnTimeNow < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnTimeNow
+            If lnTimeNow < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnTimeNow
                 Exit Sub
-            ElseIf lnTimeNow - mnLastHeaderLeftButtonUp < 2000000 Then 'pressing faster than 200ms, ignore
+            ElseIf lnTimeNow - mnLastHeaderLeftButtonDown < 2000000 Then 'pressing faster than 200ms, ignore
                 lbLeftButtonDoubleClick = True
             End If
-            mnLastHeaderLeftButtonUp = lnTimeNow
+            mnLastHeaderLeftButtonDown = lnTimeNow
             If Not lbLeftButtonDoubleClick Then
                 DragMove()
             Else
@@ -75,13 +75,13 @@ Public Class SetImanage
             Dim lbLeftButtonDoubleClick As Boolean
 
             lnTimeNow = Now.Ticks
-            If lnTimeNow < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnTimeNow
+            If lnTimeNow < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnTimeNow
                 Exit Sub
-            ElseIf lnTimeNow - mnLastHeaderLeftButtonUp < 2000000 Then 'pressing faster than 200ms, ignore
+            ElseIf lnTimeNow - mnLastHeaderLeftButtonDown < 2000000 Then 'pressing faster than 200ms, ignore
                 lbLeftButtonDoubleClick = True
             End If
-            mnLastHeaderLeftButtonUp = lnTimeNow
+            mnLastHeaderLeftButtonDown = lnTimeNow
             If Not lbLeftButtonDoubleClick Then
                 DragMove()
             Else

@@ -8,7 +8,7 @@ Partial Public Class SkinSelector
     ''' Tick time of the last left press on FormHeader or lblHeader. Both share it, so a press on
     ''' one and then the other also counts as a double click.
     ''' </summary>
-    Private mnLastHeaderLeftButtonUp As Long
+    Private mnLastHeaderLeftButtonDown As Long
     Private gbHeaderDoubleClicked As Boolean
     Public Property Cancelled As Boolean = False
     Private Sub FormHeader_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles FormHeader.MouseDown
@@ -20,16 +20,16 @@ Partial Public Class SkinSelector
             Dim lnNow As Long = Now.Ticks
             ' The clock went backwards, so the gap cannot be measured. The press is recorded and
             ' no drag happens.
-            If lnNow < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnNow
+            If lnNow < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnNow
                 Return
             End If
             Dim lbDoubleClick As Boolean
             ' 2000000 ticks of 100 ns each is 0.2 seconds between presses.
-            If lnNow - mnLastHeaderLeftButtonUp < 2000000 Then
+            If lnNow - mnLastHeaderLeftButtonDown < 2000000 Then
                 lbDoubleClick = True
             End If
-            mnLastHeaderLeftButtonUp = lnNow
+            mnLastHeaderLeftButtonDown = lnNow
             If lbDoubleClick = False Then
                 ' DragMove needs the left button still down, which the check above guarantees.
                 Me.DragMove()
@@ -48,15 +48,15 @@ Partial Public Class SkinSelector
         If e.LeftButton = MouseButtonState.Pressed Then
             'check for double click
             Dim lnNow As Long = Now.Ticks
-            If lnNow < mnLastHeaderLeftButtonUp Then
-                mnLastHeaderLeftButtonUp = lnNow
+            If lnNow < mnLastHeaderLeftButtonDown Then
+                mnLastHeaderLeftButtonDown = lnNow
                 Return
             End If
             Dim lbDoubleClick As Boolean
-            If lnNow - mnLastHeaderLeftButtonUp < 2000000 Then
+            If lnNow - mnLastHeaderLeftButtonDown < 2000000 Then
                 lbDoubleClick = True
             End If
-            mnLastHeaderLeftButtonUp = lnNow
+            mnLastHeaderLeftButtonDown = lnNow
             If lbDoubleClick = False Then
                 Me.DragMove()
             Else
