@@ -117,8 +117,6 @@ Friend Class DBCode
 
         Catch ex As Exception
             Throw
-        Finally
-
         End Try
 
     End Function
@@ -133,10 +131,8 @@ Friend Class DBCode
     ''' a failed command.
     ''' </summary>
     Public Shared Function ExecuteQuery(ByVal sql As String) As Boolean
-        Dim semaphoreSlim As New System.Threading.SemaphoreSlim(1, 1)
         Dim fSuccess As Boolean
 
-        semaphoreSlim.Wait()
         Try
 
             If OpenDBConnection() = True Then
@@ -158,10 +154,8 @@ Friend Class DBCode
     ''' Like ExecuteQuery, but the connection stays open afterwards.
     ''' </summary>
     Public Shared Function ExecuteQueryStayConnected(ByVal sql As String) As Boolean
-        Dim semaphoreSlim As New System.Threading.SemaphoreSlim(1, 1)
         Dim fSuccess As Boolean
 
-        semaphoreSlim.Wait()
         Try
 
             If OpenDBConnection() = True Then
