@@ -208,9 +208,6 @@ Partial Public Class DocMgrMain
         pbCopyDocsSection.Maximum = colSect.Count
         Dim sDocPath As String
 
-        ' determine how many documents ALL sections combined contain so we can more accurately estimate
-        ' how many pages there will be.
-
         ' Start cycling through the documents and copy them to Local storage in the brief section subfolders.  Also
         ' prior to copying a particular document, run it through final preprocessing steps.
         For Each oItem In colSect
@@ -762,7 +759,7 @@ Partial Public Class DocMgrMain
         ' Word is closed whatever happened, without saving: what is wanted is saved already. Any Word
         ' still running, or hung after a failed step, is then ended.
         Try
-            If moBriefTempDoc Is Nothing = False Then
+            If moBriefTempDoc IsNot Nothing Then
                 moBriefTempDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(moBriefTempDoc)
             End If
@@ -770,7 +767,7 @@ Partial Public Class DocMgrMain
         End Try
         moBriefTempDoc = Nothing
         Try
-            If moBriefApp Is Nothing = False Then
+            If moBriefApp IsNot Nothing Then
                 moBriefApp.Quit(Word.WdSaveOptions.wdDoNotSaveChanges)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(moBriefApp)
             End If
@@ -798,7 +795,7 @@ Partial Public Class DocMgrMain
     ' Regenerates Word App for a scenario in which we need to revert due to processing error
     Private Function ReopenBriefDocument() As Boolean
 
-        If moBriefTempDoc Is Nothing = False Then
+        If moBriefTempDoc IsNot Nothing Then
             Try
                 moBriefTempDoc.Close(Word.WdSaveOptions.wdDoNotSaveChanges, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
                 Try
@@ -810,7 +807,7 @@ Partial Public Class DocMgrMain
                 moBriefTempDoc = Nothing
             End Try
         End If
-        If moBriefApp Is Nothing = False Then
+        If moBriefApp IsNot Nothing Then
             Try
                 moBriefApp.Quit(Word.WdSaveOptions.wdDoNotSaveChanges, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
                 Try
@@ -833,7 +830,7 @@ Partial Public Class DocMgrMain
             moBriefTempDoc = moBriefApp.Documents.Open(msBriefTempFolder & "Brief.doc")
         Catch ex As Exception
         End Try
-        If moBriefTempDoc Is Nothing = True Then
+        If moBriefTempDoc Is Nothing Then
             Try
                 moBriefTempDoc = moBriefApp.Documents.Add()
                 ' Saved as a Word 97-2003 document to match the "Brief.doc" name that the finish
@@ -844,7 +841,7 @@ Partial Public Class DocMgrMain
             End Try
         End If
 
-        Return (moBriefTempDoc Is Nothing = False)
+        Return moBriefTempDoc IsNot Nothing
 
     End Function
 

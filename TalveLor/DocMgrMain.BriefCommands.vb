@@ -174,10 +174,6 @@ Partial Public Class DocMgrMain
         moBriefDocumentDate.ContextMenu.IsOpen = True
      End Sub
 
-    Private Sub DocumentDateSelected(sender As Object, e As MouseButtonEventArgs)
-
-    End Sub
-
     Private Sub DocumentDateChanged(sender As Object, e As SelectionChangedEventArgs)
 
     End Sub
@@ -185,7 +181,6 @@ Partial Public Class DocMgrMain
     Private Sub DocumentDateLostFocus(sender As Object, e As RoutedEventArgs)
         Dim oFocus As Object
         Dim oDayButton As System.Windows.Controls.Primitives.CalendarDayButton
-        Dim oButton As Button
 
         oFocus = Keyboard.FocusedElement
 
@@ -193,12 +188,6 @@ Partial Public Class DocMgrMain
         If Not oDayButton Is Nothing Then
             ' If we have selected a date then so be it
             Exit Sub
-        End If
-        oButton = TryCast(oFocus, Button)
-
-        If Not oButton Is Nothing Then
-            If oButton.Name = "DocumentDateOkButton" Then
-            End If
         End If
 
     End Sub

@@ -27,12 +27,6 @@ Partial Public Class DocMgrMain
         End If
         If Right(sMirror, 1) <> "\" Then sMirror += "\"
         Dim sTemp As String = Path.GetTempPath()
-        Dim sFilename As String = ""
-        Try
-            sFilename = sOriginal.Substring(sOriginal.LastIndexOf("\") + 1)
-        Catch ex As Exception
-
-        End Try
         ' GetTempPath normally ends with "\", so the separator is added only when missing. This
         ' keeps "...\Temp\" + guid from becoming "...\Temp\\guid" or "...\Tempguid".
         If Right(sTemp, 1) <> "\" Then sTemp += "\"
@@ -69,10 +63,8 @@ Partial Public Class DocMgrMain
 
         Dim bAllCopied As Boolean = True
 
-        Dim nPgCount As Integer = 0
         Dim sFile As String
         For Each sFile In asFiles
-            nPgCount += 1
 
             ' After the first failed copy the remaining pages are skipped. File.Copy does not
             ' overwrite, so a page that already exists in the mirror counts as a failure.
@@ -135,11 +127,9 @@ Partial Public Class DocMgrMain
                         If Not String.IsNullOrEmpty(oDoc.IMDocID) Then
                             oDoc.MirrorOriginal = IManageHandler.GetIMDocument(oDoc.IMDocID, msTempFolder)
                             oDoc.MirrorUpToDate = False
-                            oDoc.MirrorRegenerate = True
                         Else
                             oDoc.MirrorOriginal = oDoc.FileLocation
                             oDoc.MirrorUpToDate = False
-                            oDoc.MirrorRegenerate = True
                         End If
                     End If
                     ' Only documents being regenerated decide which settings apply. Image and PDF
@@ -321,8 +311,8 @@ Partial Public Class DocMgrMain
         Dim nOutputPageNumbering As Integer = 2
         Dim bIncludeTotals As Boolean = True
         Dim bFontBold As Boolean = False
-        Dim cNoFooter As Boolean = False
-        Dim cLeftAlignTOC As Boolean = False
+        Dim bNoFooter As Boolean = False
+        Dim bLeftAlignTOC As Boolean = False
 
         For Each oSectionItem As BriefSectionItem In ltBSI
             BriefDocSorting.colDocuments = oSectionItem.SectionDocuments
@@ -421,7 +411,7 @@ Partial Public Class DocMgrMain
 
         Try
             If oRegKey.GetValue("OutputNoFooter", "False").ToString = "True" Then
-                cNoFooter = True
+                bNoFooter = True
             End If
         Catch ex As Exception
 
@@ -429,7 +419,7 @@ Partial Public Class DocMgrMain
 
         Try
             If oRegKey.GetValue("LeftAlignTOC", "False").ToString = "True" Then
-                cLeftAlignTOC = True
+                bLeftAlignTOC = True
             End If
         Catch ex As Exception
 
@@ -455,8 +445,8 @@ Partial Public Class DocMgrMain
         cboOutputPageNumbering.SelectedIndex = nOutputPageNumbering
         chkOutputPageTotals.IsChecked = bIncludeTotals
         chkOutputFooterBold.IsChecked = bFontBold
-        chkOutputNoFooter.IsChecked = cNoFooter
-        chkOutputLeftAlignTOC.IsChecked = cLeftAlignTOC
+        chkOutputNoFooter.IsChecked = bNoFooter
+        chkOutputLeftAlignTOC.IsChecked = bLeftAlignTOC
         BGenProcessDocs.Visibility = Windows.Visibility.Hidden
         BGenOutputSettings.Visibility = Windows.Visibility.Visible
     End Sub

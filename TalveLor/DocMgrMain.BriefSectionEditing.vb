@@ -361,7 +361,7 @@ Partial Public Class DocMgrMain
     xmlDoc.AppendChild(xmlDocs)
 
     xmlAttr = xmlDoc.CreateAttribute("tosection")
-    xmlAttr.Value = CStr(0)
+    xmlAttr.Value = "0"
     xmlDocs.Attributes.Append(xmlAttr)
 
     xmlAttr = xmlDoc.CreateAttribute("briefid")
@@ -585,8 +585,6 @@ Partial Public Class DocMgrMain
 
     Select Case e.Key
       Case Key.Enter
-        'Return
-      Case Key.Return
         'Return
       Case Key.Escape
         BriefOpen()

@@ -14,7 +14,7 @@ Partial Public Class DocMgrMain
     Private Sub BriefOpen(Optional ByVal nOpenSection As Integer = 0, Optional ByVal nShowDocument As Integer = 0)
         'Selected brief has been changed, display relevant items
 
-        Dim s As String
+        Dim sSQL As String
 
         If lvBriefs Is Nothing Then
             MsgBox("Can't open brief. List is not present")
@@ -137,7 +137,7 @@ Partial Public Class DocMgrMain
         'Get Brief Sections Query
 
         Try
-            s = ResCode.GetSQLStatement("GetBriefSections", msCaseCode, oBriefInfo.ID.ToString)
+            sSQL = ResCode.GetSQLStatement("GetBriefSections", msCaseCode, oBriefInfo.ID.ToString)
         Catch ex As Exception
             MsgBox("Cannot get brief sections query. An error occurred: " & vbNewLine & ex.ToString & vbNewLine & vbNewLine & ex.Message)
             Exit Sub
@@ -156,7 +156,7 @@ Partial Public Class DocMgrMain
         Dim aBriefSections As New List(Of BriefSectionItem)
 
         Try
-            oData = DBCode.GetDataSetStayConnected(s)
+            oData = DBCode.GetDataSetStayConnected(sSQL)
         Catch ex As Exception
             MsgBox("Cannot read Brief Sections. An error occurred: " & vbNewLine & ex.ToString & vbNewLine & vbNewLine & ex.Message)
             Exit Sub
@@ -236,19 +236,6 @@ Partial Public Class DocMgrMain
             Exit Sub
         End If
 
-        ' Only reached when the first table has rows.
-        If oData.Tables.Count = 0 Then
-            oData.Dispose()
-            oData = Nothing
-            Exit Sub
-        End If
-
-        If oData.Tables(0).Rows Is Nothing Then
-            oData.Dispose()
-            oData = Nothing
-            Exit Sub
-        End If
-
         Dim nLoop As Integer = 0
 
         Dim oBriefSectionItem As BriefSectionItem
@@ -312,10 +299,10 @@ Partial Public Class DocMgrMain
             Try
                 ' A failure reading one section's documents is shown. The section is still
                 ' added, keeping whatever documents were read before the error.
-                s = ResCode.GetSQLStatement("SectionDocuments", row.item("SectionID").ToString)
+                sSQL = ResCode.GetSQLStatement("SectionDocuments", row.item("SectionID").ToString)
 
                 Dim oDocuments As DataSet
-                oDocuments = DBCode.GetDataSetStayConnected(s)
+                oDocuments = DBCode.GetDataSetStayConnected(sSQL)
                 ' Within a section that has documents, the opened section offers collapse and
                 ' every other section offers expand.
                 If (oDocuments.Tables.Count > 0) AndAlso (oDocuments.Tables(0).Rows.Count > 0) Then
@@ -413,17 +400,16 @@ Partial Public Class DocMgrMain
         ' does not stop the sections being shown.
         Try
             sStage = "Get SQL statement"
-            s = ResCode.GetSQLStatement("DocumentsNotInBrief", msCurrentHandler, msCaseCode, oBriefInfo.ID.ToString)
+            sSQL = ResCode.GetSQLStatement("DocumentsNotInBrief", msCurrentHandler, msCaseCode, oBriefInfo.ID.ToString)
             sStage = "Get Dataset"
             Dim oDocuments As DataSet
-            oDocuments = DBCode.GetDataSetStayConnected(s)
+            oDocuments = DBCode.GetDataSetStayConnected(sSQL)
             sStage = "Check Tables Count"
             If oDocuments.Tables.Count > 0 Then
                 sStage = "Check Rows Count"
                 If oDocuments.Tables(0).Rows.Count > 0 Then
                     oBriefSectionItem.CanExpand = Visibility.Visible
 
-                    sStage = "GetRowCount"
                     sStage = "Process " & oDocuments.Tables(0).Rows.Count.ToString & " rows"
                     For Each rowDocs In oDocuments.Tables(0).Rows
                         Dim oBriefDocInfo As New BriefDocInfo
@@ -465,8 +451,6 @@ Partial Public Class DocMgrMain
             ' Applied only when nOpenSection was non-zero and at least one section was read.
             If nSortSection > -1 Then
                 lvBriefMaintenance.SelectedIndex = nSortSection
-                If nSortDocument > -1 Then
-                End If
             End If
         Catch ex As Exception
             MsgBox("error trying to set Selected Index to: " & nSortSection.ToString & vbNewLine & vbNewLine & ex.ToString & vbNewLine & ex.Message)

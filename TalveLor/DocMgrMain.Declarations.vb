@@ -8,7 +8,6 @@ Imports KHWPFMatSearch.MatterListEntry
 Imports Microsoft.Office.Interop
 Imports Microsoft.Win32
 Imports System.Windows.Forms
-Imports wdwinforms = Microsoft.Office.Interop.Word
 Imports System.Windows
 
 Imports System.Xml.Serialization
@@ -61,14 +60,6 @@ Partial Public Class DocMgrMain
     Private mnLastHeaderLeftButtonDown As Long
     Private gbHeaderDoubleClicked As Boolean
 
-    'handler for current matter
-
-
-    'Case / Matter variables
-
-    'Class / Type Filter
-
-
     'Dispatch timers
     ''' <summary>
     ''' Only one listing timer is kept; each ListDocuments call stops and replaces it.
@@ -93,15 +84,11 @@ Partial Public Class DocMgrMain
     ''' </summary>
     Private mnTotalDocsFound As Integer
 
-    ' SW RESTORE VARIABLE
-
-    'Current ListView
-
     'Browse
     Private msBriefPath As String
 
     'Brief Application
-    Private moBriefApp As wdwinforms.Application
+    Private moBriefApp As Word.Application
     ''' <summary>
     ''' These hold COM references to an out-of-process Word instance and one of its documents. Word
     ''' keeps running after this window closes unless Quit is called on the application, so any path
@@ -109,7 +96,7 @@ Partial Public Class DocMgrMain
     ''' Closing a document that has unsaved changes makes Word prompt unless a SaveChanges argument
     ''' is passed.
     ''' </summary>
-    Private moBriefTempDoc As wdwinforms.Document
+    Private moBriefTempDoc As Word.Document
 
 #End Region
 End Class

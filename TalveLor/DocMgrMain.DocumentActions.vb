@@ -405,7 +405,7 @@ Partial Public Class DocMgrMain
 
         ' get the active screen
         Dim hWnd As IntPtr
-        Dim msOutLook As Microsoft.Office.Interop.Outlook.Application = Nothing
+        Dim oOutlook As Microsoft.Office.Interop.Outlook.Application = Nothing
         Dim olExp As Microsoft.Office.Interop.Outlook.Explorer = Nothing
         Dim olIns As Microsoft.Office.Interop.Outlook.Inspector = Nothing
 
@@ -413,19 +413,19 @@ Partial Public Class DocMgrMain
         Try
             ' GetActiveObject only finds an instance already running. GetObject with an empty path
             ' and CreateObject both start a new one.
-            msOutLook = Runtime.InteropServices.Marshal.GetActiveObject("Outlook.Application")
+            oOutlook = Runtime.InteropServices.Marshal.GetActiveObject("Outlook.Application")
         Catch ex As Exception
 
 
         End Try
 
         ' Not running, so let's start it.
-        If msOutLook Is Nothing Then
+        If oOutlook Is Nothing Then
             Try
-                msOutLook = GetObject("", "Outlook.Application")
+                oOutlook = GetObject("", "Outlook.Application")
             Catch ex As Exception
                 Try
-                    msOutLook = CreateObject("Outlook.Application")
+                    oOutlook = CreateObject("Outlook.Application")
                 Catch ex2 As Exception
 
                 End Try
@@ -434,19 +434,19 @@ Partial Public Class DocMgrMain
 
 
         ' outlook app failed to launch
-        If msOutLook Is Nothing Then
+        If oOutlook Is Nothing Then
             Exit Sub
         End If
 
 
         ' Get a handle to an Explorer object or create the inbox.
-        If msOutLook.ActiveExplorer() Is Nothing Then
-            Dim myNamespace As Microsoft.Office.Interop.Outlook.NameSpace = msOutLook.GetNamespace("MAPI")
+        If oOutlook.ActiveExplorer() Is Nothing Then
+            Dim myNamespace As Microsoft.Office.Interop.Outlook.NameSpace = oOutlook.GetNamespace("MAPI")
             Dim checkInbox As Microsoft.Office.Interop.Outlook.MAPIFolder = myNamespace.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderInbox)
             checkInbox.Display()
             olExp = checkInbox.GetExplorer()
         Else
-            olExp = msOutLook.ActiveExplorer()
+            olExp = oOutlook.ActiveExplorer()
         End If
 
         If Not olExp Is Nothing Then
@@ -488,7 +488,7 @@ Partial Public Class DocMgrMain
 
         ' try and use explorer and inspector to activate the window
         Try
-            olIns = msOutLook.ActiveInspector
+            olIns = oOutlook.ActiveInspector
 
             oleRet = TryCast(olExp, IOleWindow)
             If Not oleRet Is Nothing Then
@@ -685,12 +685,11 @@ Partial Public Class DocMgrMain
     ''' </summary>
     Private Sub DoClassFilter()
         Dim tmpClass As ClassSelection
-        Dim sBuild As String = "***"
+        Dim sBuild As String = ""
 
         If mbClearing Then Exit Sub
 
         ' Loop thru class list
-        sBuild = ""
         For Each tmpClass In colDocumentClasses
             If tmpClass.IsSelected Then
 

@@ -44,10 +44,9 @@ Partial Public Class DocMgrMain
         ' This asks for page 1 with a page size of 999999, so every matching row comes back in one
         ' page. Tables are read by position: 0 classes, 1 types, 2 total count, 3 documents.
         Dim sProc As String = ResCode.GetSQLStatement("GetDocumentsPage", msCurrentHandler, msCaseCode, "1", "999999", "0", msClassFilter, msTypeFilter, msSearch)
-        Dim nOriginalOrder As Integer
-        Dim dsriAction As Collection
-        Dim dtriAction As New Collection
-        Dim bSkip As Boolean
+        Dim colActionItems As Collection
+        Dim colActionGroups As New Collection
+        Dim bStrippedPrefix As Boolean
 
         Call BusyOrNot.SetBusy()
 
@@ -67,8 +66,8 @@ Partial Public Class DocMgrMain
 
         End Try
 
-        Dim colDocumentClass As ClassSelection
-        Dim colDocumentType As TypeSelection
+        Dim oDocumentClass As ClassSelection
+        Dim oDocumentType As TypeSelection
 
         ' When true, the class and type lists are rebuilt and mnTotalDocsFound is set from the
         ' unfiltered result. When false, as after a main-search keystroke, the lists stay and the
@@ -94,14 +93,14 @@ Partial Public Class DocMgrMain
                     dt = ds.Tables(0)
                     For Each dr In dt.Rows
 
-                        colDocumentClass = New ClassSelection
+                        oDocumentClass = New ClassSelection
 
-                        colDocumentClass.IsSelected = False
-                        colDocumentClass.EvlavelClass = 0
-                        colDocumentClass.IMClass = 0
-                        colDocumentClass.ClassCode = dr("ClassCode")
-                        colDocumentClass.Description = dr("ClassDescription")
-                        colDocumentClasses.Add(colDocumentClass)
+                        oDocumentClass.IsSelected = False
+                        oDocumentClass.EvlavelClass = 0
+                        oDocumentClass.IMClass = 0
+                        oDocumentClass.ClassCode = dr("ClassCode")
+                        oDocumentClass.Description = dr("ClassDescription")
+                        colDocumentClasses.Add(oDocumentClass)
 
                     Next
 
@@ -118,12 +117,12 @@ Partial Public Class DocMgrMain
                     dt = ds.Tables(1)
                     For Each dr In dt.Rows
 
-                        colDocumentType = New TypeSelection
+                        oDocumentType = New TypeSelection
 
-                        colDocumentType.IsSelected = False
-                        colDocumentType.Description = dr("Type")
-                        colDocumentType.Filter = dr("Filter")
-                        colDocumentTypes.Add(colDocumentType)
+                        oDocumentType.IsSelected = False
+                        oDocumentType.Description = dr("Type")
+                        oDocumentType.Filter = dr("Filter")
+                        colDocumentTypes.Add(oDocumentType)
 
                     Next
 
@@ -152,7 +151,7 @@ Partial Public Class DocMgrMain
                         End Try
 
                         Try
-                            If mnTotalDocsFound.ToString = "0" Then
+                            If mnTotalDocsFound = 0 Then
                                 Me.lblDocsFound.Content = "no"
                             Else
                                 Me.lblDocsFound.Content = mnTotalDocsFound.ToString
@@ -207,9 +206,7 @@ Partial Public Class DocMgrMain
 
                     ' OriginalOrder is the 1-based position of the row in the order the query
                     ' returned.
-                    nOriginalOrder = nCheck
-
-                    oDocListItem.OriginalOrder = nOriginalOrder
+                    oDocListItem.OriginalOrder = nCheck
 
                     ' Every icon is hidden first, so exactly one is made visible by the Select
                     ' below.
@@ -298,14 +295,14 @@ Partial Public Class DocMgrMain
                     ' nothing. The length checks keep Substring inside the string. Example: "Re:
                     ' Fwd: RE: Lease" gives "LEASE".
                     oDocListItem.SortSubject = oDocListItem.Subject.ToUpper
-                    bSkip = True
-                    Do While bSkip = True
-                        bSkip = False
+                    bStrippedPrefix = True
+                    Do While bStrippedPrefix = True
+                        bStrippedPrefix = False
                         If oDocListItem.SortSubject.Length > 2 Then
                             Try
                                 If oDocListItem.SortSubject.Substring(0, 3) = "RE:" Then
                                     oDocListItem.SortSubject = oDocListItem.SortSubject.Substring(3).Trim
-                                    bSkip = True
+                                    bStrippedPrefix = True
                                 End If
                             Catch ex As Exception
 
@@ -315,7 +312,7 @@ Partial Public Class DocMgrMain
                             Try
                                 If oDocListItem.SortSubject.Substring(0, 3) = "FW:" Then
                                     oDocListItem.SortSubject = oDocListItem.SortSubject.Substring(3).Trim
-                                    bSkip = True
+                                    bStrippedPrefix = True
                                 End If
                             Catch ex As Exception
 
@@ -325,7 +322,7 @@ Partial Public Class DocMgrMain
                             Try
                                 If oDocListItem.SortSubject.Substring(0, 4) = "FWD:" Then
                                     oDocListItem.SortSubject = oDocListItem.SortSubject.Substring(4).Trim
-                                    bSkip = True
+                                    bStrippedPrefix = True
                                 End If
                             Catch ex As Exception
 
@@ -383,43 +380,41 @@ Partial Public Class DocMgrMain
                     ' Items are grouped before the main-search filter, so an e-mail hidden by the
                     ' search still names its visible attachments.
                     If dr("ActionID").ToString <> "0" Then
-                        dsriAction = Nothing
+                        colActionItems = Nothing
                         Try
-                            If dtriAction.Contains("ACTION" & dr("ActionID").ToString) = True Then
-                                dsriAction = dtriAction("ACTION" & dr("ActionID").ToString)
+                            If colActionGroups.Contains("ACTION" & dr("ActionID").ToString) = True Then
+                                colActionItems = colActionGroups("ACTION" & dr("ActionID").ToString)
                             End If
                         Catch ex As Exception
                         End Try
-                        If dsriAction Is Nothing Then
-                            dsriAction = New Collection
-                            dtriAction.Add(dsriAction, "ACTION" & dr("ActionID").ToString)
+                        If colActionItems Is Nothing Then
+                            colActionItems = New Collection
+                            colActionGroups.Add(colActionItems, "ACTION" & dr("ActionID").ToString)
                         End If
-                        dsriAction.Add(oDocListItem)
+                        colActionItems.Add(oDocListItem)
                     End If
 
                     ' The filter reads txtMainSearch.Text directly, not msMainSearch. A row is
                     ' kept if the text occurs in any listed field, ignoring case under the current
-                    ' culture. bMatch is always True, so each branch is a plain "contains" test.
+                    ' culture.
                     If Me.txtMainSearch.Text = "" Then
                         DocumentSorting.colDocuments.Add(oDocListItem)
                     Else
-                        Dim bMatch As Boolean = True
-
-                        If bMatch = (oDocListItem.DocumentDescription.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+                        If oDocListItem.DocumentDescription.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                             DocumentSorting.colDocuments.Add(oDocListItem)
-                        ElseIf bMatch = (oDocListItem.DocumentClassDescription.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+                        ElseIf oDocListItem.DocumentClassDescription.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                             DocumentSorting.colDocuments.Add(oDocListItem)
-                        ElseIf bMatch = (oDocListItem.Subject.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+                        ElseIf oDocListItem.Subject.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                             DocumentSorting.colDocuments.Add(oDocListItem)
-                        ElseIf bMatch = (oDocListItem.EMAIL.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+                        ElseIf oDocListItem.EMAIL.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                             DocumentSorting.colDocuments.Add(oDocListItem)
-                        ElseIf bMatch = (oDocListItem.EMAILFROM.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+                        ElseIf oDocListItem.EMAILFROM.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                             DocumentSorting.colDocuments.Add(oDocListItem)
-                        ElseIf bMatch = (oDocListItem.EMAILTO.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+                        ElseIf oDocListItem.EMAILTO.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                             DocumentSorting.colDocuments.Add(oDocListItem)
-                        ElseIf bMatch = (oDocListItem.DocSource.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+                        ElseIf oDocListItem.DocSource.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                             DocumentSorting.colDocuments.Add(oDocListItem)
-                        ElseIf bMatch = (oDocListItem.SortSubject.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1) Then
+                        ElseIf oDocListItem.SortSubject.IndexOf(Me.txtMainSearch.Text, StringComparison.CurrentCultureIgnoreCase) > -1 Then
                             DocumentSorting.colDocuments.Add(oDocListItem)
                         End If
                     End If
@@ -458,15 +453,15 @@ Partial Public Class DocMgrMain
         ' For each action group, the description of the last e-mail item in it (when there are
         ' several) becomes AttachedTo on every non-e-mail item. Groups with no e-mail are left
         ' unlinked.
-        For Each dsriAction In dtriAction
+        For Each colActionItems In colActionGroups
             sEMAIL = ""
-            For Each oDocListEmailItem In dsriAction
+            For Each oDocListEmailItem In colActionItems
                 If oDocListEmailItem.EMAIL = "Y" Then
                     sEMAIL = oDocListEmailItem.DocumentDescription
                 End If
             Next
             If sEMAIL <> "" Then
-                For Each oDocListEmailItem In dsriAction
+                For Each oDocListEmailItem In colActionItems
                     If oDocListEmailItem.EMAIL <> "Y" Then
                         oDocListEmailItem.bShowAttachedTo = Visibility.Visible
                         oDocListEmailItem.AttachedTo = sEMAIL

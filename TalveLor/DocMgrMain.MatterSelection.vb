@@ -35,7 +35,7 @@ Partial Public Class DocMgrMain
                     msCaseDescription = oSelectedEntry.Description
                     lblCaseDescription.Text = (oSelectedEntry.Name + "/" + oSelectedEntry.Description)
                     ' Joins description lines with a space so the label stays on one line.
-                    lblCaseDescription.Text = lblCaseDescription.Text.ToString.Replace(Chr(13) & Chr(10), " ")
+                    lblCaseDescription.Text = lblCaseDescription.Text.Replace(vbCrLf, " ")
                     spSelCase.Visibility = Windows.Visibility.Hidden
                     ' Filters are cleared and documents reloaded only when the case actually
                     ' changes.
@@ -118,7 +118,7 @@ Partial Public Class DocMgrMain
                     msCaseCode = oSelectedEntry.Matter
                     msCaseDescription = oSelectedEntry.Description
                     lblCaseDescription.Text = (oSelectedEntry.Name + "/" + oSelectedEntry.Description)
-                    lblCaseDescription.Text = lblCaseDescription.Text.ToString.Replace(Chr(13) & Chr(10), " ")
+                    lblCaseDescription.Text = lblCaseDescription.Text.Replace(vbCrLf, " ")
                     spSelCase.Visibility = Windows.Visibility.Hidden
                     If msListedCaseCode <> msCaseCode Then
                         msListedCaseCode = msCaseCode
@@ -150,7 +150,7 @@ Partial Public Class DocMgrMain
             msCaseCode = oSelectedEntry.Matter
             msCaseDescription = oSelectedEntry.Description
             lblCaseDescription.Text = (oSelectedEntry.Name + "/" + oSelectedEntry.Description)
-            lblCaseDescription.Text = lblCaseDescription.Text.ToString.Replace(Chr(13) & Chr(10), " ")
+            lblCaseDescription.Text = lblCaseDescription.Text.Replace(vbCrLf, " ")
             spSelCase.Visibility = Windows.Visibility.Hidden
             If msListedCaseCode <> msCaseCode Then
                 ' Unlike the keyboard paths, the first grid is restored only when the case
@@ -214,7 +214,7 @@ Partial Public Class DocMgrMain
             msCaseCode = oSelectedMatter.Matter
             msCaseDescription = oSelectedMatter.Description
             lblCaseDescription.Text = (oSelectedMatter.Name + "/" + oSelectedMatter.Description)
-            lblCaseDescription.Text = lblCaseDescription.Text.ToString.Replace(Chr(13) & Chr(10), " ")
+            lblCaseDescription.Text = lblCaseDescription.Text.Replace(vbCrLf, " ")
             spSelCase.Visibility = Windows.Visibility.Hidden
             If msListedCaseCode <> msCaseCode Then
                 msListedCaseCode = msCaseCode

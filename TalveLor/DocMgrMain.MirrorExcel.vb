@@ -207,15 +207,15 @@ Partial Public Class DocMgrMain
                 ' be created, bContinue is False and the function returns False.
                 Try
 
-                    Dim innerObject = Nothing
+                    Dim oPrinterSettings = Nothing
                     Try
-                        innerObject = CreateObject("Bullzip.PDFPrinterSettings")
+                        oPrinterSettings = CreateObject("Bullzip.PDFPrinterSettings")
                     Catch ex2 As Exception
 
                     End Try
-                    If innerObject Is Nothing Then
+                    If oPrinterSettings Is Nothing Then
                         Try
-                            innerObject = CreateObject("bioPDF.PDFPrinterSettings")
+                            oPrinterSettings = CreateObject("bioPDF.PDFPrinterSettings")
                         Catch ex2 As Exception
                             bContinue = False
                         End Try
@@ -225,7 +225,7 @@ Partial Public Class DocMgrMain
 
                         Try
 
-                            With innerObject
+                            With oPrinterSettings
                                 ' The printer writes to sPDFFile with no dialogs or viewer, so the
                                 ' wait loops below can find the file without any user input.
                                 .setValue("Device", "pdfwrite")
@@ -244,12 +244,12 @@ Partial Public Class DocMgrMain
                             End With
                             Try
 
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(innerObject)
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(oPrinterSettings)
 
                             Catch ex2 As Exception
 
                             End Try
-                            innerObject = Nothing
+                            oPrinterSettings = Nothing
 
                         Catch ex2 As Exception
                             bContinue = False

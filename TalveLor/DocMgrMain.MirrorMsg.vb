@@ -11,13 +11,7 @@ Partial Public Class DocMgrMain
         If String.IsNullOrEmpty(sGuid) Then sGuid = Guid.NewGuid.ToString().Replace("-", "")
         Dim sTemp As String = System.IO.Path.GetTempPath()
         Dim sFiles As String()
-        Dim sFileName As String = ""
         Dim sExt As String = ""
-        Try
-            sFileName = sOriginal.Substring(sOriginal.LastIndexOf("\") + 1)
-        Catch ex As Exception
-
-        End Try
         ' Adds a separator before the GUID. For example, "C:\Temp" becomes "C:\Temp\" plus the
         ' GUID.
         If Right(sTemp, 1) <> "\" Then sTemp += "\"

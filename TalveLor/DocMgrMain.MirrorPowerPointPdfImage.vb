@@ -16,7 +16,7 @@ Partial Public Class DocMgrMain
 
     Private Function CreateMirrorPowerpoint(sOriginal As String, sMirror As String, sGuid As String) As Boolean
         Dim bSuccess As Boolean
-        Dim miner_sleep As Integer = 50
+        Dim iSleep As Integer = 50
         Dim pp_processes_before As List(Of System.Diagnostics.Process)
 
         ' The guid names the temp folder, and the same value is passed on to CreateMirrorPDF so
@@ -118,8 +118,8 @@ Partial Public Class DocMgrMain
                 ' Only ClosingDown ends this wait if the file never appears. The first poll comes
                 ' after 50 ms and each later one after 500 ms.
                 While Not File.Exists(sPDF)
-                    System.Threading.Thread.Sleep(miner_sleep)
-                    miner_sleep = 500
+                    System.Threading.Thread.Sleep(iSleep)
+                    iSleep = 500
                     ' DoEvents keeps the window responsive while polling and lets ClosingDown be
                     ' set during the wait.
                     System.Windows.Forms.Application.DoEvents()
@@ -158,7 +158,7 @@ Partial Public Class DocMgrMain
                 End While
 
                 'this code makes sure that the doc is completely created before moving on.
-                miner_sleep = 50
+                iSleep = 50
                 Dim i_length As Integer
                 Dim pdf_info As New IO.FileInfo(sPDF)
                 i_length = 0
@@ -167,8 +167,8 @@ Partial Public Class DocMgrMain
                 ' 52000 end the loop on the last read. A PDF that stays at zero bytes keeps the
                 ' loop running.
                 Do While i_length = 0 Or i_length <> pdf_info.Length
-                    System.Threading.Thread.Sleep(miner_sleep)
-                    miner_sleep = 500
+                    System.Threading.Thread.Sleep(iSleep)
+                    iSleep = 500
                     System.Windows.Forms.Application.DoEvents()
                     'code to cause the thread to stop because the application is closing
                     If ClosingDown = True Then
@@ -394,7 +394,6 @@ Partial Public Class DocMgrMain
     Private Function CreateMirrorPDF(sOriginal As String, sMirror As String, sGuid As String) As Boolean
         If String.IsNullOrEmpty(sGuid) Then sGuid = System.Guid.NewGuid().ToString().Replace("-", "")
         Dim bSuccess As Boolean
-        Dim iPageCount As Integer
         Dim pdfrend As PDFRendering
         Dim sImg, sFolder, sImages As String
         Dim imgfiles() As String
@@ -402,13 +401,6 @@ Partial Public Class DocMgrMain
         ' create PDF Images 
         Dim sImgPath As String
         sImgPath = IO.Path.GetTempPath
-
-        Dim sFile As String
-        sFile = ""
-        Try
-            sFile = sOriginal.Substring(sOriginal.LastIndexOf("\") + 1)
-        Catch ex As Exception
-        End Try
 
         If Not Strings.Right(sImgPath, 1) = "\" Then sImgPath += "\"
         sImgPath += sGuid
@@ -428,19 +420,16 @@ Partial Public Class DocMgrMain
 
         sImages = ""
         Try
-            Dim bRes150 As Boolean
-
             'please note that this is the opposite of the TIFF because PDFs start at 72dpi
 
             pdfrend.PDFFile = sOriginal
-            bRes150 = True
             ' IsChecked is a nullable Boolean. The first button that is checked decides the
             ' resolution. If none is checked, the renderer keeps its own resolution.
-            If radPrintQuality72.IsChecked = bRes150 Then
+            If radPrintQuality72.IsChecked = True Then
                 pdfrend.Resolution = 72
-            ElseIf radPrintQuality150.IsChecked = bRes150 Then
+            ElseIf radPrintQuality150.IsChecked = True Then
                 pdfrend.Resolution = 150
-            ElseIf radPrintQuality300.IsChecked = bRes150 Then
+            ElseIf radPrintQuality300.IsChecked = True Then
                 pdfrend.Resolution = 300
             End If
             pdfrend.RenderTo = sFolder
@@ -484,9 +473,7 @@ Partial Public Class DocMgrMain
         ' the folder is deleted.
         If Not Strings.Right(sMirror, 1) = "\" Then sMirror += "\"
 
-        iPageCount = 0
         For Each sImg In imgfiles
-            iPageCount += 1
             ' After the first failed copy, the remaining files are skipped, but the loop still
             ' runs to the end.
             If bSuccess Then
@@ -519,20 +506,7 @@ Partial Public Class DocMgrMain
     End Function
 
     Private Function CreateMirrorIMG(sOriginal As String, sMirror As String, sGuid As String) As Boolean
-        If String.IsNullOrEmpty(sGuid) Then sGuid = System.Guid.NewGuid().ToString().Replace("-", "")
         Dim bSuccess As Boolean
-        Dim sImgPath As String
-        sImgPath = IO.Path.GetTempPath
-
-        Dim sFile As String
-        sFile = ""
-        Try
-            sFile = sOriginal.Substring(sOriginal.LastIndexOf("\") + 1)
-        Catch ex As Exception
-        End Try
-
-        If Not Strings.Right(sImgPath, 1) = "\" Then sImgPath += "\"
-        sImgPath += sGuid
 
         bSuccess = True
 

@@ -67,10 +67,10 @@ Partial Public Class DocMgrMain
 
         BGenAddDocsToBrief.Visibility = Windows.Visibility.Hidden
         BGenReady.Visibility = Windows.Visibility.Hidden
-        BGenCopyDocs.Visibility = Windows.Visibility.Hidden 'Child 11
-        BGenProcessDocs.Visibility = Windows.Visibility.Hidden 'Child 10 
+        BGenCopyDocs.Visibility = Windows.Visibility.Hidden
+        BGenProcessDocs.Visibility = Windows.Visibility.Hidden
         BGenRenderSettings.Visibility = Windows.Visibility.Hidden
-        BGenOutputSettings.Visibility = Windows.Visibility.Hidden 'Parent Component 2 
+        BGenOutputSettings.Visibility = Windows.Visibility.Hidden
         BGenPreprocessing.Visibility = Windows.Visibility.Hidden
 
         BGenLoading.Visibility = Windows.Visibility.Visible
@@ -117,8 +117,6 @@ Partial Public Class DocMgrMain
                 Exit Sub
             End Try
         End If
-
-        Dim oCurProc As Process = Process.GetCurrentProcess
 
         Dim bIsRunning As Boolean
 
@@ -168,10 +166,10 @@ Partial Public Class DocMgrMain
 
         BGenAddDocsToBrief.Visibility = Windows.Visibility.Hidden
         BGenReady.Visibility = Windows.Visibility.Hidden
-        BGenCopyDocs.Visibility = Windows.Visibility.Hidden 'Child 11
-        BGenProcessDocs.Visibility = Windows.Visibility.Hidden 'Child 10 
+        BGenCopyDocs.Visibility = Windows.Visibility.Hidden
+        BGenProcessDocs.Visibility = Windows.Visibility.Hidden
         BGenRenderSettings.Visibility = Windows.Visibility.Hidden
-        BGenOutputSettings.Visibility = Windows.Visibility.Hidden 'Parent Component 2 
+        BGenOutputSettings.Visibility = Windows.Visibility.Hidden
         BGenPreprocessing.Visibility = Windows.Visibility.Hidden
 
         BGenLoading.Visibility = Windows.Visibility.Visible
@@ -231,8 +229,6 @@ Partial Public Class DocMgrMain
                 ' is read from its FileLocation.
                 Dim sIMGUID As String = oBDInfo.IMDocID
 
-                Dim t10 As String = ""
-
                 'Note that M10 is different from Original since we need to do Preprocessing on PDF, TIF and MSG files
                 'This is different for MATADOR files - there is a separate mirror and original path
 
@@ -269,7 +265,7 @@ Partial Public Class DocMgrMain
                             oBDInfo.MirrorPath = msBriefPath & "\" & MakeFilePathSafe(oBDInfo.FileLocation.Substring(oBDInfo.FileLocation.LastIndexOf("\") + 1)) & "_mirrorpath"
                         End If
 
-                    Catch ex11 As Exception
+                    Catch ex As Exception
 
                     End Try
                 End If
@@ -318,13 +314,8 @@ Partial Public Class DocMgrMain
                         Else
                             ' An up-to-date mirror leaves MirrorOriginal untouched, so no fetch or
                             ' copy happens for it.
-                            If String.IsNullOrEmpty(sIMGUID) = False Then
-                                oBDInfo.MirrorUpToDate = True
-                                oBDInfo.MirrorRegenerate = False
-                            Else
-                                oBDInfo.MirrorUpToDate = True
-                                oBDInfo.MirrorRegenerate = False
-                            End If
+                            oBDInfo.MirrorUpToDate = True
+                            oBDInfo.MirrorRegenerate = False
                         End If
 
                     End If
@@ -367,11 +358,11 @@ Partial Public Class DocMgrMain
         End Try
 
 
-        Dim s As String = ""
+        Dim sExt As String = ""
         Try
             ' The extension is upper-cased so matching ignores case. A name with no dot yields the
             ' whole name, which matches no case and goes to the fallback.
-            s = sOriginal.Substring(sOriginal.LastIndexOf(".") + 1).ToUpper
+            sExt = sOriginal.Substring(sOriginal.LastIndexOf(".") + 1).ToUpper
         Catch ex As Exception
         End Try
 
@@ -390,7 +381,7 @@ Partial Public Class DocMgrMain
 
         Dim bGood As Boolean
 
-        Select Case s
+        Select Case sExt
             Case "MSG"
                 bGood = CreateMirrorMSG(sOriginal, sMirror, sGUID)
             Case "PDF"
@@ -434,16 +425,11 @@ Partial Public Class DocMgrMain
     ''' </summary>
     Private Function CreateMirrorFallback(ByVal sOriginal As String, ByVal sMirror As String, ByVal sGuid As String) As Boolean
 
-        'if _tmp not given, get a random number to work in
+        'if sGuid not given, make one to work in
         If String.IsNullOrEmpty(sGuid) = True Then sGuid = Guid.NewGuid.ToString.Replace("-", "")
 
         Dim sTempFolder As String = System.IO.Path.GetTempPath
-        Dim s As String = ""
-        Try
-            s = sOriginal.Substring(sOriginal.LastIndexOf("\") + 1)
-        Catch ex As Exception
-
-        End Try
+        Dim sExt As String = ""
         If Right(sTempFolder, 1) <> "\" Then sTempFolder = sTempFolder + "\"
         sTempFolder = sTempFolder + sGuid
 
@@ -464,42 +450,38 @@ Partial Public Class DocMgrMain
             'HTML Doc can be a file not found
             'Or Html Document can be file cannot be processed
 
-            Dim sHTML_2 As String = ""
-            sHTML_2 = "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.01//EN"" ""http://www.w3.org/TR/html4/strict.dtd"">"
-            sHTML_2 = sHTML_2 & vbCrLf & "<html>"
-            sHTML_2 = sHTML_2 & vbCrLf & "  <head>"
-            sHTML_2 = sHTML_2 & vbCrLf & "    <meta http-equiv=""Content-Type"" content=""text/html; charset=iso-8859-1"">"
-            sHTML_2 = sHTML_2 & vbCrLf & "    <title>Evlavel Software &amp; Services for your Firm</title>"
-            sHTML_2 = sHTML_2 & vbCrLf & "  </head>"
-            sHTML_2 = sHTML_2 & vbCrLf & ""
-            sHTML_2 = sHTML_2 & vbCrLf & "  <body>"
-            sHTML_2 = sHTML_2 & vbCrLf & "    <div style=""position: absolute; width: 300px; border: solid; border-color: #404080; padding: 10px;"">"
-            sHTML_2 = sHTML_2 & vbCrLf & "<span style=""font-weight: strong; font-size: 2em; word-wrap: break-word"">Please Note:</span><br><br>File: " & New Uri(sOriginal).AbsoluteUri.ToString & " cannot be found."
-            sHTML_2 = sHTML_2 & vbCrLf & "    </div>"
-            sHTML_2 = sHTML_2 & vbCrLf & "  </body>"
-            sHTML_2 = sHTML_2 & vbCrLf & "</html>"
-            sHTML = sHTML_2
+            sHTML = "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.01//EN"" ""http://www.w3.org/TR/html4/strict.dtd"">"
+            sHTML = sHTML & vbCrLf & "<html>"
+            sHTML = sHTML & vbCrLf & "  <head>"
+            sHTML = sHTML & vbCrLf & "    <meta http-equiv=""Content-Type"" content=""text/html; charset=iso-8859-1"">"
+            sHTML = sHTML & vbCrLf & "    <title>Evlavel Software &amp; Services for your Firm</title>"
+            sHTML = sHTML & vbCrLf & "  </head>"
+            sHTML = sHTML & vbCrLf & ""
+            sHTML = sHTML & vbCrLf & "  <body>"
+            sHTML = sHTML & vbCrLf & "    <div style=""position: absolute; width: 300px; border: solid; border-color: #404080; padding: 10px;"">"
+            sHTML = sHTML & vbCrLf & "<span style=""font-weight: strong; font-size: 2em; word-wrap: break-word"">Please Note:</span><br><br>File: " & New Uri(sOriginal).AbsoluteUri & " cannot be found."
+            sHTML = sHTML & vbCrLf & "    </div>"
+            sHTML = sHTML & vbCrLf & "  </body>"
+            sHTML = sHTML & vbCrLf & "</html>"
 
         End If
 
         ' A converter result that is empty, or a notice that was never built, is replaced by a
         ' "cannot be processed" notice. The mirror therefore always has some page to show.
         If String.IsNullOrEmpty(sHTML) = True Then
-            Dim sHTML_2 As String = ""
-            sHTML_2 = "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.01//EN"" ""http://www.w3.org/TR/html4/strict.dtd"">"
-            sHTML_2 = sHTML_2 & vbCrLf & "<html>"
-            sHTML_2 = sHTML_2 & vbCrLf & "  <head>"
-            sHTML_2 = sHTML_2 & vbCrLf & "    <meta http-equiv=""Content-Type"" content=""text/html; charset=iso-8859-1"">"
-            sHTML_2 = sHTML_2 & vbCrLf & "    <title>Evlavel Software &amp; Services for your Firm</title>"
-            sHTML_2 = sHTML_2 & vbCrLf & "  </head>"
-            sHTML_2 = sHTML_2 & vbCrLf & ""
-            sHTML_2 = sHTML_2 & vbCrLf & "  <body>"
-            sHTML_2 = sHTML_2 & vbCrLf & "    <div style=""position: absolute; width: 300px; border: solid; border-color: #404080; padding: 10px;"">"
-            sHTML_2 = sHTML_2 & vbCrLf & "<span style=""font-weight: strong; font-size: 2em; word-wrap: break-word"">Please Note:</span><br><br>File: " & New Uri(sOriginal).AbsoluteUri.ToString & " cannot be processed and cannot be included in your Brief."
-            sHTML_2 = sHTML_2 & vbCrLf & "    </div>"
-            sHTML_2 = sHTML_2 & vbCrLf & "  </body>"
-            sHTML_2 = sHTML_2 & vbCrLf & "</html>"
-            sHTML = sHTML_2
+            sHTML = "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.01//EN"" ""http://www.w3.org/TR/html4/strict.dtd"">"
+            sHTML = sHTML & vbCrLf & "<html>"
+            sHTML = sHTML & vbCrLf & "  <head>"
+            sHTML = sHTML & vbCrLf & "    <meta http-equiv=""Content-Type"" content=""text/html; charset=iso-8859-1"">"
+            sHTML = sHTML & vbCrLf & "    <title>Evlavel Software &amp; Services for your Firm</title>"
+            sHTML = sHTML & vbCrLf & "  </head>"
+            sHTML = sHTML & vbCrLf & ""
+            sHTML = sHTML & vbCrLf & "  <body>"
+            sHTML = sHTML & vbCrLf & "    <div style=""position: absolute; width: 300px; border: solid; border-color: #404080; padding: 10px;"">"
+            sHTML = sHTML & vbCrLf & "<span style=""font-weight: strong; font-size: 2em; word-wrap: break-word"">Please Note:</span><br><br>File: " & New Uri(sOriginal).AbsoluteUri & " cannot be processed and cannot be included in your Brief."
+            sHTML = sHTML & vbCrLf & "    </div>"
+            sHTML = sHTML & vbCrLf & "  </body>"
+            sHTML = sHTML & vbCrLf & "</html>"
         End If
 
 
@@ -519,11 +501,11 @@ Partial Public Class DocMgrMain
         Dim sTmp As String
         For Each sTmp In sTmps
 
-            s = ""
+            sExt = ""
             Try
-                s = sTmp.Substring(sTmp.LastIndexOf(".") + 1).ToUpper
+                sExt = sTmp.Substring(sTmp.LastIndexOf(".") + 1).ToUpper
                 sTmp = sTmp.Substring(sTmp.LastIndexOf("\") + 1)
-                Select Case s
+                Select Case sExt
                     Case "HTML"
                         bGood = CreateMirrorWord(sTempFolder + "\" + sTmp, sMirror, sGuid, True)
                         'No need to copy in the .html - no need for redirection//

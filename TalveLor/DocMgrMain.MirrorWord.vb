@@ -28,7 +28,7 @@ Partial Public Class DocMgrMain
     ''' </summary>
     Private Function CreateMirrorWord(ByVal sOriginal As String, ByVal sMirror As String, ByVal sGuid As String, ByVal bSetPaperA4 As Boolean) As Boolean
 
-        Dim bSucces As Boolean = True
+        Dim bSuccess As Boolean = True
         ' The first poll waits 50 ms so a quick export is seen at once. Every later poll waits 500
         ' ms.
         Dim nTimer As Integer = 50
@@ -79,8 +79,6 @@ Partial Public Class DocMgrMain
         ' contain a dot, because this Substring is outside any Try.
         Dim sDest As String = sDir & "\" & sName.Substring(0, sName.LastIndexOf(".")) & ".PDF"
 
-        bSucces = True
-
         Try
             ' With bSetPaperA4, the original file itself is opened writable, set to A4 portrait
             ' and saved in place before any PDF is made.
@@ -129,10 +127,10 @@ Partial Public Class DocMgrMain
             End If
             oWord = Nothing
             WaitForEndOf(lProcesses, currentProcess, "winword")
-            bSucces = False
+            bSuccess = False
         End Try
 
-        If bSucces = True Then
+        If bSuccess = True Then
             Try
                 oDoc.ExportAsFixedFormat(sDest, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
 
@@ -268,10 +266,10 @@ Partial Public Class DocMgrMain
                         Try
                             oBullzip = CreateObject("bioPDF.PDFPrinterSettings")
                         Catch ex4 As Exception
-                            bSucces = False
+                            bSuccess = False
                         End Try
                     End If
-                    If bSucces = True Then
+                    If bSuccess = True Then
                         Try
                             ' Output points at sDest, so the same exists-and-steady checks apply
                             ' to the printed file. The Show and SuppressErrors values keep
@@ -293,10 +291,10 @@ Partial Public Class DocMgrMain
                             End Try
                             oBullzip = Nothing
                         Catch exbl As Exception
-                            bSucces = False
+                            bSuccess = False
                         End Try
 
-                        If bSucces = True Then
+                        If bSuccess = True Then
                             Try
                                 ' The printer name is always the BullZip one, even when the
                                 ' settings object came from the bioPDF ProgID.
@@ -404,8 +402,8 @@ Partial Public Class DocMgrMain
                                     End If
                                 End While
                             Catch exbl2 As Exception
-                                ' A printer error leaves bSucces False, so no mirror is made.
-                                bSucces = False
+                                ' A printer error leaves bSuccess False, so no mirror is made.
+                                bSuccess = False
                             End Try
                         End If
                     End If
@@ -450,7 +448,7 @@ Partial Public Class DocMgrMain
         ' alike.
         WaitForEndOf(lProcesses, currentProcess, "winword")
 
-        If bSucces = True Then
+        If bSuccess = True Then
             ' Only a PDF that passed both wait loops of one route reaches CreateMirrorPDF, and its
             ' result becomes the return value.
             Return CreateMirrorPDF(sDest, sMirror, sGuid)

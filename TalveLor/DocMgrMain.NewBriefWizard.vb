@@ -44,7 +44,7 @@ Partial Public Class DocMgrMain
         Dim oSectionData As New List(Of BriefSectionItem)
 
         Dim oDataset As DataSet = DBCode.GetDataSet(sSQL)
-        If oDataset Is Nothing = False Then
+        If oDataset IsNot Nothing Then
             If oDataset.Tables.Count = 0 Then
                 oDataset.Dispose()
                 oDataset = Nothing
@@ -122,7 +122,7 @@ Partial Public Class DocMgrMain
         Dim oBriefTemplates As New List(Of BriefTemplateItem)
 
         Dim oDataset As DataSet = DBCode.GetDataSet(sSQL)
-        If oDataset Is Nothing = False Then
+        If oDataset IsNot Nothing Then
             If oDataset.Tables.Count = 0 Then
                 oDataset.Dispose()
                 oDataset = Nothing
@@ -460,9 +460,7 @@ Partial Public Class DocMgrMain
 
     Private Sub CollapseSection(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim nIndex As Integer = lvBriefMaintenance.SelectedIndex
         Dim oDataItem As BriefSectionItem = DirectCast(DirectCast(sender, Button).DataContext, BriefSectionItem)
-        Dim odata As List(Of BriefSectionItem) = lvBriefMaintenance.ItemsSource
 
         oDataItem.ShowDocuments = Visibility.Collapsed
         oDataItem.CanExpand = Visibility.Visible
@@ -489,9 +487,7 @@ Partial Public Class DocMgrMain
 
     Private Sub ExpandSection(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
-        Dim nIndex As Integer = lvBriefMaintenance.SelectedIndex
         Dim oDataItem As BriefSectionItem = DirectCast(DirectCast(sender, Button).DataContext, BriefSectionItem)
-        Dim oData As List(Of BriefSectionItem) = lvBriefMaintenance.ItemsSource
 
         oDataItem.ShowDocuments = Visibility.Visible
         oDataItem.CanExpand = Visibility.Hidden

@@ -10,8 +10,6 @@ Partial Public Class DocMgrMain
 #Region "Setup Briefs Buttons"
 
     Private Sub SetBriefInfoDefaults()
-        Const ksModule As String = "SetBriefInfoDefaults"
-
         Dim sSQL As String
         Dim oData As DataSet = Nothing
 
@@ -42,7 +40,6 @@ Partial Public Class DocMgrMain
             Exit Sub
         End If
 
-        Dim sFolder As String
         Dim sBriefFolder As String
         Dim sName As String
         Dim sUNCBriefFolder As String
@@ -108,7 +105,7 @@ Partial Public Class DocMgrMain
         Dim colNewCollection As List(Of BriefSectionItem)
         Dim oTemplate As BriefTemplateItem
         Dim sSQL As String
-        Dim oData2 As DataSet
+        Dim oData As DataSet
         Dim oRow As Object
 
         Try
@@ -128,21 +125,21 @@ Partial Public Class DocMgrMain
 
         colNewCollection = New List(Of BriefSectionItem)
 
-        oData2 = DBCode.GetDataSet(sSQL)
+        oData = DBCode.GetDataSet(sSQL)
 
-        If oData2 Is Nothing Then Exit Sub
-        If oData2.Tables.Count = 0 Then
-            oData2.Dispose()
-            oData2 = Nothing
+        If oData Is Nothing Then Exit Sub
+        If oData.Tables.Count = 0 Then
+            oData.Dispose()
+            oData = Nothing
             Exit Sub
         End If
-        If oData2.Tables(0).Rows.Count = 0 Then
-            oData2.Dispose()
-            oData2 = Nothing
+        If oData.Tables(0).Rows.Count = 0 Then
+            oData.Dispose()
+            oData = Nothing
             Exit Sub
         End If
 
-        For Each oRow In oData2.Tables(0).Rows
+        For Each oRow In oData.Tables(0).Rows
             oSection = New BriefSectionItem
             oSection.SectionID = oRow.Item("ID")
             If oRow.Item("CoverPage") Then
@@ -160,8 +157,8 @@ Partial Public Class DocMgrMain
         Next
 
         lvTemplateSections.ItemsSource = colNewCollection
-        oData2.Dispose()
-        oData2 = Nothing
+        oData.Dispose()
+        oData = Nothing
 
     End Sub
 
@@ -171,10 +168,10 @@ Partial Public Class DocMgrMain
 #Region "Brief Maintenance"
 
     Private Sub CheckSectionContext(ByVal sender As Object, ByVal e As System.Windows.Controls.ContextMenuEventArgs)
-        Const PasteSectionID As Integer = 0
-        Const PasteSectionDocID As Integer = 1
-        Const PasteSectionFavourites As Integer = 2
-        Const FindInDocumentList As Integer = 3
+        Const CopyDocuments As Integer = 0
+        Const MoveDocumentsToSection As Integer = 1
+        Const PasteDocuments As Integer = 2
+        Const RemoveDocuments As Integer = 3
 
         KillMyTimers(True)
 
@@ -189,21 +186,19 @@ Partial Public Class DocMgrMain
         moCurrentSection = oListView
 
         Dim oContextMenu As ContextMenu = Nothing
-        Dim oMenuID As MenuItem = Nothing
-        Dim oMenuDoc As MenuItem = Nothing
-        Dim oMenuFavourites As MenuItem = Nothing
-        Dim oMenuMove As MenuItem = Nothing
+        Dim oMenuCopy As MenuItem = Nothing
+        Dim oMenuMoveTo As MenuItem = Nothing
+        Dim oMenuPaste As MenuItem = Nothing
+        Dim oMenuRemove As MenuItem = Nothing
 
         Try
             oContextMenu = oListView.ContextMenu
-            If oContextMenu Is Nothing Then
-            Else
-                oMenuID = TryCast(oContextMenu.Items(PasteSectionID), MenuItem)
+            If oContextMenu IsNot Nothing Then
+                oMenuCopy = TryCast(oContextMenu.Items(CopyDocuments), MenuItem)
             End If
 
-            If oContextMenu Is Nothing Then
-            Else
-                oMenuDoc = TryCast(oContextMenu.Items(PasteSectionDocID), MenuItem)
+            If oContextMenu IsNot Nothing Then
+                oMenuMoveTo = TryCast(oContextMenu.Items(MoveDocumentsToSection), MenuItem)
                 Try
                     'need to run through the colection and take out all the sections that are already listed elsewhere
                     Dim colNewCollection As New List(Of BriefSectionItem)
@@ -214,7 +209,7 @@ Partial Public Class DocMgrMain
                         End If
                     Next
 
-                    Dim oF2 As FrameworkElement = oMenuDoc.Items(0)
+                    Dim oF2 As FrameworkElement = oMenuMoveTo.Items(0)
                     Dim oLB As ListView = LogicalTreeHelper.FindLogicalNode(oF2, "lvBSections")
                     oLB.ItemsSource = colNewCollection
                 Catch ex As Exception
@@ -222,14 +217,12 @@ Partial Public Class DocMgrMain
                 End Try
             End If
 
-            If oContextMenu Is Nothing Then
-            Else
-                oMenuFavourites = TryCast(oContextMenu.Items(PasteSectionFavourites), MenuItem)
+            If oContextMenu IsNot Nothing Then
+                oMenuPaste = TryCast(oContextMenu.Items(PasteDocuments), MenuItem)
             End If
 
-            If oContextMenu Is Nothing Then
-            Else
-                oMenuMove = TryCast(oContextMenu.Items(FindInDocumentList), MenuItem)
+            If oContextMenu IsNot Nothing Then
+                oMenuRemove = TryCast(oContextMenu.Items(RemoveDocuments), MenuItem)
             End If
 
         Catch ex As Exception
@@ -240,28 +233,28 @@ Partial Public Class DocMgrMain
         oSec = oListView.DataContext
 
         If oListView.SelectedItems.Count = 0 Then
-            oMenuID.IsEnabled = False
-            oMenuDoc.IsEnabled = False
-            oMenuMove.IsEnabled = False
+            oMenuCopy.IsEnabled = False
+            oMenuMoveTo.IsEnabled = False
+            oMenuRemove.IsEnabled = False
         Else
-            oMenuID.IsEnabled = True
-            oMenuDoc.IsEnabled = True
+            oMenuCopy.IsEnabled = True
+            oMenuMoveTo.IsEnabled = True
             If oSec.SectionID = 0 Then
-                oMenuMove.IsEnabled = False
+                oMenuRemove.IsEnabled = False
             Else
-                oMenuMove.IsEnabled = True
+                oMenuRemove.IsEnabled = True
             End If
         End If
 
         If moCurrentSectionSelection Is Nothing Then
-            oMenuFavourites.IsEnabled = False
+            oMenuPaste.IsEnabled = False
             oContextMenu.IsOpen = True
             e.Handled = True
             Exit Sub
         End If
 
         If moCurrentSectionSelection.Count = 0 Then
-            oMenuFavourites.IsEnabled = False
+            oMenuPaste.IsEnabled = False
             oContextMenu.IsOpen = True
             e.Handled = True
             Exit Sub
@@ -270,13 +263,13 @@ Partial Public Class DocMgrMain
         Dim oDoc As BriefDocInfo = moCurrentSectionSelection.Item(0)
 
         If oDoc.SectionID = oSec.SectionID Then
-            oMenuFavourites.IsEnabled = False
+            oMenuPaste.IsEnabled = False
             oContextMenu.IsOpen = True
             e.Handled = True
             Exit Sub
         End If
 
-        oMenuFavourites.IsEnabled = True
+        oMenuPaste.IsEnabled = True
         oContextMenu.IsOpen = True
         e.Handled = True
 
@@ -286,9 +279,9 @@ Partial Public Class DocMgrMain
         Dim oListView As ListView
         Dim ob As BriefInfo
         Dim oContextMenu As ContextMenu = Nothing
-        Dim oMenuCopy As MenuItem = Nothing
-        Dim oMenuMove As MenuItem = Nothing
-        Dim oMenuInsert As MenuItem = Nothing
+        Dim oMenuPaste As MenuItem = Nothing
+        Dim oMenuDeleteSection As MenuItem = Nothing
+        Dim oMenuToggleType As MenuItem = Nothing
 
         KillMyTimers(True)
 
@@ -303,11 +296,10 @@ Partial Public Class DocMgrMain
 
         Try
             oContextMenu = oListView.ContextMenu
-            If oContextMenu Is Nothing Then
-            Else
-                oMenuCopy = TryCast(oContextMenu.Items(0), MenuItem)
-                oMenuMove = TryCast(oContextMenu.Items(2), MenuItem)
-                oMenuInsert = TryCast(oContextMenu.Items(3), MenuItem)
+            If oContextMenu IsNot Nothing Then
+                oMenuPaste = TryCast(oContextMenu.Items(0), MenuItem)
+                oMenuDeleteSection = TryCast(oContextMenu.Items(2), MenuItem)
+                oMenuToggleType = TryCast(oContextMenu.Items(3), MenuItem)
 
             End If
 
@@ -317,16 +309,16 @@ Partial Public Class DocMgrMain
 
 
         If ob.Finalised <> 0 Then
-            oMenuCopy.IsEnabled = False
-            oMenuMove.IsEnabled = False
-            oMenuInsert.IsEnabled = False
+            oMenuPaste.IsEnabled = False
+            oMenuDeleteSection.IsEnabled = False
+            oMenuToggleType.IsEnabled = False
             Exit Sub
         End If
 
         If oListView.SelectedItems.Count = 0 Then
-            oMenuCopy.IsEnabled = False
-            oMenuMove.IsEnabled = False
-            oMenuInsert.IsEnabled = False
+            oMenuPaste.IsEnabled = False
+            oMenuDeleteSection.IsEnabled = False
+            oMenuToggleType.IsEnabled = False
             Exit Sub
         End If
 
@@ -336,32 +328,28 @@ Partial Public Class DocMgrMain
         End If
 
         If moCurrentSectionSelection Is Nothing Then
-            oMenuCopy.IsEnabled = False
+            oMenuPaste.IsEnabled = False
         ElseIf moCurrentSectionSelection.Count = 0 Then
-            oMenuCopy.IsEnabled = False
+            oMenuPaste.IsEnabled = False
         Else 'disable target section
             Dim oDoc As BriefDocInfo = moCurrentSectionSelection.Item(0)
 
             If oDoc.SectionID = moCurrentSectionItem.SectionID Then
-                oMenuCopy.IsEnabled = False
+                oMenuPaste.IsEnabled = False
             Else
-                oMenuCopy.IsEnabled = True
+                oMenuPaste.IsEnabled = True
             End If
 
         End If
 
         If moCurrentSectionItem.SectionID = 0 Then
-            oMenuMove.IsEnabled = False
-            oMenuInsert.IsEnabled = False
+            oMenuDeleteSection.IsEnabled = False
+            oMenuToggleType.IsEnabled = False
         Else
-            oMenuMove.IsEnabled = True
-            oMenuInsert.IsEnabled = True
+            oMenuDeleteSection.IsEnabled = True
+            oMenuToggleType.IsEnabled = True
 
         End If
-
-        Exit Sub
-
-
 
     End Sub
 
@@ -465,12 +453,6 @@ Partial Public Class DocMgrMain
                 oSectionTo = oImage.DataContext
             End If
         End If
-        If oSectionTo Is Nothing Then
-            oImage = TryCast(e.Source, System.Windows.Controls.Image)
-            If oImage IsNot Nothing Then
-                oSectionTo = oImage.DataContext
-            End If
-        End If
 
         If oSectionTo Is Nothing Then
             oButt = TryCast(e.Source, System.Windows.Controls.Button)
@@ -551,12 +533,6 @@ Partial Public Class DocMgrMain
                 oSectionTo = oImage.DataContext
             End If
         End If
-        If oSectionTo Is Nothing Then
-            oImage = TryCast(e.Source, System.Windows.Controls.Image)
-            If oImage IsNot Nothing Then
-                oSectionTo = oImage.DataContext
-            End If
-        End If
 
         If oSectionTo Is Nothing Then
             oButt = TryCast(e.Source, System.Windows.Controls.Button)
@@ -582,7 +558,6 @@ Partial Public Class DocMgrMain
         oAttribute.Value = oSectionTo.BriefID.ToString
         oRootElement.Attributes.Append(oAttribute)
 
-        Dim bFirst As Boolean = True
         Try
 
             For Each odoc As BriefDocInfo In oLV.SelectedItems
@@ -744,12 +719,12 @@ Partial Public Class DocMgrMain
         Dim oSection As BriefSectionItem = TryCast(oiSection.DataContext, BriefSectionItem)
         If oSection Is Nothing Then Exit Sub
 
-        Const ksSwitchSectionDocuments As String = "MoveSectionBottom"
+        Const ksMoveSection As String = "MoveSectionBottom"
 
         Dim sSQL As String
         Dim vParams(0) As String
         vParams(0) = oSection.SectionID.ToString
-        sSQL = ResCode.GetSQLStatement(ksSwitchSectionDocuments, vParams)
+        sSQL = ResCode.GetSQLStatement(ksMoveSection, vParams)
 
         If DBCode.ExecuteQuery(sSQL) Then
             If oSection.ShowDocuments = Visibility.Visible Then
@@ -772,12 +747,12 @@ Partial Public Class DocMgrMain
         Dim oSection As BriefSectionItem = TryCast(oiSection.DataContext, BriefSectionItem)
         If oSection Is Nothing Then Exit Sub
 
-        Const ksSwitchSectionDocuments As String = "MoveSectionDown"
+        Const ksMoveSection As String = "MoveSectionDown"
 
         Dim sSQL As String
         Dim vParams(0) As String
         vParams(0) = oSection.SectionID.ToString
-        sSQL = ResCode.GetSQLStatement(ksSwitchSectionDocuments, vParams)
+        sSQL = ResCode.GetSQLStatement(ksMoveSection, vParams)
 
         If DBCode.ExecuteQuery(sSQL) Then
             If oSection.ShowDocuments = Visibility.Visible Then
@@ -801,12 +776,12 @@ Partial Public Class DocMgrMain
         Dim oSection As BriefSectionItem = TryCast(oiSection.DataContext, BriefSectionItem)
         If oSection Is Nothing Then Exit Sub
 
-        Const ksSwitchSectionDocuments As String = "MoveSectionUp"
+        Const ksMoveSection As String = "MoveSectionUp"
 
         Dim sSQL As String
         Dim vParams(0) As String
         vParams(0) = oSection.SectionID.ToString
-        sSQL = ResCode.GetSQLStatement(ksSwitchSectionDocuments, vParams)
+        sSQL = ResCode.GetSQLStatement(ksMoveSection, vParams)
 
         If DBCode.ExecuteQuery(sSQL) Then
             If oSection.ShowDocuments = Visibility.Visible Then

@@ -550,7 +550,6 @@ Partial Public Class DocMgrMain
         ' Loading about:blank drops the previous preview page rather than only hiding it.
         wbPreview.Source = New Uri("about:blank")
         wbPreview.Visibility = Windows.Visibility.Hidden
-        gBriefGenerationWizard.Visibility = Windows.Visibility.Hidden
         ' Column 1 of the main grid holds the preview. A width of 0 gives its space back to the
         ' rest of the window.
         grdMainScreen.ColumnDefinitions(1).Width = New GridLength(0)

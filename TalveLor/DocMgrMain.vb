@@ -13,7 +13,7 @@ Partial Public Class DocMgrMain
     Private Sub btnBriefOpenDoc_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnBriefOpenDoc.Click
         Dim oBriefInfo As BriefInfo
         Dim oProcess2 As System.Diagnostics.Process
-        Dim oProcessInfo2 As New System.Diagnostics.ProcessStartInfo
+        Dim oProcessInfo2 As System.Diagnostics.ProcessStartInfo
         Dim sLocationDoc As String
         Try
             oBriefInfo = lvBriefs.SelectedItem
@@ -94,7 +94,7 @@ Partial Public Class DocMgrMain
     Private Sub btnBriefOpenPDF_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnBriefOpenPDF.Click
         Dim oBriefInfo As BriefInfo
         Dim oProcess2 As System.Diagnostics.Process
-        Dim oProcessInfo2 As New System.Diagnostics.ProcessStartInfo
+        Dim oProcessInfo2 As System.Diagnostics.ProcessStartInfo
         Dim sLocation As String
         Try
             oBriefInfo = lvBriefs.SelectedItem
@@ -160,10 +160,10 @@ Partial Public Class DocMgrMain
         End If
     End Sub
 
-''' <summary>
-''' A left click opens the context menu too, which otherwise appears only on right click.
-''' </summary>
-Private Sub btnBriefOpen2_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnBriefOpen2.Click
+    ''' <summary>
+    ''' A left click opens the context menu too, which otherwise appears only on right click.
+    ''' </summary>
+    Private Sub btnBriefOpen2_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnBriefOpen2.Click
         btnBriefOpen2.ContextMenu.IsOpen = True
 
     End Sub
@@ -174,7 +174,7 @@ Private Sub btnBriefOpen2_Click(ByVal sender As System.Object, ByVal e As System
     Private Sub btnBriefOpenDoc2_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnBriefOpenDoc2.Click
         Dim oBriefInfo As BriefInfo
         Dim oProcess2 As System.Diagnostics.Process
-        Dim oProcessInfo2 As New System.Diagnostics.ProcessStartInfo
+        Dim oProcessInfo2 As System.Diagnostics.ProcessStartInfo
         Dim sLocationDoc As String
         Try
             oBriefInfo = lvBriefs.SelectedItem
@@ -245,7 +245,7 @@ Private Sub btnBriefOpen2_Click(ByVal sender As System.Object, ByVal e As System
     Private Sub btnBriefOpenPDF2_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnBriefOpenPDF2.Click
         Dim oBriefInfo As BriefInfo
         Dim oProcess2 As System.Diagnostics.Process
-        Dim oProcessInfo2 As New System.Diagnostics.ProcessStartInfo
+        Dim oProcessInfo2 As System.Diagnostics.ProcessStartInfo
         Dim sLocation As String
         Try
             oBriefInfo = lvBriefs.SelectedItem

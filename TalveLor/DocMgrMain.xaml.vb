@@ -74,7 +74,7 @@ Partial Public Class DocMgrMain
     Private colDocumentTypes As List(Of TypeSelection) = New List(Of TypeSelection)
     Private msTempFolder As String = ""
     Private msBriefTempFolder As String = ""
-    Private SW_RESTORE As Integer = 9
+    Private Const SW_RESTORE As Integer = 9
     Private mnFooterFontsize As Integer = 7
 
     Public Sub New()
@@ -538,7 +538,7 @@ Partial Public Class DocMgrMain
         ElseIf moMatterTypeList.Count = 1 Then
             lblCaseDescription.Text = moMatterTypeList(0).Name & "/" & moMatterTypeList(0).Description
             ' Line breaks are turned into spaces so the name and description stay on one line.
-            lblCaseDescription.Text = lblCaseDescription.Text.ToString.Replace(vbCrLf, " ")
+            lblCaseDescription.Text = lblCaseDescription.Text.Replace(vbCrLf, " ")
             msCaseCode = moMatterTypeList(0).Matter
             msCaseDescription = moMatterTypeList(0).Description
             spSelCase.Visibility = Visibility.Collapsed
