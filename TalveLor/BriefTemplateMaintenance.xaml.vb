@@ -191,7 +191,7 @@ Public Class BriefTemplateMaintenance
         lvBriefTemplates.ItemsSource = Nothing
 
         loData = DBCode.GetDataSet(lsSQL)
-        If loData Is Nothing = False Then
+        If loData IsNot Nothing Then
 
             If loData.Tables.Count = 0 Then
                 loData.Dispose()
@@ -275,9 +275,7 @@ Public Class BusyOrNot
     End Sub
 
     Private Shared Sub HandleDT(sender As Object, e As System.EventArgs)
-        Dim dt As System.Windows.Threading.DispatcherTimer = Nothing
-
-        dt = TryCast(sender, System.Windows.Threading.DispatcherTimer)
+        Dim dt As System.Windows.Threading.DispatcherTimer = TryCast(sender, System.Windows.Threading.DispatcherTimer)
         Try
             If dt IsNot Nothing Then
                 BusyOrNot.bBusy = False

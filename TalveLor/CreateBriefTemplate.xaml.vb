@@ -26,8 +26,8 @@ Public Class CreateBriefTemplate
 
         If e.LeftButton = MouseButtonState.Pressed Then
             Dim lnThisClick As Long
-            Dim lnDoubleClick As Long
-            Dim lnDoubleClickFound As Boolean
+            Dim lnTicksSinceLastPress As Long
+            Dim lbDoubleClickFound As Boolean
 
             lnThisClick = Now.Ticks
 
@@ -37,17 +37,17 @@ Public Class CreateBriefTemplate
                 Exit Sub
             End If
 
-            lnDoubleClick = lnThisClick - mnLastHeaderLeftButtonDown
+            lnTicksSinceLastPress = lnThisClick - mnLastHeaderLeftButtonDown
             '  10000000 ticks in a second
             '   2000000 ticks in 0.2 seconds
             '    100000 ticks in 0.01 seconds
             '
-            If lnDoubleClick < 2000000 Then  ' ie Double click happened in less than 0.2 second
-                lnDoubleClickFound = True
+            If lnTicksSinceLastPress < 2000000 Then  ' ie Double click happened in less than 0.2 second
+                lbDoubleClickFound = True
             End If
             mnLastHeaderLeftButtonDown = lnThisClick
 
-            If lnDoubleClickFound = False Then
+            If lbDoubleClickFound = False Then
 
                 '   Do what was done with this procedure in VB6
                 DragMove()
@@ -70,8 +70,8 @@ Public Class CreateBriefTemplate
 
         If e.LeftButton = MouseButtonState.Pressed Then
             Dim lnThisClick As Long
-            Dim lnDoubleClick As Long
-            Dim lnDoubleClickFound As Boolean
+            Dim lnTicksSinceLastPress As Long
+            Dim lbDoubleClickFound As Boolean
 
             lnThisClick = Now.Ticks
 
@@ -81,17 +81,17 @@ Public Class CreateBriefTemplate
                 Exit Sub
             End If
 
-            lnDoubleClick = lnThisClick - mnLastHeaderLeftButtonDown
+            lnTicksSinceLastPress = lnThisClick - mnLastHeaderLeftButtonDown
             '  10000000 ticks in a second
             '   2000000 ticks in 0.2 seconds
             '    100000 ticks in 0.01 seconds
             '
-            If lnDoubleClick < 2000000 Then  ' ie Double click happened in less than 0.2 second
-                lnDoubleClickFound = True
+            If lnTicksSinceLastPress < 2000000 Then  ' ie Double click happened in less than 0.2 second
+                lbDoubleClickFound = True
             End If
             mnLastHeaderLeftButtonDown = lnThisClick
 
-            If lnDoubleClickFound = False Then
+            If lbDoubleClickFound = False Then
 
                 '   Do what was done with this procedure in VB6
                 Me.DragMove()

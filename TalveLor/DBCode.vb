@@ -87,9 +87,6 @@ Friend Class DBCode
         Catch ex As Exception
             GetDataSetStayConnected = Nothing
             Exit Function
-        Finally
-
-
         End Try
 
     End Function
@@ -97,8 +94,6 @@ Friend Class DBCode
     Public Shared Function ExecuteQuery(sql As String) As Boolean
         mnLastErrorCode = 0
         msLastError = ""
-        Dim oSem As New Threading.SemaphoreSlim(1, 1)
-        oSem.Wait()
         Try
 
             If OpenDBConnection() = True Then
@@ -127,8 +122,6 @@ Friend Class DBCode
     Public Shared Function ExecuteQueryStayConnected(sql As String) As Boolean
         mnLastErrorCode = 0
         msLastError = ""
-        Dim oSem As New Threading.SemaphoreSlim(1, 1)
-        oSem.Wait()
         Try
 
             If OpenDBConnection() = True Then
@@ -146,8 +139,6 @@ Friend Class DBCode
 
         Catch ex As Exception
             Return False
-        Finally
-
         End Try
 
     End Function

@@ -10,7 +10,7 @@ Public Class DocMgr
     ' Stores whether iManage checked or not
     Private mbIManageChecked As Boolean = False
 
-    ' Stores whether iManage
+    ' Stores whether iManage is active
     Private mbIManageActive As Boolean = False
 
     Private msSamIni As String
@@ -90,7 +90,7 @@ Public Class DocMgr
         msDocumentNamingMethod = DBCode.moKHD.DocumentNamingMethod()
 
         ' Check the iDocMgr_is_BDIM column is set correctly
-        Dim lsSQL As String = ResCode.GetSQLStatement("CheckBDIMDocColumn", New String() {})
+        Dim lsSQL As String = ResCode.GetSQLStatement("CheckBDIMDocColumn")
         DBCode.ExecuteQueryStayConnected(lsSQL)
 
         ' Get logon record for current user
@@ -99,13 +99,11 @@ Public Class DocMgr
 
         Dim loDataSet As DataSet
         Dim loRow As DataRow
-        Dim lbSuccess As Boolean
 
         lsSQL = ResCode.GetSQLStatement("GetLogon", asParams)
 
         loDataSet = Nothing
         loRow = Nothing
-        lbSuccess = False
         Try
 
             loDataSet = DBCode.GetDataSetStayConnected(lsSQL)
@@ -114,7 +112,7 @@ Public Class DocMgr
                 loDataSet = Nothing
                 GC.Collect()
                 DBCode.CloseDBConnection()
-                Return lbSuccess
+                Return False
             End If
             If loDataSet.Tables(0).Rows.Count = 0 Then
                 Try
@@ -125,7 +123,7 @@ Public Class DocMgr
                 loDataSet = Nothing
                 GC.Collect()
                 DBCode.CloseDBConnection()
-                Return lbSuccess
+                Return False
             End If
 
             loRow = loDataSet.Tables(0).Rows(0)
@@ -156,7 +154,7 @@ Public Class DocMgr
             End If
             GC.Collect()
             DBCode.CloseDBConnection()
-            Return lbSuccess
+            Return False
         End Try
 
         DBCode.CloseDBConnection()

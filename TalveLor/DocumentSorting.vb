@@ -538,7 +538,7 @@ Public Class DocumentSorting
         nMiddle = (nLo + nHi) \ 2
 
         Dim xMid As String
-        Dim xMixMid As String
+        Dim xKey As String
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
@@ -557,47 +557,47 @@ Public Class DocumentSorting
         nMidSecondary = docMid.OriginalOrder
         docMid = Nothing
         While nLo <= nHi
-            xMixMid = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
+            xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
-                xMixMid += "0"
+                xKey += "0"
             Else
-                xMixMid += "1"
+                xKey += "1"
             End If
 
-            While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder < nMidSecondary)
+            While xKey < xMid Or (xKey = xMid And colDocuments.Item(nLo).OriginalOrder < nMidSecondary)
                 nLo = nLo + 1
-                ' The loop condition reads only xMixMid, so the key must be rebuilt every time nLo
+                ' The loop condition reads only xKey, so the key must be rebuilt every time nLo
                 ' moves. Otherwise the next test would compare the previous item.
-                xMixMid = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
+                xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
-                    xMixMid += "0"
+                    xKey += "0"
                 Else
-                    xMixMid += "1"
+                    xKey += "1"
                 End If
             End While
 
-            ' At this point xMixMid still holds the key of item nLo. It must be rebuilt for item
+            ' At this point xKey still holds the key of item nLo. It must be rebuilt for item
             ' nHi before the right-hand scan tests it.
-            xMixMid = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
+            xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
-                xMixMid += "0"
+                xKey += "0"
             Else
-                xMixMid += "1"
+                xKey += "1"
             End If
 
-            While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder > nMidSecondary)
+            While xKey > xMid Or (xKey = xMid And colDocuments.Item(nHi).OriginalOrder > nMidSecondary)
                 ' The key must be rebuilt for the new nHi on every step, for the same reason as on
                 ' the left-hand scan.
                 nHi = nHi - 1
-                xMixMid = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
+                xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
-                    xMixMid += "0"
+                    xKey += "0"
                 Else
-                    xMixMid += "1"
+                    xKey += "1"
                 End If
             End While
 
@@ -631,7 +631,7 @@ Public Class DocumentSorting
         nMiddle = (nLo + nHi) \ 2
 
         Dim xMid As String
-        Dim xMixMid As String
+        Dim xKey As String
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
@@ -648,38 +648,38 @@ Public Class DocumentSorting
         nMidSecondary = docMid.OriginalOrder
         docMid = Nothing
         While nLo <= nHi
-            xMixMid = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
+            xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
-                xMixMid += "1"
+                xKey += "1"
             Else
-                xMixMid += "0"
+                xKey += "0"
             End If
-            While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
+            While xKey > xMid Or (xKey = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
                 nLo = nLo + 1
-                xMixMid = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nLo).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
+                xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
-                    xMixMid += "1"
+                    xKey += "1"
                 Else
-                    xMixMid += "0"
+                    xKey += "0"
                 End If
             End While
-            xMixMid = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
+            xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
-                xMixMid += "1"
+                xKey += "1"
             Else
-                xMixMid += "0"
+                xKey += "0"
             End If
-            While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
+            While xKey < xMid Or (xKey = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
                 nHi = nHi - 1
-                xMixMid = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nHi).EMAILFROM.ToUpper.Replace("""", "").Replace("'", "").Trim
+                xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
-                    xMixMid += "1"
+                    xKey += "1"
                 Else
-                    xMixMid += "0"
+                    xKey += "0"
                 End If
             End While
 
@@ -713,7 +713,7 @@ Public Class DocumentSorting
         nMiddle = (nLo + nHi) \ 2
 
         Dim xMid As String
-        Dim xMixMid As String
+        Dim xKey As String
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
@@ -730,41 +730,41 @@ Public Class DocumentSorting
         nMidSecondary = docMid.OriginalOrder
         docMid = Nothing
         While nLo <= nHi
-            xMixMid = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
+            xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
-                xMixMid += "0"
+                xKey += "0"
             Else
-                xMixMid += "1"
+                xKey += "1"
             End If
 
-            While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder < nMidSecondary)
+            While xKey < xMid Or (xKey = xMid And colDocuments.Item(nLo).OriginalOrder < nMidSecondary)
                 nLo = nLo + 1
-                xMixMid = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
+                xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
-                    xMixMid += "0"
+                    xKey += "0"
                 Else
-                    xMixMid += "1"
+                    xKey += "1"
                 End If
             End While
 
-            xMixMid = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
+            xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
-                xMixMid += "0"
+                xKey += "0"
             Else
-                xMixMid += "1"
+                xKey += "1"
             End If
 
-            While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder > nMidSecondary)
+            While xKey > xMid Or (xKey = xMid And colDocuments.Item(nHi).OriginalOrder > nMidSecondary)
                 nHi = nHi - 1
-                xMixMid = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
+                xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
-                    xMixMid += "0"
+                    xKey += "0"
                 Else
-                    xMixMid += "1"
+                    xKey += "1"
                 End If
 
             End While
@@ -798,7 +798,7 @@ Public Class DocumentSorting
         nMiddle = (nLo + nHi) \ 2
 
         Dim xMid As String
-        Dim xMixMid As String
+        Dim xKey As String
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
@@ -815,41 +815,41 @@ Public Class DocumentSorting
         nMidSecondary = docMid.OriginalOrder
         docMid = Nothing
         While nLo <= nHi
-            xMixMid = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
+            xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
-                xMixMid += "1"
+                xKey += "1"
             Else
-                xMixMid += "0"
+                xKey += "0"
             End If
 
 
-            While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
+            While xKey > xMid Or (xKey = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
                 nLo = nLo + 1
-                xMixMid = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nLo).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
+                xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
-                    xMixMid += "1"
+                    xKey += "1"
                 Else
-                    xMixMid += "0"
+                    xKey += "0"
                 End If
             End While
 
-            xMixMid = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
+            xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
-                xMixMid += "1"
+                xKey += "1"
             Else
-                xMixMid += "0"
+                xKey += "0"
             End If
-            While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
+            While xKey < xMid Or (xKey = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
                 nHi = nHi - 1
-                xMixMid = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nHi).EMAILTO.ToUpper.Replace("""", "").Replace("'", "").Trim
+                xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
-                    xMixMid += "1"
+                    xKey += "1"
                 Else
-                    xMixMid += "0"
+                    xKey += "0"
                 End If
             End While
 
@@ -883,7 +883,7 @@ Public Class DocumentSorting
         nMiddle = (nLo + nHi) \ 2
 
         Dim xMid As String
-        Dim xMixMid As String
+        Dim xKey As String
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         ' SortSubject is used as stored, without the upper-casing and quote stripping applied to
@@ -902,41 +902,41 @@ Public Class DocumentSorting
         nMidSecondary = docMid.OriginalOrder
         docMid = Nothing
         While nLo <= nHi
-            xMixMid = colDocuments.Item(nLo).SortSubject
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nLo).SortSubject
+            xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
-                xMixMid += "0"
+                xKey += "0"
             Else
-                xMixMid += "1"
+                xKey += "1"
             End If
 
-            While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder < nMidSecondary)
+            While xKey < xMid Or (xKey = xMid And colDocuments.Item(nLo).OriginalOrder < nMidSecondary)
                 nLo = nLo + 1
-                xMixMid = colDocuments.Item(nLo).SortSubject
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nLo).SortSubject
+                xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
-                    xMixMid += "0"
+                    xKey += "0"
                 Else
-                    xMixMid += "1"
+                    xKey += "1"
                 End If
             End While
 
-            xMixMid = colDocuments.Item(nHi).SortSubject
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nHi).SortSubject
+            xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
-                xMixMid += "0"
+                xKey += "0"
             Else
-                xMixMid += "1"
+                xKey += "1"
             End If
 
-            While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder > nMidSecondary)
+            While xKey > xMid Or (xKey = xMid And colDocuments.Item(nHi).OriginalOrder > nMidSecondary)
                 nHi = nHi - 1
-                xMixMid = colDocuments.Item(nHi).SortSubject
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nHi).SortSubject
+                xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
-                    xMixMid += "0"
+                    xKey += "0"
                 Else
-                    xMixMid += "1"
+                    xKey += "1"
                 End If
             End While
 
@@ -969,7 +969,7 @@ Public Class DocumentSorting
         nMiddle = (nLo + nHi) \ 2
 
         Dim xMid As String
-        Dim xMixMid As String
+        Dim xKey As String
         Dim docMid As DocumentListItem
         docMid = colDocuments.Item(nMiddle)
         xMid = docMid.SortSubject
@@ -985,38 +985,38 @@ Public Class DocumentSorting
         nMidSecondary = docMid.OriginalOrder
         docMid = Nothing
         While nLo <= nHi
-            xMixMid = colDocuments.Item(nLo).SortSubject
-            xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nLo).SortSubject
+            xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nLo).EMAIL = "Y" Then
-                xMixMid += "1"
+                xKey += "1"
             Else
-                xMixMid += "0"
+                xKey += "0"
             End If
-            While xMixMid > xMid Or (xMixMid = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
+            While xKey > xMid Or (xKey = xMid And colDocuments.Item(nLo).OriginalOrder > nMidSecondary)
                 nLo = nLo + 1
-                xMixMid = colDocuments.Item(nLo).SortSubject
-                xMixMid += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nLo).SortSubject
+                xKey += Format(colDocuments.Item(nLo).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nLo).EMAIL = "Y" Then
-                    xMixMid += "1"
+                    xKey += "1"
                 Else
-                    xMixMid += "0"
+                    xKey += "0"
                 End If
             End While
-            xMixMid = colDocuments.Item(nHi).SortSubject
-            xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+            xKey = colDocuments.Item(nHi).SortSubject
+            xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
             If colDocuments.Item(nHi).EMAIL = "Y" Then
-                xMixMid += "1"
+                xKey += "1"
             Else
-                xMixMid += "0"
+                xKey += "0"
             End If
-            While xMixMid < xMid Or (xMixMid = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
+            While xKey < xMid Or (xKey = xMid And colDocuments.Item(nHi).OriginalOrder < nMidSecondary)
                 nHi = nHi - 1
-                xMixMid = colDocuments.Item(nHi).SortSubject
-                xMixMid += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
+                xKey = colDocuments.Item(nHi).SortSubject
+                xKey += Format(colDocuments.Item(nHi).DocumentDate, "yyyyMMddHHmmss")
                 If colDocuments.Item(nHi).EMAIL = "Y" Then
-                    xMixMid += "1"
+                    xKey += "1"
                 Else
-                    xMixMid += "0"
+                    xKey += "0"
                 End If
             End While
 

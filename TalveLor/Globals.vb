@@ -102,7 +102,7 @@ Public Class Globals
                 ' Deletion is recursive. One failure, such as a locked file in another instance's
                 ' folder, abandons the remaining folders silently.
                 For Each sDir As String In System.IO.Directory.GetDirectories(sTempPath)
-                    System.IO.Directory.Delete(sDir.ToString, True)
+                    System.IO.Directory.Delete(sDir, True)
                 Next
             Catch ex As Exception
 
@@ -131,7 +131,7 @@ Public Class Globals
     ''' </summary>
     Friend Shared Sub AddPathToEnvPath(ByVal sPath As String)
         Dim sCurrPath As String, sNewPath As String = ""
-        Dim sNew As String = "", sOld As String = ""
+        Dim sAfter As String = "", sBefore As String = ""
         Dim nInd As Integer, nPos As Integer
 
         Try
@@ -146,19 +146,19 @@ Public Class Globals
             If nInd > -1 Then
                 'The path is already there; take out the existing entry
                 nPos = sCurrPath.IndexOf(";", nInd)
-                sOld = sCurrPath.Substring(0, nInd)
+                sBefore = sCurrPath.Substring(0, nInd)
                 Try
                     ' This is the text after the removed entry, so it is not listed twice.
-                    sNew = sCurrPath.Substring(nPos + 1)
+                    sAfter = sCurrPath.Substring(nPos + 1)
                 Catch ex As Exception
 
                 End Try
             Else
                 'The path is not there yet
-                sOld = sCurrPath
-                sNew = ""
+                sBefore = sCurrPath
+                sAfter = ""
             End If
-            sNewPath = sPath & ";" & sOld & sNew
+            sNewPath = sPath & ";" & sBefore & sAfter
             ' All errors are swallowed, leaving PATH as it was.
             System.Environment.SetEnvironmentVariable("PATH", sNewPath, EnvironmentVariableTarget.Process)
         Catch ex As Exception

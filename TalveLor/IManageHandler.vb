@@ -642,31 +642,29 @@ Public Class IManageHandler
          '
       End Try
       PWSAdpt = Nothing
-      Dim strWhere As String
       Dim i As Integer
-      Dim iDoc As VelvatixEvlavelIntegration.Domain.Document
+      Dim oDoc As VelvatixEvlavelIntegration.Domain.Document
       Dim strTitle As String
       Dim strShort As String
       Dim strFrom As String
       Dim strTo As String
       Dim strSent As String
       Dim strModified As String
-      strWhere = "***"
       For i = 0 To DocsOfKeyM.Count - 1
          Try
-            iDoc = CType(DocsOfKeyM(i), VelvatixEvlavelIntegration.Domain.Document)
+            oDoc = CType(DocsOfKeyM(i), VelvatixEvlavelIntegration.Domain.Document)
             strTitle = ""
             strFrom = ""
             strTo = ""
             strSent = ""
             strModified = ""
             Try
-               strTitle = iDoc.Description.ToString
+               strTitle = oDoc.Description.ToString
             Catch ex As Exception
                '
             End Try
             Try
-               strModified = Format(iDoc.FileModifyDate, "yyyyMMdd HH:mm:ss")
+               strModified = Format(oDoc.FileModifyDate, "yyyyMMdd HH:mm:ss")
             Catch ex As Exception
                '
             End Try
@@ -675,21 +673,21 @@ Public Class IManageHandler
                strFrom = ""
                strTo = ""
                strSent = ""
-               If iDoc.TypeId = "MIME" AndAlso iDoc.ClassId = "E-Mail" Then
-                  strFrom = iDoc.Custom13.ToString
-                  strTo = iDoc.Custom14.ToString
+               If oDoc.TypeId = "MIME" AndAlso oDoc.ClassId = "E-Mail" Then
+                  strFrom = oDoc.Custom13.ToString
+                  strTo = oDoc.Custom14.ToString
                   Try
-                     If String.IsNullOrEmpty(iDoc.Custom15) = False Then
+                     If String.IsNullOrEmpty(oDoc.Custom15) = False Then
                         If strTo <> "" Then
                            strTo = strTo & "; "
                         End If
-                        strTo = strTo & iDoc.Custom15
+                        strTo = strTo & oDoc.Custom15
                      End If
                   Catch ex As Exception
                      '
                   End Try
                   Try
-                     strSent = Format(iDoc.Custom21.Value, "yyyyMMdd HH:mm:ss")
+                     strSent = Format(oDoc.Custom21.Value, "yyyyMMdd HH:mm:ss")
                   Catch ex As Exception
                      '
                   End Try
@@ -711,11 +709,11 @@ Public Class IManageHandler
             '
             strSQL = ResCode.GetSQLStatement("AddToDAIMList", _
                                              sHandler, _
-                                             iDoc.Id.ToString, _
+                                             oDoc.Id.ToString, _
                                              strTitle, _
-                                             iDoc.Description.ToString, _
-                                             iDoc.ClassId, _
-                                             iDoc.TypeId, _
+                                             oDoc.Description.ToString, _
+                                             oDoc.ClassId, _
+                                             oDoc.TypeId, _
                                              strFrom, _
                                              strTo, _
                                              strSent, _

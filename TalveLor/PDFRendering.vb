@@ -127,7 +127,6 @@ Public Class PDFRendering
 
         Dim sPaperSizeParam As String
         Dim sResolution As String
-        Dim sLogFile As String = ""
         Dim sRenderTo As String
         ' An empty guid gives file names like "Page_0001.png".
         If String.IsNullOrEmpty(sGuid) Then sGuid = "Page"
@@ -148,14 +147,8 @@ Public Class PDFRendering
         Else
             sRenderTo = msRenderTo
         End If
-        ' Sends Ghostscript's standard output to LOG.txt in the render folder.
-        sLogFile = " -sstdout=" & ControlChars.Quote & sRenderTo & "LOG.txt" & ControlChars.Quote
 
-        If String.IsNullOrEmpty(msPaperSize) Then
-            msPaperSize = "a4"
-        Else
-            msPaperSize = msPaperSize
-        End If
+        If String.IsNullOrEmpty(msPaperSize) Then msPaperSize = "a4"
         sPaperSizeParam = " -sPAPERSIZE=" & msPaperSize
 
         'Work out the output file name

@@ -72,7 +72,7 @@ Public Class Preview
                 End Try
                 Try
                     tmrSelectionChanged = Nothing
-                Catch exNING As Exception
+                Catch ex2 As Exception
                 End Try
             End If
 
@@ -92,15 +92,15 @@ Public Class Preview
         Catch ex As Exception
             Try
                 tmrSelectionChanged.Stop()
-            Catch exNING As Exception
+            Catch ex2 As Exception
             End Try
             Try
                 tmrSelectionChanged.IsEnabled = False
-            Catch exNING As Exception
+            Catch ex2 As Exception
             End Try
             Try
                 tmrSelectionChanged = Nothing
-            Catch exNING As Exception
+            Catch ex2 As Exception
             End Try
             ' When the timer cannot be created, the browser is blanked and hidden instead of
             ' waiting for a tick that will not come.
@@ -108,7 +108,7 @@ Public Class Preview
                 wbPreview.Source = New Uri("about:blank")
                 wbPreview.Visibility = Visibility.Hidden
                 Exit Sub
-            Catch exNING As Exception
+            Catch ex2 As Exception
             End Try
         End Try
 
@@ -221,7 +221,7 @@ Public Class Preview
                 mwbPreview = Nothing
                 Exit Sub
 
-            Catch exNING As Exception
+            Catch ex2 As Exception
             End Try
 
         End Try
@@ -332,7 +332,7 @@ Public Class Preview
                 sNewHTML &= vbCrLf & "    <div style=""position: absolute; width: 300px; left: 50%; margin-left: -150px; height: 200px; top: 50%; margin-top: -100px; border: solid; border-color: #404080; padding: 10px;"">"
                 ' The notice shows the source location, not the temp copy, so the user sees where
                 ' the file was expected.
-                sNewHTML &= vbCrLf & "<span style=""font-weight: strong; font-size: 2em; word-wrap: break-word"">Please Note:</span><br><br>File: " & New Uri(originalDocLocation).AbsoluteUri.ToString & " cannot be previewed.<br><br>The file could not be found."
+                sNewHTML &= vbCrLf & "<span style=""font-weight: strong; font-size: 2em; word-wrap: break-word"">Please Note:</span><br><br>File: " & New Uri(originalDocLocation).AbsoluteUri & " cannot be previewed.<br><br>The file could not be found."
                 sNewHTML &= vbCrLf & "    </div>"
                 sNewHTML &= vbCrLf & "  </body>"
                 sNewHTML &= vbCrLf & "</html>"
@@ -395,10 +395,9 @@ Public Class Preview
                         BusyOrNot.SetBusy()
                         Dim pdf As New TalveLor.PDFRendering
                         pdf.PDFFile = newDoc
-                        Dim guid As System.Guid = System.Guid.NewGuid()
                         ' A GUID without hyphens is 32 hex characters. It keeps the image names of
                         ' separate renderings from colliding.
-                        Dim rUID As String = guid.ToString().Replace("-", "")
+                        Dim rUID As String = System.Guid.NewGuid().ToString().Replace("-", "")
                         pdf.FirstPage = 1
                         ' Pages 1 to 11 are requested. The listing below shows at most ten of
                         ' them.
@@ -450,7 +449,7 @@ Public Class Preview
                                         Dim bImg As Drawing.Bitmap = ResCode.GetImage("HTMLWarningPreview", "MyImages")
                                         bImg.Save(sNewImageLocation & "HTMLWarningPreview" & rUID & ".png", System.Drawing.Imaging.ImageFormat.Png)
                                         sNewHTML &= vbCrLf & "    <div style=""position: relative; left: 0px; width: 100%; margin: 0px; overflow-y: visible;"">" & _
-                                                  "<img id=""timg"" src=""" & New Uri(sNewImageLocation & "HTMLWarningPreview" & rUID & ".png").AbsoluteUri.ToString & """ " & _
+                                                  "<img id=""timg"" src=""" & New Uri(sNewImageLocation & "HTMLWarningPreview" & rUID & ".png").AbsoluteUri & """ " & _
                                                   "alt=""Page"" style=""width: 100%; height: auto;"">" & _
                                                   "</div>"
                                         Exit Do
@@ -458,7 +457,7 @@ Public Class Preview
                                     ElseIf IO.File.Exists(sNewImageLocation & rUID & "_" & iPageNo.ToString.Substring(1) & ".png") Then
 
                                         sNewHTML &= vbCrLf & "    <div style=""position: relative; left: 0px; width: 100%; margin: 0px; overflow-y: visible;"">" & _
-                                                  "<img id=""timg"" src=""" & New Uri(sNewImageLocation & rUID & "_" & iPageNo.ToString.Substring(1) & ".png").AbsoluteUri.ToString & """ " & _
+                                                  "<img id=""timg"" src=""" & New Uri(sNewImageLocation & rUID & "_" & iPageNo.ToString.Substring(1) & ".png").AbsoluteUri & """ " & _
                                                   "alt=""Page"" style=""width: 100%; height: auto;"">" & _
                                                   "</div>"
 
@@ -487,7 +486,7 @@ Public Class Preview
 
                         ' After writing the page list, control goes to the shared return of newDoc
                         ' & ".html".
-                        GoTo Place_1
+                        GoTo ReturnPreviewFile
 
                     Else
 
@@ -511,8 +510,7 @@ Public Class Preview
 
                 BusyOrNot.SetBusy()
                 Dim TIFFRendercode As New TiffReader.TiffReader
-                Dim guid As System.Guid = System.Guid.NewGuid()
-                Dim rUID As String = guid.ToString().Replace("-", "")
+                Dim rUID As String = System.Guid.NewGuid().ToString().Replace("-", "")
                 TIFFRendercode.FileName = newDoc
                 Dim tiffImageLocation As String
 
@@ -555,7 +553,7 @@ Public Class Preview
                 For p As Integer = 1001 To 1000 + TIFFRendercode.NumberOfPages
 
                     sNewHTML &= vbCrLf & "    <div style=""position: relative; left: 0px; width: 100%; margin: 0px; overflow-y: visible;"">" & _
-                                "<img id=""timg"" src=""" & New Uri(tiffImageLocation & "\Page" & p.ToString.Substring(1) & ".png").AbsoluteUri.ToString & """ " & _
+                                "<img id=""timg"" src=""" & New Uri(tiffImageLocation & "\Page" & p.ToString.Substring(1) & ".png").AbsoluteUri & """ " & _
                                 "alt=""Page"" style=""width: 100%; height: auto;"">" & _
                                 "</div>"
 
@@ -617,7 +615,7 @@ Public Class Preview
                     converter.AlphabetLocation = ""
                     converter.OutputToString = False
                     converter.OutputFile = newDoc & ".html"
-                    converter.OutputFormat = 226
+                    converter.OutputFormat = KHDTSearch.Converter.OutputFormats.Html
                     ' The converter gets a 1-second timeout and a MaxSize of 500000.
                     converter.TimeoutSeconds = 1
                     converter.MaxSize = 500000
@@ -676,7 +674,7 @@ Public Class Preview
                     sNewHTML &= vbCrLf & "  <body>"
                     ' The image file is referenced in place and scaled to the full page width.
                     sNewHTML &= vbCrLf & "    <div style=""position: relative; left: 0px; width: 100%; margin: 0px; overflow-y: visible;"">" & _
-                        "<img id=""timg"" src=""" & New Uri(newDoc).AbsoluteUri.ToString & """ " & _
+                        "<img id=""timg"" src=""" & New Uri(newDoc).AbsoluteUri & """ " & _
                         "alt=""Page"" style=""width: 100%; height: auto;"">" & _
                         "</div>"
                     sNewHTML &= vbCrLf & "    </div>"
@@ -710,7 +708,7 @@ Public Class Preview
                     sNewHTML &= vbCrLf & "  <body>"
                     sNewHTML &= vbCrLf & "    <div style=""position: absolute; width: 300px; left: 50%; margin-left: -150px; height: 200px; top: 50%; margin-top: -100px; border: solid; border-color: #404080; padding: 10px;"">"
                     ' The upper-cased extension is quoted in the notice.
-                    sNewHTML &= vbCrLf & "<span style=""font-weight: strong; font-size: 2em; word-wrap: break-word"">Please Note:</span><br><br>File: " & New Uri(newDoc).AbsoluteUri.ToString & " cannot be previewed.<br><br>""" & sType & """ files are not supported by the Previewer."
+                    sNewHTML &= vbCrLf & "<span style=""font-weight: strong; font-size: 2em; word-wrap: break-word"">Please Note:</span><br><br>File: " & New Uri(newDoc).AbsoluteUri & " cannot be previewed.<br><br>""" & sType & """ files are not supported by the Previewer."
                     sNewHTML &= vbCrLf & "    </div>"
                     sNewHTML &= vbCrLf & "  </body>"
                     sNewHTML &= vbCrLf & "</html>"
@@ -727,8 +725,6 @@ Public Class Preview
                 End Try
 
         End Select
-
-Place_1:
 
 ReturnPreviewFile:
 

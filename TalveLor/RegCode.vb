@@ -99,7 +99,6 @@ Class RegCode
         End If
 
         oVendor.Close()
-        If oProduct Is Nothing Then Return Nothing
         Return oProduct
 
     End Function
@@ -250,7 +249,6 @@ Class RegCode
         End If
 
         oVendor.Close()
-        If oProduct Is Nothing Then Return Nothing
         Return oProduct
 
     End Function

@@ -56,7 +56,7 @@ Public Class SetImanage
             If lnTimeNow < mnLastHeaderLeftButtonDown Then
                 mnLastHeaderLeftButtonDown = lnTimeNow
                 Exit Sub
-            ElseIf lnTimeNow - mnLastHeaderLeftButtonDown < 2000000 Then 'pressing faster than 200ms, ignore
+            ElseIf lnTimeNow - mnLastHeaderLeftButtonDown < 2000000 Then 'second press within 200 ms: double click
                 lbLeftButtonDoubleClick = True
             End If
             mnLastHeaderLeftButtonDown = lnTimeNow
@@ -78,7 +78,7 @@ Public Class SetImanage
             If lnTimeNow < mnLastHeaderLeftButtonDown Then
                 mnLastHeaderLeftButtonDown = lnTimeNow
                 Exit Sub
-            ElseIf lnTimeNow - mnLastHeaderLeftButtonDown < 2000000 Then 'pressing faster than 200ms, ignore
+            ElseIf lnTimeNow - mnLastHeaderLeftButtonDown < 2000000 Then 'second press within 200 ms: double click
                 lbLeftButtonDoubleClick = True
             End If
             mnLastHeaderLeftButtonDown = lnTimeNow
